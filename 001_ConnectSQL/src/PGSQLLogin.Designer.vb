@@ -1,0 +1,3 @@
+Partial Public Class PGSQLLogin
+	Inherits Form
+End Class
