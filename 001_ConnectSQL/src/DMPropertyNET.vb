@@ -4,6 +4,7 @@ Imports System.Runtime.Serialization
 
 <Serializable> _
 <ComClass(DMPropertyNET.ClassId, DMPropertyNET.InterfaceId)> _
+<ProgId("CommonDealing.DMProperty")> _
 Public Class DMPropertyNET
     Implements ISerializable
     Public Const ClassId As String = "C8D8ECFC-C8B9-4DF3-8A4F-2A9E5D938EAC"

@@ -142,7 +142,7 @@ Partial Public Class DataSourceADO
         Try
             ' A single command object is created once and reused for all steps. Only its text and
             ' type change per step.
-            asCommand = Activator.CreateInstance(Type.GetTypeFromProgID("ADODB.Command"))
+            asCommand = CreateObject("ADODB.Command")
             asCommand.CommandTimeout = vProperties.Item("TimeOut").Value
             asCommand.ActiveConnection = asConnect
         Catch ex As Exception

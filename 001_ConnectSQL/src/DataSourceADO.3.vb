@@ -112,7 +112,7 @@ Partial Public Class DataSourceADO
             ' optimistic locking, which allows batch updates. Otherwise the recordset from Execute
             ' is used.
             If Not SetParams.Find("ReadOnly").Value Then
-                objSetResult = Activator.CreateInstance(Type.GetTypeFromProgID("ADODB.Recordset"))
+                objSetResult = CreateObject("ADODB.Recordset")
                 objSetResult.CursorLocation = ADODB.CursorLocationEnum.adUseClient
                 objSetResult.CursorType = ADODB.CursorTypeEnum.adOpenStatic
                 objSetResult.LockType = ADODB.LockTypeEnum.adLockBatchOptimistic
@@ -193,7 +193,7 @@ ErrH:
             Clear()
         End If
 
-        asConnect = Activator.CreateInstance(Type.GetTypeFromProgID("ADODB.Connection"))
+        asConnect = CreateObject("ADODB.Connection")
 
         asConnect.ConnectionString = GetConnectionString()
 

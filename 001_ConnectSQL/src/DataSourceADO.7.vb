@@ -12,6 +12,13 @@ Partial Public Class DataSourceADO
     Inherits DataSourceBase
 
     ''' <summary>
+    ''' Refreshes the command's parameters from the server; errors reach the caller.
+    ''' </summary>
+    Private Sub ReadParamsFromServer()
+        asCommand.Parameters.Refresh()
+    End Sub
+
+    ''' <summary>
     ''' Lets the Try blocks below catch corrupted-state exceptions, such as access violations raised
     ''' inside the COM layer, which .NET 4 otherwise does not deliver to Catch.
     ''' </summary>
@@ -31,6 +38,7 @@ Partial Public Class DataSourceADO
         Dim iCommandType As Integer = 4
 
         NewParams = SetParams
+        vAsPause.Flag.Value = False
 
         ' Each option is read in its own Try, so a missing or non-boolean option keeps its default
         ' of False.
@@ -137,7 +145,7 @@ Partial Public Class DataSourceADO
         Try
             ' The ADO command is created late-bound from its ProgID, so no interop reference is
             ' needed.
-            asCommand = Activator.CreateInstance(Type.GetTypeFromProgID("ADODB.Command"))
+            asCommand = CreateObject("ADODB.Command")
             asCommand.CommandTimeout = vProperties.Item("TimeOut").Value
             asCommand.ActiveConnection = asConnect
         Catch ex As Exception

@@ -149,7 +149,7 @@ Partial Public Class DataSourceADO
         Try
             ' One command object serves every step. Its CommandText and CommandType are reassigned
             ' on each pass.
-            asCommand = Activator.CreateInstance(Type.GetTypeFromProgID("ADODB.Command"))
+            asCommand = CreateObject("ADODB.Command")
             asCommand.CommandTimeout = vProperties("TimeOut").Value
             asCommand.ActiveConnection = asConnect
         Catch Ex As Exception

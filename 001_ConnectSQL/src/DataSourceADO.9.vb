@@ -163,7 +163,7 @@ Partial Public Class DataSourceADO
 
                     ' The object is created late-bound by ProgID, so this fails when ADO is
                     ' not registered on the machine.
-                    RecSet = Activator.CreateInstance(Type.GetTypeFromProgID("ADODB.Recordset"))
+                    RecSet = CreateObject("ADODB.Recordset")
 
                     RecSet.CursorLocation = 3 ' adUseClient
 
@@ -330,7 +330,7 @@ Partial Public Class DataSourceADO
 
         Try
 
-            Me.asConnect = Activator.CreateInstance(Type.GetTypeFromProgID("ADODB.Connection"))
+            Me.asConnect = CreateObject("ADODB.Connection")
 
 
             Me.asConnect.ConnectionString = Me.GetConnectionString()

@@ -10,6 +10,13 @@ Imports System.Runtime.InteropServices.Marshal
     Dim asCommand As Object = Nothing
     Dim Disposed As Boolean = False
     Dim AsNumExec As Integer = 0
+    ' The command whose parameters are refreshed off the calling thread.
+    Dim gSCmd As Object = Nothing
+    ' Pause state of a running execution: Cancel sets the flag, ExecuteNETAsync reads it.
+    Private ReadOnly vAsPause As New AsPauseState
+    Private NotInheritable Class AsPauseState
+        Public ReadOnly Flag As New ValueBase(Of Boolean)(False)
+    End Class
     Public Sub New()
         MyBase.New("DataSourceADO")
     End Sub
@@ -122,6 +129,7 @@ Imports System.Runtime.InteropServices.Marshal
     Public Sub Cancel()
         On Error Resume Next
         If asExecute Or vTransactFlag Then
+            If asExecute Then vAsPause.Flag.Value = True
             Clear()
         Else
             vCancel = True

@@ -157,7 +157,7 @@ Partial Public Class DataSourceNET
 						Call DeactivateConnect()
 						Return False
 					End If
-				ElseIf asConnect.State = ConnectionState.Closed Then
+				ElseIf asConnect.State = System.Data.ConnectionState.Closed Then
 					If Not ActivateConnect() = True Then
 						SetParams.Find("Errors").Value.Add("Err_" & SetParams.Find("Errors").Value.Count + 1, vLastError.Clone())
 						SetParams.Add("FatalError", True)

@@ -206,7 +206,7 @@ Partial Public Class DataSourceNET
                 Try 'Отработка ошибки извлечения параметров процедуры
                     ' DeriveParameters is a blocking server round trip, so it runs off the calling
                     ' thread.
-                    Await Task.Run(Sub() DeriveParameters(asSQLCommand))
+                    Await Task.Run(Sub() SqlCommandBuilder.DeriveParameters(asSQLCommand))
                 Catch ex As Exception
                     ParceError(SetParams, ex, "Ошибка получения описания параметров процедуры. Имя процедуры [" & CommandText & "].", _
                                                     "Error obtain parameters collection from server. Procedure name [" & CommandText & "].", "ExecuteEXAsync", True, True)

@@ -1,8 +1,6 @@
 Imports System.Threading
 
-<System.Runtime.InteropServices.Guid("FB57F0FF-A82B-421E-8352-AFF13D32D1B1"),
-    System.Runtime.InteropServices.ClassInterface(System.Runtime.InteropServices.ClassInterfaceType.None),
-    Microsoft.VisualBasic.ComClass(
+<Microsoft.VisualBasic.ComClass(
      DataTableCOM.ClassId,
      DataTableCOM.InterfaceId,
      DataTableCOM.EventsId)>
@@ -798,7 +796,7 @@ L0:
         Dim vIDX As Integer = 0
 
         Try
-            oRS = Activator.CreateInstance(Type.GetTypeFromProgID("ADODB.Recordset"))
+            oRS = CreateObject("ADODB.Recordset")
             For Each oCol As DataColumn In vDataTableList(TableIndex).Columns
                 Try
                     If oCol.ColumnName.Length <= 0 Then

@@ -182,7 +182,7 @@ Partial Module Main
 
         Try
             'Создаем объект соединения
-            cnConnection = Activator.CreateInstance(Type.GetTypeFromProgID("ADODB.Connection"))
+            cnConnection = CreateObject("ADODB.Connection")
         Catch exp As Exception
             If System.Threading.Thread.CurrentThread.CurrentCulture.Name.ToUpper.StartsWith("RU") Then
                 LastMessages = "Ошибка установления соединения. Не удалось инициализировать OLE объект соединения. " & exp.Message

@@ -133,9 +133,9 @@ Partial Module Main
             Return True
         End If
         Try
-            ' If the ProgID is not registered, GetTypeFromProgID returns Nothing and
-            ' CreateInstance throws. The Catch below handles that case as well.
-            CommonObject = Activator.CreateInstance(Type.GetTypeFromProgID("CommonDealing.Work"))
+            ' If the ProgID cannot be found, CreateObject throws. The Catch below handles that
+            ' case as well.
+            CommonObject = CreateObject("CommonDealing.Work")
         Catch e As Exception
             ' The message is in Russian when the current culture name starts with "ru" (e.g.
             ' "ru-RU"), and in English otherwise.
@@ -180,7 +180,7 @@ Partial Module Main
         End If
 
         Try
-            msgMessenger = Activator.CreateInstance(Type.GetTypeFromProgID("ServerMessenger.Messenger"))
+            msgMessenger = CreateObject("ServerMessenger.Messenger")
         Catch e As Exception
             If System.Threading.Thread.CurrentThread.CurrentCulture.Name.ToUpper.StartsWith("RU") Then
                 ' A messenger failure goes to the log rather than a dialog, and the caller gets

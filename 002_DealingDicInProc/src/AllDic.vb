@@ -708,7 +708,7 @@ errAdd:
             vLastError.dicErrState = ""
             vLastError.dicNativeError = 0
 
-            dicGetCurrentState = dicDirectoryState.dicStateError
+            dicGetCurrentState = dicDictionaryState.dicStateError
             Exit Function
         End If
 

@@ -110,14 +110,14 @@ Friend Module DicModule
     ''' </summary>
     Public Function mdGetDMProperties() As Object
         Try
-            Return Activator.CreateInstance(Type.GetTypeFromProgID("CommonDealing.DMProperties"))
+            Return CreateObject("CommonDealing.DMProperties")
         Catch ex As Exception
             Return Nothing
         End Try
     End Function
     Public Function mdGetDMProperty() As Object
         Try
-            Return Activator.CreateInstance(Type.GetTypeFromProgID("CommonDealing.DMProperty"))
+            Return CreateObject("CommonDealing.DMProperty")
         Catch ex As Exception
             Return Nothing
         End Try
@@ -130,7 +130,7 @@ Friend Module DicModule
             Return True
         End If
         Try
-            CommonDealing = Activator.CreateInstance(Type.GetTypeFromProgID("CommonDealing.Work"))
+            CommonDealing = CreateObject("CommonDealing.Work")
         Catch ex As Exception
             SaveEvent("[Dealing Dictionary] Error activate CommonObject. " & ex.Message)
         End Try
@@ -268,10 +268,10 @@ Friend Module DicModule
     Public Function GetCopyRec(ByRef InRec As Object, Optional ByVal ModeNew As Integer = 4) As Object
         On Error Resume Next
         Dim rstSt As Object
-        rstSt = Activator.CreateInstance(Type.GetTypeFromProgID("ADODB.Stream"))
+        rstSt = CreateObject("ADODB.Stream")
         InRec.Save(rstSt)
         Dim outRec As Object
-        outRec = Activator.CreateInstance(Type.GetTypeFromProgID("ADODB.Recordset"))
+        outRec = CreateObject("ADODB.Recordset")
         outRec.Open(rstSt, , 3, ModeNew)
 
 
@@ -463,7 +463,7 @@ Friend Module DicModule
         Dim rstADO As Object = Nothing
         Dim rstArray As Object = Nothing
         Try
-            rstADO = Activator.CreateInstance(Type.GetTypeFromProgID("ADODB.Recordset"))
+            rstADO = CreateObject("ADODB.Recordset")
             For Each column As DataColumn In InTable.Columns
                 Try
 

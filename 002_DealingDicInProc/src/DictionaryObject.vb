@@ -357,7 +357,7 @@ errDo:
         rsTmp.MoveFirst()
         Dim tmpClass As Object
 
-        tmpClass = Activator.CreateInstance(Type.GetTypeFromProgID("DMWrappers.DMOLELib"))
+        tmpClass = CreateObject("DMWrappers.DMOLELib")
         On Error Resume Next
         ' The array's upper bounds are field count minus one and row count minus one, so 3 fields
         ' over 5 rows gives bounds 2 and 4. Under Resume Next a field that cannot be read leaves
