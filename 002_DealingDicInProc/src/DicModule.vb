@@ -235,6 +235,7 @@ Friend Module DicModule
     Public Function mdActivateDic() As Boolean
         On Error Resume Next
         ActivateConnect()
+        ActivateCommonObject()
         vCompName = GetCurrentComputer()
         ConnectSQL.StoreMessageToLog("[Dealing Dictionary] Start Processing. Version " & My.Application.Info.Version.ToString & ".")
 

@@ -1,0 +1,40 @@
+Imports System.Windows.Forms
+
+''' <summary>
+''' Drives the library's modal dialogs: once a matching form is shown, Act runs on it inside the
+''' dialog's own message loop.
+''' </summary>
+Friend Module Dialogs
+
+    Friend Sub WhenShown(ByVal Match As Func(Of Form, Boolean), ByVal Act As Action(Of Form))
+        Dim Poll As New Timer With {.Interval = 100}
+        AddHandler Poll.Tick, Sub()
+                                  For Each Shown As Form In Application.OpenForms
+                                      If Shown.Visible AndAlso Match(Shown) Then
+                                          Poll.Stop()
+                                          Poll.Dispose()
+                                          Act(Shown)
+                                          Exit For
+                                      End If
+                                  Next
+                              End Sub
+        Poll.Start()
+    End Sub
+
+    Friend Function FindControl(ByVal Parent As Control, ByVal Name As String) As Control
+        Dim Found As Control() = Parent.Controls.Find(Name, True)
+        Return If(Found.Length > 0, Found(0), Nothing)
+    End Function
+
+    ''' <summary>
+    ''' Presses the named button of the next message box and records the text it showed.
+    ''' </summary>
+    Friend Sub PressOnMessage(ByVal ButtonName As String, Optional ByVal Shown As List(Of String) = Nothing)
+        WhenShown(Function(f) FindControl(f, "txtMessage") IsNot Nothing,
+                  Sub(f)
+                      If Shown IsNot Nothing Then Shown.Add(FindControl(f, "txtMessage").Text)
+                      CType(FindControl(f, ButtonName), Button).PerformClick()
+                  End Sub)
+    End Sub
+
+End Module
