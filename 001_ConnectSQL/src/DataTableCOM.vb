@@ -570,12 +570,9 @@ L0:
                 End Try
 
                 Try
-                    Using vDataAdapter As New OleDb.OleDbDataAdapter
-                        vDataAdapter.MissingSchemaAction = MDSAction
-                        vTab.BeginLoadData()
-                        vDataAdapter.Fill(vTab, ADORecordset)
-                        vTab.EndLoadData()
-                    End Using
+                    vTab.BeginLoadData()
+                    Main.FillFromADORecordset(vTab, ADORecordset, MDSAction)
+                    vTab.EndLoadData()
                 Catch ex As Exception
                     vLastErrNumber = -2
                     If Thread.CurrentThread.CurrentCulture.Name.ToUpper.StartsWith("RU") Then

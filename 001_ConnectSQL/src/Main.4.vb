@@ -391,11 +391,11 @@ Partial Module Main
 
     ''' <summary>
     ''' Turns an OLE connection string into a SqlClient one. Keys are matched by case-insensitive
-    ''' prefix. Password, Persist Security, Initial Catalog, Packet Size, Workstation ID, User ID,
-    ''' Application Name and Asynchronous elements are copied as is. Integrated Security, Network
-    ''' Address and Data Source are rebuilt, and anything else is dropped. Example: "Provider=X;User
-    ''' ID=u;Data Source=S" gives "User ID=u;Data Source=S;Asynchronous Processing=true;Application
-    ''' Name=Dealing Manager".
+    ''' prefix. Password, Persist Security, Initial Catalog, Packet Size, Workstation ID, User ID and
+    ''' Application Name elements are copied as is. Integrated Security, Network Address and Data
+    ''' Source are rebuilt, and anything else is dropped; Asynchronous Processing, which SqlClient
+    ''' refuses, too. Example: "Provider=X;User ID=u;Data Source=S" gives "User ID=u;Data
+    ''' Source=S;Application Name=Dealing Manager".
     ''' </summary>
     Public Function GetValidCS(ByVal Connect_StringOLE As String) As String
         Dim CSElements() As String
@@ -456,6 +456,7 @@ Partial Module Main
 
             ElseIf UCase(CSElements(iElementCount)).StartsWith(UCase("Asynchronous")) Then
                 bAsyncProc = True
+                bCurrentElement = False
 
             Else
                 bCurrentElement = False
@@ -497,12 +498,6 @@ Partial Module Main
             ' Without Network Address, the Data Source value is used unchanged. When the input has
             ' no Data Source, the result ends up with "Data Source=" and an empty value.
             GetValidCS = GetValidCS & ";Data Source=" & sServerName
-        End If
-
-        ' An Asynchronous element from the input is kept verbatim. Only when none is present is
-        ' the value forced to true.
-        If Not bAsyncProc Then
-            GetValidCS = GetValidCS & ";Asynchronous Processing=true"
         End If
 
         ' This is appended every time, even when an Application Name element was copied above, so

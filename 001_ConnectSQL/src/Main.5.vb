@@ -61,14 +61,9 @@ Partial Module Main
         End Try
 
         Try
-            Dim TableAdp As New OleDbDataAdapter()
-            TableAdp.MissingSchemaAction = MSAction
-
-            Using TableAdp
-                TempTable.BeginLoadData()
-                TableAdp.Fill(TempTable, ADORecordset)
-                TempTable.EndLoadData()
-            End Using
+            TempTable.BeginLoadData()
+            FillFromADORecordset(TempTable, ADORecordset, MSAction)
+            TempTable.EndLoadData()
         Catch ex As Exception
             If Thread.CurrentThread.CurrentCulture.Name.ToUpper.StartsWith("RU") Then
                 mdStoreMessageToLog("Ошибка конвертации данных ADODB в таблицу данных. " & ex.Message, -1)
@@ -80,6 +75,43 @@ Partial Module Main
         End Try
 
         Return TempTable
+    End Function
+
+    ''' <summary>
+    ''' Adds the rows of an ADO recordset, from its current position, to a table. A field without a
+    ''' column of its name is added, skipped or refused as MSAction says. Returns the rows added.
+    ''' </summary>
+    Friend Function FillFromADORecordset(ByVal Table As DataTable, ByVal ADORecordset As Object, ByVal MSAction As MissingSchemaAction) As Integer
+        Dim Columns As New List(Of KeyValuePair(Of Integer, DataColumn))
+        Dim nRows As Integer = 0
+        Using TypeSource As New DataTableCOM
+            For i As Integer = 0 To ADORecordset.Fields.Count - 1
+                Dim Field As Object = ADORecordset.Fields(i)
+                Dim Column As DataColumn = Table.Columns(CStr(Field.Name))
+                If IsNothing(Column) Then
+                    Select Case MSAction
+                        Case MissingSchemaAction.Ignore
+                            Continue For
+                        Case MissingSchemaAction.Error
+                            Throw New InvalidOperationException("Missing the DataColumn '" & Field.Name & "' in the DataTable '" & Table.TableName & "'.")
+                        Case Else
+                            Column = Table.Columns.Add(Field.Name, TypeSource.GetNETFieldType(Field.Type))
+                    End Select
+                End If
+                Columns.Add(New KeyValuePair(Of Integer, DataColumn)(i, Column))
+            Next
+        End Using
+        Do While Not ADORecordset.EOF
+            Dim Row As DataRow = Table.NewRow()
+            For Each Column As KeyValuePair(Of Integer, DataColumn) In Columns
+                Dim Value As Object = ADORecordset.Fields(Column.Key).Value
+                Row(Column.Value) = If(IsNothing(Value), DBNull.Value, Value)
+            Next
+            Table.Rows.Add(Row)
+            nRows += 1
+            ADORecordset.MoveNext()
+        Loop
+        Return nRows
     End Function
 
     Public Function GetFixTablePart(ByVal InTable As DataTable, ByVal ListFloatCol As List(Of String())) As Integer

@@ -186,16 +186,14 @@ Partial Module Main
 
         Try
             'Обработаем исключение
-            Using da As New OleDb.OleDbDataAdapter() With {.MissingSchemaAction = MSAction}
-                ' Fill runs on a worker thread. BeginLoadData suspends constraint and index checks
-                ' until EndLoadData. An exception inside the delegate surfaces at Await and is
-                ' handled below.
-                Await Task.Run(Sub()
-                                   dt.BeginLoadData()
-                                   nCnt = da.Fill(dt, rs)
-                                   dt.EndLoadData()
-                               End Sub)
-            End Using
+            ' Fill runs on a worker thread. BeginLoadData suspends constraint and index checks
+            ' until EndLoadData. An exception inside the delegate surfaces at Await and is
+            ' handled below.
+            Await Task.Run(Sub()
+                               dt.BeginLoadData()
+                               nCnt = FillFromADORecordset(dt, rs, MSAction)
+                               dt.EndLoadData()
+                           End Sub)
             'keep track of any exceptions thrown by the delegate
         Catch ex As Exception
             If Threading.Thread.CurrentThread.CurrentCulture.Name.ToUpper.StartsWith("RU") Then

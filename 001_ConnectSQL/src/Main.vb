@@ -237,10 +237,10 @@ Partial Module Main
         ' CBool and CInt on a missing or non-numeric setting raise an error. The error is skipped,
         ' and the parameter keeps its default.
         mdConnectionParameters.Item("IntegratedSecutity").Value = CBool(My.Settings.Item("IntegratedSecutity"))
-        mdConnectionParameters.Item("UserNamePSQL").Value = CStr(My.Settings.Item("UserNamePSQL"))
-        mdConnectionParameters.Item("HostPSQL").Value = CStr(My.Settings.Item("HostPSQL"))
-        mdConnectionParameters.Item("DataBaseNamePSQL").Value = CStr(My.Settings.Item("DataBaseNamePSQL"))
-        mdConnectionParameters.Item("PortPSQL").Value = CStr(My.Settings.Item("PortPSQL"))
+        mdConnectionParameters.Item("UserNamePGSQL").Value = CStr(My.Settings.Item("UserNamePGSQL"))
+        mdConnectionParameters.Item("HostPGSQL").Value = CStr(My.Settings.Item("HostPGSQL"))
+        mdConnectionParameters.Item("DataBaseNamePGSQL").Value = CStr(My.Settings.Item("DataBaseNamePGSQL"))
+        mdConnectionParameters.Item("PortPGSQL").Value = CStr(My.Settings.Item("PortPGSQL"))
         mdConnectionParameters.Item("IntegratedSecurityPGSQL").Value = CBool(My.Settings.Item("IntegratedSecurityPGSQL"))
 
         mdConnectionParameters.Item("SSLModePSQL").Value = CInt(My.Settings.Item("SSLModePSQL"))

@@ -170,10 +170,10 @@ Public Class SQLConnect
         ' Protocol starts as "Multi" and becomes "TCP" only when the string carries a Network
         ' Address key, further down in the loop.
         mdConnectionParameters.Item("Protocol").Value = "Multi"
-        Dim cnBuilder As OleDb.OleDbConnectionStringBuilder = _
-            New OleDb.OleDbConnectionStringBuilder(Con_Str)
-        mdConnectionParameters.Item("Provider").Value = cnBuilder.Provider
-        mdConnectionParameters.Item("ServerName").Value = cnBuilder.DataSource
+        Dim cnBuilder As New System.Data.Common.DbConnectionStringBuilder() With {.ConnectionString = Con_Str}
+        Dim cnValue As Object = Nothing
+        mdConnectionParameters.Item("Provider").Value = IIf(cnBuilder.TryGetValue("Provider", cnValue), cnValue, "")
+        mdConnectionParameters.Item("ServerName").Value = IIf(cnBuilder.TryGetValue("Data Source", cnValue), cnValue, "")
 
         ' Keys are compared case-insensitively, so "user id" and "User ID" both fill UserName.
         ' Keys not listed here are ignored.
