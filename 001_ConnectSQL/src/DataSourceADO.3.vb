@@ -159,14 +159,14 @@ ErrH:
         ParceError(Nothing, Nothing, "Ошибка выполнения команды [" & ExecText & "]. Ошибка № " & Number & vbCrLf & Description, "Error Execute Command Text [" & ExecText & "]. Error number " & Number & vbCrLf & Description, "ApplyParamsExecute", False, True)
         StoreErrorsByCommandObject(ComObj, SetParams)
         WithError = True
-        ' With StopFatalError off, the error is stored in OutputParams as "ParSet_N" with a
+        ' With StopAnyError off, the error is stored in OutputParams as "ParSet_N" with a
         ' FatalError copy, and True is returned so later steps still run.
-        If Not vProperties("StopFatalError").Value Then
+        If Not vProperties("StopAnyError").Value Then
             SetParams.Find("OutputParams").Value.Add("ParSet_" & StepN, Main.CommonObject.GetDMProperties)
             SetParams.Find("OutputParams").Value.NewItem.Value.Add("FatalError", vLastError.Clone)
         End If
 
-        If Not vProperties("StopFatalError").Value Then
+        If Not vProperties("StopAnyError").Value Then
             ApplyParamsExecute = True
             Exit Function
         End If

@@ -437,15 +437,10 @@ Friend Module DicModule
         End Try
 
         Try
-            Using adapter As New OleDb.OleDbDataAdapter
-                adapter.MissingSchemaAction = MSAction
-                ' Constraint checks are suspended during the load and enforced again by
-                ' EndLoadData, inside the same Try.
-                rstResult.BeginLoadData()
-                lngRecAffected = adapter.Fill(rstResult, ADORecordset)
-                rstResult.EndLoadData()
-
-            End Using
+            ' ConnectSQL fills the table from the recordset's fields and rows (OLE DB adapters
+            ' are not there under Mono).
+            rstResult = ConnectSQL.GetDataTableCOM().ConvertADORecordset(ADORecordset, MSAction)
+            If IsNothing(rstResult) Then Return Nothing
         Catch ex As Exception
             ConnectSQL.StoreMessageToLog("Dealing Dictionary. Command Text Error Convert ADORecordset Data From Table. " & ex.Message)
             Return Nothing

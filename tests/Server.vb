@@ -1,0 +1,38 @@
+''' <summary>
+''' Logs ConnectSQL on to the SQL Server stand-in (stubs/SqlServer, started by tests/run.sh) as a COM
+''' client does. The logins are those of stubs/SqlServer/schema.sql.
+''' </summary>
+Friend Module Server
+
+    Friend Const Port As String = "14330"
+
+    Friend Function OleString(ByVal User As String, ByVal Password As String) As String
+        Return "Provider=SQLOLEDB;Data Source=127.0.0.1;Initial Catalog=dealing;User ID=" & User &
+               ";Password=" & Password & ";Network Address=127.0.0.1," & Port
+    End Function
+
+    ''' <summary>
+    ''' A SQLConnect logged on by connection string, without the messenger.
+    ''' </summary>
+    Friend Function Logon(Optional ByVal User As String = "testuser", Optional ByVal Password As String = "Test123",
+                          Optional ByVal NETOnly As Boolean = False) As Object
+        Dim Connect As Object = CreateObject("ConnectSQL.SQLConnect")
+        Connect.DefaultValues("NETConnectionOnly") = NETOnly
+        Dim Result As String = ""
+        Assert.True(Connect.GetConnectByString(OleString(User, Password), Result, False, False), Result)
+        Return Connect
+    End Function
+
+    ''' <summary>
+    ''' Parameters for a DataSourceNET or DataSourceADO run: the command and its input parameters.
+    ''' </summary>
+    Friend Function Exec(ByVal DataSource As Object, ByVal CommandText As String, ParamArray NameValues() As Object) As Object
+        Dim Params As Object = DataSource.GetExecCollection()
+        Params.Find("CommandText").Value = CommandText
+        For i As Integer = 0 To NameValues.Length - 2 Step 2
+            Params.Find("Parameters").Value.Add(NameValues(i), NameValues(i + 1))
+        Next
+        Return Params
+    End Function
+
+End Module
