@@ -24,14 +24,17 @@ Friend Module Server
     End Function
 
     ''' <summary>
-    ''' Parameters for a DataSourceNET or DataSourceADO run: the command and its input parameters.
+    ''' Parameters for a one-step DataSourceNET or DataSourceADO run: the command and the step's
+    ''' input parameters (Parameters\Set_1).
     ''' </summary>
     Friend Function Exec(ByVal DataSource As Object, ByVal CommandText As String, ParamArray NameValues() As Object) As Object
         Dim Params As Object = DataSource.GetExecCollection()
         Params.Find("CommandText").Value = CommandText
+        Dim StepParams As Object = CreateObject("CommonDealing.DMProperties")
         For i As Integer = 0 To NameValues.Length - 2 Step 2
-            Params.Find("Parameters").Value.Add(NameValues(i), NameValues(i + 1))
+            StepParams.Add(NameValues(i), NameValues(i + 1))
         Next
+        Params.Find("Parameters").Value.Add("Set_1", StepParams)
         Return Params
     End Function
 

@@ -1,0 +1,96 @@
+Public Class AdoTests
+
+    <Fact>
+    Public Sub TableGoesToRecordsetAndBack()
+        Dim Connect As Object = CreateObject("ConnectSQL.SQLConnect")
+        Dim Tables As Object = Connect.GetDataTableCOM()
+        Dim Source As New Data.DataTable("Deals")
+        Source.Columns.Add("ID", GetType(Integer))
+        Source.Columns.Add("Name", GetType(String))
+        Source.Columns.Add("Made", GetType(Date))
+        Source.Columns.Add("Rate", GetType(Double))
+        Source.Rows.Add(1, "first", #2024-01-02 10:30:00#, 1.25)
+        Source.Rows.Add(2, "second", #2024-02-03#, 2.5)
+        Dim Index As Integer = Tables.AddTable(Source)
+
+        Dim Recordset As Object = Tables.GetADORecordset(Index)
+        Assert.Equal({"ID", "Name", "Made", "Rate"}, Tables.GetData(Index, Recordset))
+        Assert.Equal(2, Recordset.RecordCount)
+        Dim Back As Data.DataTable = Tables.ConvertADORecordset(Recordset)
+
+        Assert.Equal({"ID", "Name", "Made", "Rate"}, (From c As Data.DataColumn In Back.Columns Select c.ColumnName).ToArray)
+        Assert.Equal({GetType(Integer), GetType(String), GetType(Date), GetType(Double)}, (From c As Data.DataColumn In Back.Columns Select c.DataType).ToArray)
+        Assert.Equal(Source.Rows(0).ItemArray, Back.Rows(0).ItemArray)
+        Assert.Equal(Source.Rows(1).ItemArray, Back.Rows(1).ItemArray)
+    End Sub
+
+    <Fact>
+    Public Sub ProcedureGivesRowsAndOutputParameters()
+        Dim Connect As Object = Logon()
+        Dim Ado As Object = CreateObject("ConnectSQL.DataSourceADO")
+
+        Dim Sets As Object = Exec(Ado, "TestSets", "@MaxID", 2)
+        Assert.True(Ado.ExecProc(Sets))
+        Dim Currencies As Object = Sets.FindEx("Recordsets\1\1").Value
+        Assert.Equal(2, Currencies.RecordCount)
+        Assert.Equal("USD", Currencies.Fields("Code").Value)
+
+        Dim Outputs As Object = Exec(Ado, "TestParams", "@InValue", 20, "@Note", "x")
+        Assert.True(Ado.ExecProc(Outputs))
+        Assert.Equal(40, Outputs.Find("OutputParams\ParSet_1\@OutValue").Value)
+        Assert.Equal("x+20", Outputs.Find("OutputParams\ParSet_1\@Note").Value)
+        Assert.Equal(21, Outputs.Find("OutputParams\ParSet_1\@RETURN_VALUE").Value)
+    End Sub
+
+    <Fact>
+    Public Sub UnknownProcedureGivesFalseAndTheError()
+        Dim Connect As Object = Logon()
+        Dim Ado As Object = CreateObject("ConnectSQL.DataSourceADO")
+        Dim Params As Object = Exec(Ado, "NoSuchProcedure")
+        Assert.False(Ado.ExecProc(Params))
+        Assert.Contains("NoSuchProcedure", CStr(Ado.LastError.Find("Err.Description").Value))
+    End Sub
+
+    <Fact>
+    Public Sub AsyncRunsReportTheirResult()
+        Dim Connect As Object = Logon()
+        Dim Ado As Object = CreateObject("ConnectSQL.DataSourceADO")
+        Dim Sink As New EventSink
+        Ado.Parent = Sink
+
+        Assert.True(Ado.AsExecProc(Exec(Ado, "TestParams", "@InValue", 5)))
+        Dim Done As Object = Sink.WaitFor("ExecuteComplete")
+        Assert.Equal(10, Done.Find("OutputParams\ParSet_1\@OutValue").Value)
+
+        Dim Params As Object = Exec(Ado, "TestParams", "@InValue", 7)
+        Dim Run As Task(Of Boolean) = Ado.ExecuteNETAsync(Params)
+        Assert.True(EventSink.Pump(Function() Run.IsCompleted))
+        Assert.True(Run.Result)
+        Assert.Equal(14, Params.Find("OutputParams\ParSet_1\@OutValue").Value)
+    End Sub
+
+    <Fact>
+    Public Sub RolledBackInsertIsGoneAndCommittedStays()
+        Dim Connect As Object = Logon()
+        Dim Ado As Object = CreateObject("ConnectSQL.DataSourceADO")
+        Dim Name As String = "ado " & Guid.NewGuid().ToString("N")
+        Dim Insert As String = "INSERT INTO TestData (Name, Amount) VALUES ('" & Name & "', 1)"
+
+        Assert.True(Ado.StartTransact())
+        Assert.True(Ado.ExecCommandText(Exec(Ado, Insert)))
+        Assert.True(Ado.RollBackTransact())
+        Assert.Equal(0, CountRows(Ado, Name))
+
+        Assert.True(Ado.StartTransactEx(4096))
+        Assert.True(Ado.ExecCommandText(Exec(Ado, Insert)))
+        Assert.True(Ado.CommitTransact())
+        Assert.Equal(1, CountRows(Ado, Name))
+    End Sub
+
+    Private Shared Function CountRows(ByVal Ado As Object, ByVal Name As String) As Integer
+        Dim Params As Object = Exec(Ado, "SELECT count(*) AS N FROM TestData WHERE Name = '" & Name & "'")
+        Assert.True(Ado.ExecCommandText(Params))
+        Return CInt(Params.FindEx("Recordsets\1\1").Value.Fields("N").Value)
+    End Function
+
+End Class
