@@ -37,4 +37,44 @@ Friend Module Dialogs
                   End Sub)
     End Sub
 
+    Friend Sub SetText(ByVal Parent As Control, ByVal Name As String, ByVal Text As String)
+        FindControl(Parent, Name).Text = Text
+    End Sub
+
+    Friend Sub Click(ByVal Parent As Control, ByVal Name As String)
+        Dim Target As Button = CType(FindControl(Parent, Name), Button)
+        Assert.True(Target.Enabled, Name & " is disabled")
+        Target.PerformClick()
+    End Sub
+
 End Module
+
+''' <summary>
+''' While it lives, presses the named button of every message box shown and keeps their texts.
+''' </summary>
+Friend NotInheritable Class MessageAnswerer
+    Implements IDisposable
+
+    Friend ReadOnly Texts As New List(Of String)
+    Private ReadOnly Poll As New Timer With {.Interval = 100}
+
+    Friend Sub New(Optional ByVal ButtonName As String = "OK")
+        AddHandler Poll.Tick, Sub()
+                                  For Each Shown As Form In Application.OpenForms.Cast(Of Form).ToArray
+                                      Dim Message As Control = FindControl(Shown, "txtMessage")
+                                      If Shown.Visible AndAlso Message IsNot Nothing AndAlso Shown.Tag Is Nothing Then
+                                          Shown.Tag = "answered"
+                                          Texts.Add(Message.Text)
+                                          CType(FindControl(Shown, ButtonName), Button).PerformClick()
+                                      End If
+                                  Next
+                              End Sub
+        Poll.Start()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Poll.Stop()
+        Poll.Dispose()
+    End Sub
+
+End Class

@@ -24,6 +24,16 @@ Friend Module Server
     End Function
 
     ''' <summary>
+    ''' The first value of the first row that a query gives through the connection's DataSourceNET.
+    ''' </summary>
+    Friend Function Scalar(ByVal Connect As Object, ByVal Sql As String) As Object
+        Dim DataSource As Object = Connect.GetDataSourceNet()
+        Dim Params As Object = Exec(DataSource, Sql)
+        Assert.True(DataSource.ExecCommandText(Params), CStr(DataSource.LastError.Find("Err.Description").Value))
+        Return Params.FindEx("Recordsets\1").Value.GetData(0, 0)(0)
+    End Function
+
+    ''' <summary>
     ''' Parameters for a one-step DataSourceNET or DataSourceADO run: the command and the step's
     ''' input parameters (Parameters\Set_1).
     ''' </summary>

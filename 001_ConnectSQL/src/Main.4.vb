@@ -346,7 +346,7 @@ Partial Module Main
         End If
 
         'Меняем пароль
-        If ChangeUserPassword(OldPassword, NewPassword, True) Then
+        If ChangeUserPassword(OldPassword, NewPassword, WithMessages) Then
             'Пробуем соединиться с новым паролем
             ConString = GetNETConString("", NewPassword, mdConnectionParameters("IntegratedSecutity").Value)
 
