@@ -6,19 +6,35 @@ Imports System.Windows.Forms
 ''' </summary>
 Friend Module Dialogs
 
+    ''' <summary>
+    ''' A failure inside Act closes the dialog and is thrown again by the next CheckDialogs.
+    ''' </summary>
+    Friend Failure As Exception = Nothing
+
     Friend Sub WhenShown(ByVal Match As Func(Of Form, Boolean), ByVal Act As Action(Of Form))
         Dim Poll As New Timer With {.Interval = 100}
         AddHandler Poll.Tick, Sub()
-                                  For Each Shown As Form In Application.OpenForms
+                                  For Each Shown As Form In Application.OpenForms.Cast(Of Form).ToArray
                                       If Shown.Visible AndAlso Match(Shown) Then
                                           Poll.Stop()
                                           Poll.Dispose()
-                                          Act(Shown)
+                                          Try
+                                              Act(Shown)
+                                          Catch ex As Exception
+                                              Failure = ex
+                                              Shown.Close()
+                                          End Try
                                           Exit For
                                       End If
                                   Next
                               End Sub
         Poll.Start()
+    End Sub
+
+    Friend Sub CheckDialogs()
+        Dim Thrown As Exception = Failure
+        Failure = Nothing
+        If Thrown IsNot Nothing Then Throw New Exception("Dialog step failed: " & Thrown.Message, Thrown)
     End Sub
 
     Friend Function FindControl(ByVal Parent As Control, ByVal Name As String) As Control
