@@ -11,7 +11,7 @@ fi
 
 RUNNER="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
 cd tests/bin/Debug
-MONO_IOMAP=all xvfb-run -a mono "$RUNNER" Tests.dll -parallel none -noshadow 2>&1 | tee /tmp/xunit-output.txt
+MONO_IOMAP=all timeout 1800 xvfb-run -a mono --debug "$RUNNER" Tests.dll -parallel none -noshadow 2>&1 | tee /tmp/xunit-output.txt
 rc=${PIPESTATUS[0]}
 
 summary=$(grep -E "Total: [0-9]+, Errors: [0-9]+, Failed: [0-9]+, Skipped: [0-9]+" /tmp/xunit-output.txt | tail -1)

@@ -78,7 +78,8 @@ Partial Module Main
         End If
 
         If CStr(mdConnectionParameters("HostPGSQL").Value).Length > 0 Then
-            sConString = GETPGSQLConString()
+            mdDefaultValues("ConnectionStringPGSQL").Value = GETPGSQLConString()
+            sConString = mdDefaultValues("ConnectionStringPGSQL").Value
             If GetPGSQLConnect(sConString, sMessages, WithMessages, ParentWinHWND) = 0 Then
                 mdDefaultValues("ConnectionStringPGSQL").Value = sConString
             End If

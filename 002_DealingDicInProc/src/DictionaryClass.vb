@@ -654,12 +654,13 @@ PROC_ERR:
 
         ' Only indices 0 to 2 of the first dimension are copied for each entry. Any further
         ' rows in the source array are left unset in the result.
-        dic_GetListDictionary = VBar.GetDoubleArray(UBound(vDicArr, 1), UBound(vDicArr, 2))
+        Dim vList As Object = VBar.GetDoubleArray(UBound(vDicArr, 1), UBound(vDicArr, 2))
+        dic_GetListDictionary = vList
 
         For xi = 0 To UBound(vDicArr, 2)
-            dic_GetListDictionary(0, xi) = vDicArr(0, xi)
-            dic_GetListDictionary(1, xi) = vDicArr(1, xi)
-            dic_GetListDictionary(2, xi) = vDicArr(2, xi)
+            vList(0, xi) = vDicArr(0, xi)
+            vList(1, xi) = vDicArr(1, xi)
+            vList(2, xi) = vDicArr(2, xi)
         Next xi
 
         ' Exit Function keeps a successful call from falling into PROC_ERR. The result is

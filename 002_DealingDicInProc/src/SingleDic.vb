@@ -48,9 +48,9 @@ Friend Class SingleDic
         ' An empty field list returns Nothing before any load.
         If ParList Is Nothing Then Return Nothing
         If UBound(ParList) < 0 Then Return Nothing
-        If vMainTable Is Nothing Then Refresh()
-        If vMainTable.Rows.Count = 0 Then Return Nothing
+        If vMainTable Is Nothing And vRecordset Is Nothing Then Refresh()
         If vRecordset Is Nothing Then vRecordset = DicModule.ConvertDataTable(vMainTable)
+        If vRecordset.RecordCount = 0 Then Return Nothing
 
         tmpRec = vRecordset.Clone()
 
@@ -180,10 +180,9 @@ L0:
             RemoveDicObject(DicObj)
         Next DicObj
 
-        ' Afterwards both collections are Nothing, and RefreshAllDicObj treats that as nothing to
-        ' refresh.
-        vDicIndexesCol = Nothing
-        vDicObjectCol = Nothing
+        ' Afterwards both collections are empty, and RefreshAllDicObj has nothing to refresh.
+        vDicIndexesCol.Clear()
+        vDicObjectCol.Clear()
 
         Return True
 
@@ -296,7 +295,7 @@ L0:
         Dim cntr As Int32
         Dim FieldCnt As Int32
 
-        If IsNothing(vMainTable) Then Return False
+        If IsNothing(vMainTable) And IsNothing(vRecordset) Then Return False
         If IsNothing(vRecordset) Then vRecordset = DicModule.ConvertDataTable(vMainTable)
         If vListFields Is Nothing Then ParceFieldsByRec()
 
@@ -961,7 +960,7 @@ L0:
         ClearDicObjects()
         vRecordset.Close()
         vRecordset = Nothing
-        vFieldsCol = Nothing
+        vFieldsCol.Clear()
         vVariant = Nothing
         vMainTable.Clear()
         vMainTable.Dispose()
@@ -976,6 +975,8 @@ L0:
     ''' State and LastError.
     ''' </summary>
     Public Async Sub RefreshAsync()
+        ' As in Refresh, the old recordset is dropped so the loop below picks up the new data set.
+        vRecordset = Nothing
         Using CmndADO As Global.ConnectSQL.DataSourceADO = New Global.ConnectSQL.DataSourceADO With {.ObjectName = "[Dealing Dictionary {" + vName + "}]"}
             If DicModule.vConnectionString.Length > 0 Then CmndADO.ConnectionString = DicModule.vConnectionString
 

@@ -63,6 +63,8 @@ INSERT INTO Currency VALUES (1, 'USD', 'US Dollar'), (2, 'EUR', 'Euro'), (3, 'RU
 INSERT INTO Counterparty VALUES (1, 'First Bank', 'RU', true, 1000000.00), (2, 'Second Bank', 'GB', true, 250000.50),
   (3, 'Closed Broker', 'US', false, 0);
 INSERT INTO Country VALUES ('RU', 'Russia'), ('GB', 'United Kingdom'), ('US', 'United States');
+-- The dictionary tests add a currency and take it away again.
+GRANT INSERT, DELETE ON Currency TO testuser;
 
 -- A table the tests may write to (transactions, uploads).
 CREATE TABLE TestData (ID serial PRIMARY KEY, Name varchar(50), Amount numeric(18, 2), Created timestamp DEFAULT LOCALTIMESTAMP);
