@@ -52,4 +52,34 @@ Public Class SettingsTests
         Next
     End Sub
 
+    <Fact>
+    Public Sub SpecialKeyKeepsSettingsApart()
+        Dim Connect As Object = Logon(NETOnly:=True)
+        Dim KeyA As String = "A" & Guid.NewGuid().ToString("N")
+        Dim Settings As Object = GetType(ConnectSQL.SQLConnect).Assembly.GetType("ConnectSQL.My.MySettings").GetProperty("Default").GetValue(Nothing)
+        Dim Logins As New List(Of String)
+        Try
+            Connect.SpecialKey = KeyA
+            Connect.Unload_AppSQL(False)
+            For Each Key As String In {"B" & Guid.NewGuid().ToString("N"), KeyA}
+                Connect.SpecialKey = Key
+                Settings.SettingsKey = Key
+                Settings.Reload()
+                WhenShown(Function(f) f.GetType().Name = "frmNewLogin",
+                          Sub(f)
+                              Logins.Add(FindControl(f, "txtLogin").Text)
+                              Click(f, "btnCancel")
+                          End Sub)
+                Assert.False(Connect.InitDBSQL(1004, "", False))
+                CheckDialogs()
+            Next
+            Assert.EndsWith(KeyA, CStr(Connect.DefKeyPathSQL))
+        Finally
+            Connect.SpecialKey = ""
+            Settings.SettingsKey = ""
+            Settings.Reload()
+        End Try
+        Assert.Equal({"", "testuser"}, Logins.ToArray)
+    End Sub
+
 End Class

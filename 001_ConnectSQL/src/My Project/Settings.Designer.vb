@@ -6,6 +6,7 @@ Namespace My
     ''' <summary>
     ''' The user's saved logon settings; SettingsKey (the SpecialKey) keeps one set apart from another.
     ''' </summary>
+    <Global.System.Configuration.SettingsProvider(GetType(KeyedSettingsProvider))>
     Partial Friend NotInheritable Class MySettings
         Inherits Global.System.Configuration.ApplicationSettingsBase
 
