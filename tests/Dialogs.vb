@@ -57,6 +57,15 @@ Friend Module Dialogs
         FindControl(Parent, Name).Text = Text
     End Sub
 
+    ''' <summary>
+    ''' Presses OK; a dialog that stays open (its input refused) is cancelled, so that the test
+    ''' fails instead of waiting.
+    ''' </summary>
+    Friend Sub Submit(ByVal Dialog As Form)
+        Click(Dialog, "btnOk")
+        If Dialog.Visible Then Click(Dialog, "btnCancel")
+    End Sub
+
     Friend Sub Click(ByVal Parent As Control, ByVal Name As String)
         Dim Target As Button = CType(FindControl(Parent, Name), Button)
         Assert.True(Target.Enabled, Name & " is disabled")

@@ -14,7 +14,7 @@ Public Class PostgreSqlTests
                   Sub(f)
                       SetText(f, "txtLogin", "testuser")
                       SetText(f, "txtPassword", "Test123")
-                      Click(f, "btnOk")
+                      Submit(f)
                   End Sub)
         DialogLogon = Connect.InitDBSQL(1004, "", False)
         CheckDialogs()

@@ -51,10 +51,11 @@ Partial Public Class DataSourceNET
         If ClTextCommand.Length > 0 Then 'Если есть команда, то выполним ее.
             'Создадим таблицы
             Try
-                asSQLCommand.CommandTimeout = vProperties("TimeOut").Value
-                asSQLCommand.CommandType = CommandType.Text
-                asSQLCommand.CommandText = ClTextCommand
-                Await asSQLCommand.ExecuteNonQueryAsync()
+                Using ScriptCommand As New SqlCommand(ClTextCommand, asSQLCommand.Connection, asSQLCommand.Transaction)
+                    ScriptCommand.CommandTimeout = vProperties("TimeOut").Value
+                    ScriptCommand.CommandType = CommandType.Text
+                    Await ScriptCommand.ExecuteNonQueryAsync()
+                End Using
 
                 Dim asDateE = Now
                 ' This span also includes the preparation before the script.
@@ -67,7 +68,7 @@ Partial Public Class DataSourceNET
         End If
 
         ' Теперь сохраним таблица.
-        Using asSQLBulkCopy As SqlBulkCopy = New SqlBulkCopy(asSQLCommand.Connection)
+        Using asSQLBulkCopy As SqlBulkCopy = New SqlBulkCopy(asSQLCommand.Connection, SqlBulkCopyOptions.Default, asSQLCommand.Transaction)
             If True Then
                 asSQLBulkCopy.BulkCopyTimeout = vProperties("BulkCopyTimeout").Value
                 Dim asTablesArray As DataTable() = aRetTables.DataTableArray

@@ -262,6 +262,7 @@ Partial Public Class DataSourceNET
 
 			' The integer maps onto CommandType, where 4 is StoredProcedure, the default.
 			asSQLCommand.CommandType = vCommandType
+			asSQLCommand.Parameters.Clear()
 
 			'Перестраиваем коллекцию параметров только для контроля!
 			If vParametersRefresh And vCommandType = 4 Then
@@ -366,8 +367,7 @@ Partial Public Class DataSourceNET
 
 			End If
 
-			'Передаем свойство РЕФЕРЕНС на коллекцию
-			SetParams.Find("Messages").Value.Add("Mes_" & vStep, vMessagesCollection)
+			SetParams.Find("Messages").Value.Add("Mes_" & vStep, vMessagesCollection.Clone())
 
 			'Ожидаем выполнения текущей SQL команды только в случае,
 			'когда не стоит флаг Async

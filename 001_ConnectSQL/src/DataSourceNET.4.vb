@@ -64,10 +64,11 @@ Partial Public Class DataSourceNET
             Try
                 ' CommandTimeout is in seconds, so the TimeOut property is read as seconds.
                 ' The same applies to BulkCopyTimeout.
-                ComObj.CommandTimeout = vProperties.Item("TimeOut").Value
-                ComObj.CommandType = CommandType.Text
-                ComObj.CommandText = sUseDataBaseCommand
-                ComObj.ExecuteNonQuery()
+                Using ScriptCommand As New SqlCommand(sUseDataBaseCommand, ComObj.Connection, ComObj.Transaction)
+                    ScriptCommand.CommandTimeout = vProperties.Item("TimeOut").Value
+                    ScriptCommand.CommandType = CommandType.Text
+                    ScriptCommand.ExecuteNonQuery()
+                End Using
                 'Создание таблиц
                 dbTm = (New TimeSpan(DateTime.Now.Ticks - dtStartExec.Ticks)).TotalSeconds
             Catch ex As Exception
@@ -77,10 +78,7 @@ Partial Public Class DataSourceNET
             End Try
         End If
 
-        ' This overload bulk-copies through the class connection asConnect, not through
-        ' CommandObject's connection. asConnect must already be open, because this overload
-        ' never opens or closes it.
-        Using SqlB As New SqlBulkCopy(asConnect)
+        Using SqlB As New SqlBulkCopy(ComObj.Connection, SqlBulkCopyOptions.Default, ComObj.Transaction)
             SqlB.BulkCopyTimeout = vProperties.Item("BulkCopyTimeout").Value
             ' The first table that fails to load ends the call with False, and the remaining
             ' tables are not sent.
@@ -183,7 +181,7 @@ Partial Public Class DataSourceNET
 
         If sUseDataBaseCommand.Length > 0 Then
             Try
-                Using ComObj As New SqlCommand(sUseDataBaseCommand, asConnect)
+                Using ComObj As New SqlCommand(sUseDataBaseCommand, asConnect, vTransaction)
                     ComObj.CommandTimeout = vProperties.Item("TimeOut").Value
                     ComObj.CommandType = CommandType.Text
                     ComObj.ExecuteNonQuery()
@@ -197,7 +195,7 @@ Partial Public Class DataSourceNET
             End Try
         End If
 
-        Using SqlB As New SqlBulkCopy(asConnect)
+        Using SqlB As New SqlBulkCopy(asConnect, SqlBulkCopyOptions.Default, vTransaction)
             SqlB.BulkCopyTimeout = vProperties.Item("BulkCopyTimeout").Value
             For Each dt As System.Data.DataTable In dsTM.DataTableArray
                 SqlB.DestinationTableName = dt.TableName

@@ -22,8 +22,8 @@ Partial Public Class DataSourceNET
         Dim CommandBehavior As Integer = 0
         Dim CommandText As String = ""
         Dim fl_NoRecordsets As Boolean = False
-        ' 4 is CommandType.StoredProcedure, so a step with no CommandType\i entry runs as a stored
-        ' procedure.
+        ' 4 is CommandType.StoredProcedure, so a step with no CommandType\i entry and no plain
+        ' CommandType value runs as a stored procedure.
         Dim CommandType As Integer = 4
         Dim fl_Prepare As Boolean = False
         Dim i As Integer = 1
@@ -37,6 +37,10 @@ Partial Public Class DataSourceNET
                 ' No Find guard here: a missing key throws, the exception is swallowed, and the
                 ' default of 0 (CommandBehavior.Default) stays.
                 CommandBehavior = SetParams.Find("CommandBehavior").Value
+            Catch ex As Exception
+            End Try
+            Try
+                CommandType = SetParams.Find("CommandType").Value
             Catch ex As Exception
             End Try
             '-- Не обязательна группа
@@ -199,6 +203,7 @@ Partial Public Class DataSourceNET
             End Try
             asSQLCommand.CommandText = CommandText
             asSQLCommand.CommandType = CommandType
+            asSQLCommand.Parameters.Clear()
 
 
             'Получение параметров процедуры в SQLCommand
@@ -282,7 +287,7 @@ Partial Public Class DataSourceNET
                 oStepParams.Add("StepMessages", vMessagesCollection.Clone)
                 SetEventFromParent("StepComplete", oStepParams)
             End If
-            SetParams.Find("Messages").Value.Add("Mes_" & i, vMessagesCollection)
+            SetParams.Find("Messages").Value.Add("Mes_" & i, vMessagesCollection.Clone)
             i += 1
         Next
         '-- Контроль окончания выполнения

@@ -457,7 +457,7 @@ L0:
         Dim vRow As Object
         For Each vRow In DataArray
             If IsArray(vRow.Value) Then
-                vDataTableList(TableIndex).Rows.Add(vRow.Value)
+                vDataTableList(TableIndex).Rows.Add(CType(vRow.Value, Object()))
             End If
         Next
         vDataTableList(TableIndex).EndLoadData()
@@ -477,7 +477,7 @@ L0:
         Dim i As Int32
         On Error GoTo L0
         vDataTableList(TableIndex).BeginLoadData()
-        Dim vRow As Object
+        Dim vRow As Object()
         For i = 1 To UBound(DataArray)
             vRow = Split(DataArray(i), SplitChar)
             vDataTableList(TableIndex).Rows.Add(vRow)
