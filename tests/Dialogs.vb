@@ -1,5 +1,3 @@
-Imports System.Windows.Forms
-
 ''' <summary>
 ''' Drives the library's modal dialogs: once a matching form is shown, Act runs on it inside the
 ''' dialog's own message loop.

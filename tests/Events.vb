@@ -1,5 +1,3 @@
-Imports System.Windows.Forms
-
 ''' <summary>
 ''' A caller object that receives the data sources' events (their Parent), and waits that keep the
 ''' caller's message loop running.

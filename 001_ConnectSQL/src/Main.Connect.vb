@@ -1,5 +1,3 @@
-Imports System.Data.SqlClient
-
 Partial Module Main
 
     ''' <summary>
@@ -131,7 +129,7 @@ Partial Module Main
     ''' <summary>
     ''' Info messages of the module's own connections go to the log when StoreMessages is on.
     ''' </summary>
-    Public Sub OnMessageConnect(sender As Object, e As SqlInfoMessageEventArgs)
+    Public Sub OnMessageConnect(sender As Object, e As System.Data.SqlClient.SqlInfoMessageEventArgs)
         On Error Resume Next
         If mdDefaultValues("StoreMessages").Value Then
             mdStoreMessageToLog("SQL Message. " & e.Message, -1)

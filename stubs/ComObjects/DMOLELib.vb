@@ -1,10 +1,8 @@
 ' Stand-in for the DMWrappers.DMOLELib COM server, which can't be had here: it makes the
 ' two-dimensional arrays that the dictionaries fill for their COM clients.
-Imports System.Runtime.InteropServices
-
 Namespace DMWrappers
 
-    <ProgId("DMWrappers.DMOLELib")>
+    <System.Runtime.InteropServices.ProgId("DMWrappers.DMOLELib")>
     Public Class DMOLELib
 
         ''' <summary>

@@ -1,11 +1,9 @@
 ' Stand-in for the ServerMessenger.Messenger COM server, the messaging client of a server that
 ' commands workstations, which can't be had here. It keeps what it is given, answers True to a
 ' request only while activated, and writes each request to ConnectSQL's log.
-Imports System.Runtime.InteropServices
-
 Namespace ServerMessenger
 
-    <ProgId("ServerMessenger.Messenger")>
+    <System.Runtime.InteropServices.ProgId("ServerMessenger.Messenger")>
     Public Class Messenger
 
         Private vActive As Boolean = False

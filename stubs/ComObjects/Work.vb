@@ -1,10 +1,8 @@
 ' Stand-in for the CommonDealing.Work COM server (the dealing system's service object), which can't
 ' be had here: it hands out property bags and writes to ConnectSQL's log.
-Imports System.Runtime.InteropServices
-
 Namespace CommonDealing
 
-    <ProgId("CommonDealing.Work")>
+    <System.Runtime.InteropServices.ProgId("CommonDealing.Work")>
     Public Class Work
 
         Private vLog As Object = Nothing

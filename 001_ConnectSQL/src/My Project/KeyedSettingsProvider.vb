@@ -1,6 +1,3 @@
-Imports System.Configuration
-Imports System.IO
-
 Namespace My
 
     ''' <summary>
@@ -8,7 +5,7 @@ Namespace My
     ''' local file provider keeps one section per key; Mono's provider ignores the key.
     ''' </summary>
     Friend NotInheritable Class KeyedSettingsProvider
-        Inherits SettingsProvider
+        Inherits Global.System.Configuration.SettingsProvider
 
         Public Overrides Property ApplicationName As String = "ConnectSQL"
 
@@ -18,21 +15,21 @@ Namespace My
 
         Private Shared Function SettingsFile() As String
             Dim Key As String = MySettings.Default.SettingsKey
-            Return Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData),
+            Return Global.System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData),
                                 "Dealing Manager", "Settings", If(String.IsNullOrEmpty(Key), "Default", Key) & ".xml")
         End Function
 
-        Public Overrides Function GetPropertyValues(ByVal context As SettingsContext, ByVal collection As SettingsPropertyCollection) As SettingsPropertyValueCollection
+        Public Overrides Function GetPropertyValues(ByVal context As Global.System.Configuration.SettingsContext, ByVal collection As Global.System.Configuration.SettingsPropertyCollection) As Global.System.Configuration.SettingsPropertyValueCollection
             Dim Stored As New Dictionary(Of String, String)
             Dim FileName As String = SettingsFile()
-            If File.Exists(FileName) Then
+            If Global.System.IO.File.Exists(FileName) Then
                 For Each Item As XElement In XElement.Load(FileName).Elements("setting")
                     Stored(Item.@name) = Item.Value
                 Next
             End If
-            Dim Values As New SettingsPropertyValueCollection
-            For Each Setting As SettingsProperty In collection
-                Dim Value As New SettingsPropertyValue(Setting)
+            Dim Values As New Global.System.Configuration.SettingsPropertyValueCollection
+            For Each Setting As Global.System.Configuration.SettingsProperty In collection
+                Dim Value As New Global.System.Configuration.SettingsPropertyValue(Setting)
                 If Stored.ContainsKey(Setting.Name) Then
                     Value.SerializedValue = Stored(Setting.Name)
                     Value.IsDirty = False
@@ -42,11 +39,11 @@ Namespace My
             Return Values
         End Function
 
-        Public Overrides Sub SetPropertyValues(ByVal context As SettingsContext, ByVal collection As SettingsPropertyValueCollection)
+        Public Overrides Sub SetPropertyValues(ByVal context As Global.System.Configuration.SettingsContext, ByVal collection As Global.System.Configuration.SettingsPropertyValueCollection)
             Dim FileName As String = SettingsFile()
-            Directory.CreateDirectory(Path.GetDirectoryName(FileName))
+            Global.System.IO.Directory.CreateDirectory(Global.System.IO.Path.GetDirectoryName(FileName))
             Dim Settings As New XElement("settings")
-            For Each Value As SettingsPropertyValue In collection
+            For Each Value As Global.System.Configuration.SettingsPropertyValue In collection
                 Settings.Add(<setting name=<%= Value.Name %>><%= CStr(Value.SerializedValue) %></setting>)
             Next
             Settings.Save(FileName)
