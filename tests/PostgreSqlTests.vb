@@ -12,8 +12,7 @@ Public Class PostgreSqlTests
     Private Shared Function DialogLogon(ByVal Connect As Object) As Boolean
         WhenShown(Function(f) f.GetType().Name = "frmNewLogin",
                   Sub(f)
-                      SetText(f, "txtLogin", "testuser")
-                      SetText(f, "txtPassword", "Test123")
+                      FillLogon(f, "testuser", "Test123")
                       Submit(f)
                   End Sub)
         DialogLogon = Connect.InitDBSQL(1004, "", False)

@@ -16,19 +16,6 @@ Public Class SignOnTests
     End Sub
 
 
-    ''' <summary>
-    ''' Fills the logon dialog for the stand-in over TCP.
-    ''' </summary>
-    Private Shared Sub FillLogon(ByVal Dialog As Windows.Forms.Form, ByVal User As String, ByVal Password As String)
-        CType(FindControl(Dialog, "chTCP"), Windows.Forms.CheckBox).Checked = True
-        SetText(Dialog, "txtServer", "127.0.0.1")
-        SetText(Dialog, "txtAddress", "127.0.0.1")
-        SetText(Dialog, "txtPort", Port)
-        SetText(Dialog, "txtBase", "dealing")
-        SetText(Dialog, "txtLogin", User)
-        SetText(Dialog, "txtPassword", Password)
-    End Sub
-
     Private Shared Function IsLogon(ByVal Dialog As Windows.Forms.Form) As Boolean
         Return Dialog.GetType().Name = "frmNewLogin"
     End Function
