@@ -76,8 +76,8 @@ Partial Module Main
         End If
 
         If CStr(mdConnectionParameters("HostPGSQL").Value).Length > 0 Then
-            mdDefaultValues("ConnectionStringPGSQL").Value = GETPGSQLConString()
-            sConString = mdDefaultValues("ConnectionStringPGSQL").Value
+            sConString = GETPGSQLConString()
+            mdDefaultValues("ConnectionStringPGSQL").Value = sConString
             If GetPGSQLConnect(sConString, sMessages, WithMessages, ParentWinHWND) = 0 Then
                 mdDefaultValues("ConnectionStringPGSQL").Value = sConString
             End If

@@ -420,27 +420,15 @@ Friend Module DicModule
     End Sub
 
     ''' <summary>
-    ''' Fills a new DataTable from an ADO recordset through OleDbDataAdapter. Returns Nothing and
-    ''' logs if the fill or EndLoadData throws, for example on a key conflict added by AddWithKey.
+    ''' Fills a new DataTable from an ADO recordset, from its first row, through ConnectSQL (OLE DB
+    ''' adapters are not there under Mono). Returns Nothing, and ConnectSQL logs, if the fill
+    ''' throws, for example on a key conflict added by AddWithKey.
     ''' </summary>
     Public Function ConvertADORecordset(ByRef ADORecordset As Object, Optional ByVal MSAction As Integer = MissingSchemaAction.AddWithKey) As DataTable
-        Dim rstResult As DataTable = New DataTable
-        Dim lngRecAffected As Integer = 0
+        Dim rstResult As DataTable = Nothing
 
         Try
-            ' MoveFirst can throw on an empty or forward-only recordset, and that is ignored so
-            ' the fill still runs from the current position.
-            ADORecordset.MoveFirst()
-
-        Catch ex As Exception
-
-        End Try
-
-        Try
-            ' ConnectSQL fills the table from the recordset's fields and rows (OLE DB adapters
-            ' are not there under Mono).
             rstResult = ConnectSQL.GetDataTableCOM().ConvertADORecordset(ADORecordset, MSAction)
-            If IsNothing(rstResult) Then Return Nothing
         Catch ex As Exception
             ConnectSQL.StoreMessageToLog("Dealing Dictionary. Command Text Error Convert ADORecordset Data From Table. " & ex.Message)
             Return Nothing
