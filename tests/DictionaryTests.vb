@@ -157,23 +157,52 @@ Public Class DictionaryTests
     End Sub
 
     <Fact>
-    Public Sub RefreshSeesAnAddedRowAndEndWorkUnloads()
+    Public Sub RefreshSeesAnAddedRowInEveryViewAndEndWorkUnloads()
         Dim Connect As Object = Logon()
         Dim Dic As Object = Dictionaries(Connect)
         Assert.True(Dic.dic_CloseDic("Currency"))
         Assert.Equal(4, Dic.dic_GetDictionaryRec("Currency").RecordCount)
+        Assert.Equal(3, UBound(Dic.dic_GetDictionary("Currency"), 2))
+        Assert.Equal(3, UBound(Dic.dic_GetDicArrByFilter("Currency", "ID > 0"), 2))
+        Dim Cursor As Object = Dic.dic_GetDictionaryObject("Currency", "", 0)
+        Dim Changes As Integer = 0
+        AddHandler CType(Cursor, DealingDicInProc.DictionaryObject).Change, Sub() Threading.Interlocked.Increment(Changes)
 
         Dim Source As Object = Connect.GetDataSourceNet()
         Assert.True(Source.ExecCommandText(Exec(Source, "INSERT INTO Currency (ID, Code, Name) VALUES (@ID, @Code, @Name)",
                                                 "@ID", 9, "@Code", "CHF", "@Name", "Swiss Franc")))
         Try
-            Assert.True(Dic.dic_RefreshDic())
+            Assert.True(Dic.dic_RefreshDic("Currency"))
             Assert.Equal(5, Dic.dic_GetDictionaryRec("Currency").RecordCount)
-            Assert.True(Dic.dic_UnloadDictionary())
+            Assert.Equal(4, UBound(Dic.dic_GetDictionary("Currency"), 2))
+            Assert.Equal(4, UBound(Dic.dic_GetDicArrByFilter("Currency", "ID > 0"), 2))
+            Assert.Equal(5, Cursor.Count)
+            Assert.Equal(1, Changes)
         Finally
             Source.ExecCommandText(Exec(Source, "DELETE FROM Currency WHERE ID = @ID", "@ID", 9))
-            Dic.dic_EndWork()
         End Try
+
+        ' Reloading them all refreshes a loaded dictionary asynchronously; its cursor tells when.
+        Assert.True(Dic.dic_RefreshDic())
+        Assert.True(EventSink.Pump(Function() Changes = 2))
+        Assert.Equal(3, UBound(Dic.dic_GetDictionary("Currency"), 2))
+        Assert.Equal(3, UBound(Dic.dic_GetDicArrByFilter("Currency", "ID > 0"), 2))
+        Assert.Equal(4, Cursor.Count)
+        Assert.True(Dic.dic_UnloadDictionary())
+        Dic.dic_EndWork()
+        Assert.False(Dic.dic_isActive)
+    End Sub
+
+    <Fact>
+    Public Sub EndingWhileTheyLoadEndsQuietly()
+        Dim Connect As Object = Logon()
+        Dim Dic As Object = CreateObject("DealingDicInProc.DictionaryClass")
+        ' A NET string other than ConnectSQL's starts a load of its own (AllDic.InitAsync).
+        Dic.dic_ConnectionStringNet = Connect.ConnStringNet & ";Application Name=Ending"
+        Dic.dic_EndWork()
+        Connect.Unload_AppSQL()
+        ' The loads still running end now: a failure escaping one of them would end the test run.
+        Threading.Thread.Sleep(3000)
         Assert.False(Dic.dic_isActive)
     End Sub
 

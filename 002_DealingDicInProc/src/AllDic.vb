@@ -116,7 +116,7 @@ errAdd:
             Await Threading.Tasks.Task.WhenAll(ci.ToArray)
             vDicState = dicDictionaryState.dicStateOpen
         Catch ex As Exception
-            ConnectSQL.StoreErrorToLog(-2, "[AllDic] AddAllAsync. Error add dictionary objects. " & ex.Message)
+            ConnectSQL?.StoreErrorToLog(-2, "[AllDic] AddAllAsync. Error add dictionary objects. " & ex.Message)
             vLastError.dicErrNumber = -2
             vLastError.dicErrDescription = "Error get data source object. " & ex.Message
             vLastError.dicErrSource = "[AllDic] AddAllAsync"
@@ -220,7 +220,7 @@ errAdd:
         Try
             Await LoadAllDataAsync()
         Catch ex As Exception
-            ConnectSQL.StoreErrorToLog(-2, "[AllDic] InitAsync. " & ex.Message)
+            ConnectSQL?.StoreErrorToLog(-2, "[AllDic] InitAsync. " & ex.Message)
 
             vLastError.dicErrNumber = -2
             vLastError.dicErrDescription = ex.Message

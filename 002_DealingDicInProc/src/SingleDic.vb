@@ -530,8 +530,8 @@ L0:
         If IsNothing(vMainTable) Then
             If IsNothing(vRecordset) Then
             Else
-                ' The converted table is cached. Refresh does not reset vMainTable, so later calls
-                ' keep returning this table.
+                ' The converted table is cached, so later calls keep returning this table until
+                ' the next Refresh.
                 vMainTable = ConvertADORecordset(vRecordset, Data.DataRowState.Added)
             End If
         End If
@@ -589,7 +589,7 @@ L0:
         If vRecordset Is Nothing Then Refresh()
 
         ' Results are cached per filter string. A cached entry is served without reading
-        ' vRecordset again, and Refresh leaves these caches alone.
+        ' vRecordset again until the next Refresh empties these caches.
         If IfExistsRecFilter(FilterStr) Then
             Return vFilterCol.Item(FilterStr).dicRecordset.Clone()
         Else
@@ -725,8 +725,10 @@ L0:
         Dim tmpDTC As Object
 
         ' Dropping the old recordset first lets the loop below pick up the new data set. It also
-        ' means a failed execute leaves no recordset behind.
+        ' means a failed execute leaves no recordset behind. The array, table and filter caches
+        ' built from it go with it.
         vRecordset = Nothing
+        vVariant = Nothing : vMainTable = Nothing : vFilterCol.Clear() : vFltVarCol.Clear()
         Using CmndADO As Global.ConnectSQL.DataSourceADO = New Global.ConnectSQL.DataSourceADO With {.ObjectName = "[Dealing Dictionary {" + vName + "}]"}
             If DicModule.vConnectionString.Length > 0 Then
                 CmndADO.ConnectionString = DicModule.vConnectionString
@@ -795,6 +797,7 @@ L0:
             vDicState = DicModule.dicDictionaryState.dicStateNothing
         Else
             vDicState = DicModule.dicDictionaryState.dicStateOpen
+            RefreshAllDicObj()
         End If
 
         ' Returns True even when no data set came back. State tells dicStateOpen and
@@ -975,64 +978,72 @@ L0:
     ''' State and LastError.
     ''' </summary>
     Public Async Sub RefreshAsync()
-        ' As in Refresh, the old recordset is dropped so the loop below picks up the new data set.
-        vRecordset = Nothing
-        Using CmndADO As Global.ConnectSQL.DataSourceADO = New Global.ConnectSQL.DataSourceADO With {.ObjectName = "[Dealing Dictionary {" + vName + "}]"}
-            If DicModule.vConnectionString.Length > 0 Then CmndADO.ConnectionString = DicModule.vConnectionString
+        ' Its exceptions are swallowed, as TimerProc's are in ConnectSQL: one escaping an Async Sub
+        ' would be unhandled and end the client, for example when work ends during a load.
+        Try
+            ' As in Refresh, the old recordset and the caches built from it are dropped so the loop
+            ' below picks up the new data set.
+            vRecordset = Nothing
+            vVariant = Nothing : vMainTable = Nothing : vFilterCol.Clear() : vFltVarCol.Clear()
+            Using CmndADO As Global.ConnectSQL.DataSourceADO = New Global.ConnectSQL.DataSourceADO With {.ObjectName = "[Dealing Dictionary {" + vName + "}]"}
+                If DicModule.vConnectionString.Length > 0 Then CmndADO.ConnectionString = DicModule.vConnectionString
 
-            Dim tmpDTC As Object = CmndADO.GetExecCollection()
-            tmpDTC.Find("NoRecordsets").Value = False
-            tmpDTC.Add("AsyncExecute", False)
-            ' The parameter set is attached in both branches, but only the stored procedure gets
-            ' the @BGName1 value.
-            tmpDTC.Find("Parameters").Value.Add("Set_1", DicModule.mdGetDMProperties())
+                Dim tmpDTC As Object = CmndADO.GetExecCollection()
+                tmpDTC.Find("NoRecordsets").Value = False
+                tmpDTC.Add("AsyncExecute", False)
+                ' The parameter set is attached in both branches, but only the stored procedure gets
+                ' the @BGName1 value.
+                tmpDTC.Find("Parameters").Value.Add("Set_1", DicModule.mdGetDMProperties())
 
-            If vDicSource.Length > 0 Then
-                tmpDTC.Add("CommandType").Value = 8
-                tmpDTC.Find("CommandText").Value = vDicSource
+                If vDicSource.Length > 0 Then
+                    tmpDTC.Add("CommandType").Value = 8
+                    tmpDTC.Find("CommandText").Value = vDicSource
+                Else
+                    tmpDTC.Add("CommandType").Value = 4
+                    tmpDTC.Find("CommandText").Value = "BGGetBaseGlossary"
+                    tmpDTC.Find("Parameters\Set_1").Value.Add("@BGName1", vName)
+                End If
+
+                If Not Await CmndADO.ExecuteNETAsync(tmpDTC) Then
+                    vLastError.dicErrNumber = CmndADO.LastError.Find("Err.Number").Value
+                    vLastError.dicErrDescription = CmndADO.LastError.Find("Err.Description").Value
+                    vLastError.dicErrSource = ""
+                    vLastError.dicErrState = ""
+                    vLastError.dicNativeError = 0
+                    DicModule.ConnectSQL.StoreMessageToLog("Error Refresh. Dealing Dictionary [" + vName + "]." + vbNewLine + vLastError.dicErrDescription)
+                    vDicState = DicModule.dicDictionaryState.dicStateError
+                    Return
+                End If
+
+                If vDicSource.Length > 0 Then
+                    Try
+                        vRecordset = tmpDTC.FindEX("Recordsets\1\1").Value
+                    Catch ex As Exception
+                    End Try
+                Else
+                    Dim tmpFieldRec As Object = Nothing
+                    Dim tmpMesRec As Object = Nothing
+
+                    For Each fld In tmpDTC.FindEX("Recordsets\1").Value.PropCollection
+                        If IsNothing(tmpFieldRec) And CheckFields(fld.Value) Then
+                            tmpFieldRec = fld.Value
+                        ElseIf IsNothing(tmpMesRec) And CheckMessage(fld.Value) Then
+                            tmpMesRec = fld.Value
+                        ElseIf IsNothing(vRecordset) Then
+                            vRecordset = fld.Value
+                        End If
+                    Next
+                End If
+            End Using
+
+            If IsNothing(vRecordset) Then
+                vDicState = DicModule.dicDictionaryState.dicStateNothing
             Else
-                tmpDTC.Add("CommandType").Value = 4
-                tmpDTC.Find("CommandText").Value = "BGGetBaseGlossary"
-                tmpDTC.Find("Parameters\Set_1").Value.Add("@BGName1", vName)
+                vDicState = DicModule.dicDictionaryState.dicStateOpen
+                RefreshAllDicObj()
             End If
-
-            If Not Await CmndADO.ExecuteNETAsync(tmpDTC) Then
-                vLastError.dicErrNumber = CmndADO.LastError.Find("Err.Number").Value
-                vLastError.dicErrDescription = CmndADO.LastError.Find("Err.Description").Value
-                vLastError.dicErrSource = ""
-                vLastError.dicErrState = ""
-                vLastError.dicNativeError = 0
-                DicModule.ConnectSQL.StoreMessageToLog("Error Refresh. Dealing Dictionary [" + vName + "]." + vbNewLine + vLastError.dicErrDescription)
-                vDicState = DicModule.dicDictionaryState.dicStateError
-                Return
-            End If
-
-            If vDicSource.Length > 0 Then
-                Try
-                    vRecordset = tmpDTC.FindEX("Recordsets\1\1").Value
-                Catch ex As Exception
-                End Try
-            Else
-                Dim tmpFieldRec As Object = Nothing
-                Dim tmpMesRec As Object = Nothing
-
-                For Each fld In tmpDTC.FindEX("Recordsets\1").Value.PropCollection
-                    If IsNothing(tmpFieldRec) And CheckFields(fld.Value) Then
-                        tmpFieldRec = fld.Value
-                    ElseIf IsNothing(tmpMesRec) And CheckMessage(fld.Value) Then
-                        tmpMesRec = fld.Value
-                    ElseIf IsNothing(vRecordset) Then
-                        vRecordset = fld.Value
-                    End If
-                Next
-            End If
-        End Using
-
-        If IsNothing(vRecordset) Then
-            vDicState = DicModule.dicDictionaryState.dicStateNothing
-        Else
-            vDicState = DicModule.dicDictionaryState.dicStateOpen
-        End If
+        Catch ex As Exception
+        End Try
     End Sub
 
 
