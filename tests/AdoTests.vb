@@ -40,7 +40,34 @@ Public Class AdoTests
         Assert.Equal(40, Outputs.Find("OutputParams\ParSet_1\@OutValue").Value)
         Assert.Equal("x+20", Outputs.Find("OutputParams\ParSet_1\@Note").Value)
         Assert.Equal(21, Outputs.Find("OutputParams\ParSet_1\@RETURN_VALUE").Value)
+
+        ' In steps, CommandText and CommandType hold a value a step, and each step keeps its results.
+        Dim Synchronous As Object = Steps(Ado)
+        Assert.True(Ado.ExecuteEX(Synchronous))
+        Dim Asynchronous As Object = Steps(Ado)
+        Dim Run As Task(Of Boolean) = Ado.ExecuteNETAsync(Asynchronous)
+        Assert.True(EventSink.Pump(Function() Run.IsCompleted))
+        Assert.True(Run.Result, CStr(Ado.LastError.Find("Err.Description").Value))
+        For Each Params As Object In {Synchronous, Asynchronous}
+            Assert.Equal(3, Params.FindEx("Recordsets\1\1").Value.RecordCount)
+            Assert.Equal(12, Params.FindEx("OutputParams\2").Value.Find("@OutValue").Value)
+            Assert.Equal(2, Params.Find("Recordsets").Value.Count)
+        Next
     End Sub
+
+    Private Shared Function Steps(ByVal Ado As Object) As Object
+        Dim Params As Object = Exec(Ado, "TestSets", "@MaxID", 3)
+        Dim Texts As Object = CreateObject("CommonDealing.DMProperties")
+        Texts.Add("Step_1", "TestSets")
+        Texts.Add("Step_2", "TestParams")
+        Params.Add("CommandText", Texts)
+        Dim Types As Object = CreateObject("CommonDealing.DMProperties")
+        Types.Add("Step_1", 4)
+        Types.Add("Step_2", 4)
+        Params.Add("CommandType", Types)
+        Params.Find("Parameters").Value.Add("Set_2", CreateObject("CommonDealing.DMProperties")).Value.Add("@InValue", 6)
+        Return Params
+    End Function
 
     <Fact>
     Public Sub UnknownProcedureGivesFalseAndTheError()

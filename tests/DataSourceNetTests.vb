@@ -64,7 +64,7 @@ Public Class DataSourceNetTests
     End Sub
 
     <Fact>
-    Public Sub PrivateConnectionRunsCreateTheirTablesFirst()
+    Public Sub PrivateConnectionRunsCreateTheirTablesFirstAndKeepTheirMessages()
         Dim Connect As Object = Logon(NETOnly:=True)
         Dim Source As Object = Connect.GetDataSourceNet()
 
@@ -77,6 +77,21 @@ Public Class DataSourceNetTests
         Assert.True(EventSink.Pump(Function() Run.IsCompleted))
         Assert.True(Run.Result, CStr(Source.LastError.Find("Err.Description").Value))
         Assert.Equal("net async", Params.FindEx("Recordsets\1").Value.GetData(0, 0, "Name"))
+
+        ' Each result keeps its own run's messages when the same object runs again.
+        Dim Simply As Object = Exec(Source, "TestSets", "@MaxID", 1)
+        Assert.True(Source.ExecuteEXSimply(Simply))
+        Dim NetAsync As Object = Exec(Source, "TestSets", "@MaxID", 2)
+        Run = Source.ExecuteEXNETAsync(NetAsync)
+        Assert.True(EventSink.Pump(Function() Run.IsCompleted))
+        Dim Sink As New EventSink
+        Source.Parent = Sink
+        Source.ExecuteEXSimplyAsync(Exec(Source, "TestSets", "@MaxID", 3))
+        Dim SimplyAsync As Object = Sink.WaitFor("ExecuteComplete")
+        Assert.True(Source.ExecuteEXSimply(Exec(Source, "TestSets", "@MaxID", 4)))
+        Assert.Contains("TestSets up to 1", CStr(Simply.FindEx("Messages\1\1").Value))
+        Assert.Contains("TestSets up to 2", CStr(NetAsync.FindEx("Messages\1\1").Value))
+        Assert.Contains("TestSets up to 3", CStr(SimplyAsync.FindEx("Messages\1\1").Value))
     End Sub
 
     <Fact>

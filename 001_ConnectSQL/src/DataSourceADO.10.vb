@@ -19,7 +19,7 @@ Partial Public Class DataSourceADO
         Dim RecordSet As Object = InRec
         ' Цикл по количеству передаваемых наборов
         Dim tRC As Long = 0
-        Dim VCommand As String = CStr(SetParams.Find("CommandText").Value)
+        Dim VCommand As String = TryCast(SetParams.Find("CommandText").Value, String)
         Dim Params As Object = CommonObject.GetDMProperties
         While Not IsNothing(RecordSet)
             Try

@@ -42,7 +42,7 @@ Partial Public Class DataSourceADO
 
         On Error GoTo ErrHandlerExec
 
-        Dim strQuery As String = SetParams.Find("CommandText").Value
+        Dim strQuery As String = TryCast(SetParams.Find("CommandText").Value, String)
         Dim vSet As Object = CommonObject.GetDMProperties
 
         ' Находим все Recordsets

@@ -117,7 +117,7 @@ FinallyLine:
             RemoveHandler DBConnection.InfoMessage, AddressOf OnMessageConnect
         End Using
 
-        SetParams.Find("Messages").Value.Add("Messages_1", vMessagesCollection)
+        SetParams.Find("Messages").Value.Add("Messages_1", vMessagesCollection.Clone())
         Return True
     End Function
 

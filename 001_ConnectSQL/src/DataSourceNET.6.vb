@@ -193,7 +193,7 @@ Partial Public Class DataSourceNET
         End Using
 
         ' Server messages are returned only on success. The early returns skip this.
-        vParamss.Find("Messages").Value.Add("Messages_1", vMessagesCollection)
+        vParamss.Find("Messages").Value.Add("Messages_1", vMessagesCollection.Clone())
 
         Return True
 

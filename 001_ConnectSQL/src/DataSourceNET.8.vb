@@ -240,7 +240,7 @@ Partial Public Class DataSourceNET
         End Using
 
         ' Messages are attached only on the success path, just before the final completion event.
-        SetParams.Find("Messages").Value.Add("Messages_1", vMessagesCollection)
+        SetParams.Find("Messages").Value.Add("Messages_1", vMessagesCollection.Clone())
         SetEventFromParent("ExecuteComplete", SetParams)
     End Sub
 #End Region
