@@ -4,13 +4,13 @@ Public Class LogDbTests
     Public Sub LogLinesReachTheDatabase()
         Dim Connect As Object = Logon(NETOnly:=True)
         Dim Text As String = "db log " & Guid.NewGuid().ToString("N")
-        Connect.DefaultValues("LogStoredDB") = 1
+        Connect.DefaultValues("LogStoredDB") = 2
         Try
             Connect.StoreErrorToLog(77, Text)
-            ' A COM client unloading an object flushes the log.
+            ' A COM client unloading an object flushes the log before the unload returns.
             Connect.GetDataTableCOM().UnloadAll()
-            Assert.True(EventSink.Pump(Function() CInt(Scalar(Connect, "SELECT count(*) FROM ClientLog WHERE MessageText LIKE '%" & Text & "'")) = 1))
-            Assert.Equal(77, CInt(Scalar(Connect, "SELECT ErrNumber FROM ClientLog WHERE MessageText LIKE '%" & Text & "'")))
+            Assert.Equal(1, CInt(Scalar(Connect, "SELECT count(*) FROM ClientLog WHERE MessageText LIKE @Text", "@Text", "%" & Text)))
+            Assert.Equal(77, CInt(Scalar(Connect, "SELECT ErrNumber FROM ClientLog WHERE MessageText LIKE @Text", "@Text", "%" & Text)))
         Finally
             Connect.DefaultValues("LogStoredDB") = 0
         End Try

@@ -24,6 +24,8 @@ Public Class PostgreSqlTests
         Dim Connect As Object = Logon(NETOnly:=True)
         Connect.Unload_AppSQL(False)
         SaveSettings("127.0.0.1")
+        ' Unloading after a string logon leaves the saved PostgreSQL settings as they were.
+        Connect.Unload_AppSQL(False)
         Try
             ' Npgsql takes the password from the environment when the string gives none.
             Environment.SetEnvironmentVariable("PGPASSWORD", "Test123")

@@ -24,11 +24,12 @@ Friend Module Server
     End Function
 
     ''' <summary>
-    ''' The first value of the first row that a query gives through the connection's DataSourceNET.
+    ''' The first value of the first row that a query with these parameters gives through the
+    ''' connection's DataSourceNET.
     ''' </summary>
-    Friend Function Scalar(ByVal Connect As Object, ByVal Sql As String) As Object
+    Friend Function Scalar(ByVal Connect As Object, ByVal Sql As String, ParamArray NameValues() As Object) As Object
         Dim DataSource As Object = Connect.GetDataSourceNet()
-        Dim Params As Object = Exec(DataSource, Sql)
+        Dim Params As Object = Exec(DataSource, Sql, NameValues)
         Assert.True(DataSource.ExecCommandText(Params), CStr(DataSource.LastError.Find("Err.Description").Value))
         Return Params.FindEx("Recordsets\1").Value.GetData(0, 0)(0)
     End Function

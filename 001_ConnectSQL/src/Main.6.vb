@@ -23,11 +23,14 @@ Partial Module Main
         ' returns True.
         If SaveLogInProgressFlag Then Return True
 
-        ' A mode below 1 saves at once, synchronously on the calling thread. Otherwise saving is
-        ' deferred to a 30-second timer, created only while tmrSaveLog is Nothing, so later
-        ' messages in that window reuse the pending timer.
+        ' A mode below 1 saves at once and returns when the save has ended. The save runs on the
+        ' thread pool, so it needs no message loop of the calling thread, and its exceptions are
+        ' swallowed as in TimerProc. Otherwise saving is deferred to a 30-second timer, created
+        ' only while tmrSaveLog is Nothing, so later messages in that window reuse the pending timer.
         If DBStore < 1 Then
-            TimerProc(tmrSaveLog, Nothing)
+            If (Not IsNothing(LogTable)) AndAlso (LogTable.Rows.Count <> 0) Then
+                Try : Task.Run(Function() SaveLogAsync()).Wait() : Catch ex As Exception : End Try
+            End If
         Else
 
             If IsNothing(tmrSaveLog) Then

@@ -93,19 +93,15 @@ Partial Module Main
     End Function
 
     ''' <summary>
-    ''' Writes the settings that InitRegestry reads back, under the current SpecialKey. The password
-    ''' is never written.
+    ''' Writes what the dialog's SaveLists writes, the SQL Server parameters and the history lists,
+    ''' under the current SpecialKey. The password and the PostgreSQL settings are never written.
     ''' </summary>
     Public Sub SaveRegistry()
         On Error Resume Next
         My.Settings.SettingsKey = CStr(mdDefaultValues.Item("SpecialKey").Value)
 
         For Each sKey As String In New String() {"UserName", "ServerName", "DataBaseName", "Protocol", "Adress", "Port", _
-                                                 "TCPLib", "MultiLib", "Provider", "IntegratedSecutity", _
-                                                 "UserNamePGSQL", "HostPGSQL", "DataBaseNamePGSQL", "PortPGSQL", _
-                                                 "IntegratedSecurityPGSQL", "SSLModePSQL", "SSLCertificatePGSQL", "SSLKeyPSQL", _
-                                                 "RootCertificatePSQL", "CheckCertificateRevocationPGSQL", _
-                                                 "KerberosServiceNamePSQL", "IncludeRealmPGSQL", "ClientEncodingPSQL"}
+                                                 "TCPLib", "MultiLib", "Provider", "IntegratedSecutity"}
             My.Settings.Item(sKey) = mdConnectionParameters.Item(sKey).Value
         Next
 
@@ -113,7 +109,6 @@ Partial Module Main
         My.Settings.Item("ServerNameHSTR") = ServerNameHSTR
         My.Settings.Item("SQLServerHSTR") = SQLServerHSTR
         My.Settings.Item("AdressHSTR") = AdressHSTR
-        My.Settings.Item("DataBasePGSQL") = DataBasePGSQL
 
         My.Settings.Save()
     End Sub
