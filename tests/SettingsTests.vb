@@ -43,7 +43,9 @@ Public Class SettingsTests
                               If FindControl(f, Name) IsNot Nothing Then Seen.Add(Name)
                           Next
                           If f.Icon IsNot Nothing Then Seen.Add("Icon")
-                          CType(FindControl(f, ButtonName), Windows.Forms.Button).PerformClick()
+                          ' A click at the button's centre presses what lies there.
+                          Dim Target As Control = FindControl(f, ButtonName)
+                          CType(f.GetChildAtPoint(New Drawing.Point(Target.Left + Target.Width \ 2, Target.Top + Target.Height \ 2)), Windows.Forms.Button).PerformClick()
                       End Sub)
             Dim Expected As Windows.Forms.DialogResult = If(ButtonName = "btnOK", Windows.Forms.DialogResult.OK, Windows.Forms.DialogResult.Cancel)
             Assert.Equal(Expected, Login.ShowDialog())
@@ -56,15 +58,12 @@ Public Class SettingsTests
     Public Sub SpecialKeyKeepsSettingsApart()
         Dim Connect As Object = Logon(NETOnly:=True)
         Dim KeyA As String = "A" & Guid.NewGuid().ToString("N")
-        Dim Settings As Object = GetType(ConnectSQL.SQLConnect).Assembly.GetType("ConnectSQL.My.MySettings").GetProperty("Default").GetValue(Nothing)
         Dim Logins As New List(Of String)
         Try
             Connect.SpecialKey = KeyA
             Connect.Unload_AppSQL(False)
             For Each Key As String In {"B" & Guid.NewGuid().ToString("N"), KeyA}
                 Connect.SpecialKey = Key
-                Settings.SettingsKey = Key
-                Settings.Reload()
                 WhenShown(Function(f) f.GetType().Name = "frmNewLogin",
                           Sub(f)
                               Logins.Add(FindControl(f, "txtLogin").Text)
@@ -76,8 +75,6 @@ Public Class SettingsTests
             Assert.EndsWith(KeyA, CStr(Connect.DefKeyPathSQL))
         Finally
             Connect.SpecialKey = ""
-            Settings.SettingsKey = ""
-            Settings.Reload()
         End Try
         Assert.Equal({"", "testuser"}, Logins.ToArray)
     End Sub

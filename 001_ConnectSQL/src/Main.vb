@@ -215,9 +215,10 @@ Partial Module Main
         ' parameter at its previous value, and the login dialog is still shown.
         On Error Resume Next
 
-        ' SettingsKey must be set before the reads below, because it selects which stored settings
-        ' group they come from.
+        ' SettingsKey must be set, and the settings reloaded under it, before the reads below,
+        ' because it selects which stored settings group they come from.
         My.Settings.SettingsKey = CStr(mdDefaultValues.Item("SpecialKey").Value)
+        My.Settings.Reload()
 
         ' With SpecialKey "Prod", this gives KeyPath followed by "Prod". With an empty SpecialKey,
         ' it is KeyPath itself.

@@ -31,8 +31,9 @@ Partial Public Class PGSQLLogin
 	
 	Private Sub AddControls
 		Dim _mtwbuttons As New Size(85, 23)
-		' Bottom-left corner with a 3-pixel margin: y = ClientSize.Height - 23 - 3. The Bottom
-		' anchor keeps the buttons there when the form is resized.
+		' OK sits in the bottom-left corner with a 3-pixel margin: y = ClientSize.Height - 23 - 3,
+		' and Cancel 3 pixels to its right. The Bottom anchor keeps the buttons there when the form
+		' is resized.
 		Dim _mtlocation As New Point(3, Me.ClientSize.Height - _mtwbuttons.Height - 3)
 		Me.Controls.Add(
 			New Button With {
@@ -57,7 +58,7 @@ Partial Public Class PGSQLLogin
 				.TabStop = True,
 				.TextAlign = ContentAlignment.MiddleCenter,
 				.Size = _mtwbuttons,
-				.Location = _mtlocation,
+				.Location = New Point(_mtlocation.X + _mtwbuttons.Width + 3, _mtlocation.Y),
 				.Cursor = Cursors.Hand,
 				.Anchor = (AnchorStyles.Left Or AnchorStyles.Bottom),
 				.FlatStyle = FlatStyle.Flat,
