@@ -16,12 +16,29 @@ Public Class AdoTests
         Dim Recordset As Object = Tables.GetADORecordset(Index)
         Assert.Equal({"ID", "Name", "Made", "Rate"}, Tables.GetData(Index, Recordset))
         Assert.Equal(2, Recordset.RecordCount)
-        Dim Back As Data.DataTable = Tables.ConvertADORecordset(Recordset)
+        Dim SameAsSource As Action(Of Data.DataTable) =
+            Sub(Back)
+                Assert.Equal({"ID", "Name", "Made", "Rate"}, (From c As Data.DataColumn In Back.Columns Select c.ColumnName).ToArray)
+                Assert.Equal({GetType(Integer), GetType(String), GetType(Date), GetType(Double)}, (From c As Data.DataColumn In Back.Columns Select c.DataType).ToArray)
+                Assert.Equal(Source.Rows(0).ItemArray, Back.Rows(0).ItemArray)
+                Assert.Equal(Source.Rows(1).ItemArray, Back.Rows(1).ItemArray)
+            End Sub
+        SameAsSource(Tables.ConvertADORecordset(Recordset))
 
-        Assert.Equal({"ID", "Name", "Made", "Rate"}, (From c As Data.DataColumn In Back.Columns Select c.ColumnName).ToArray)
-        Assert.Equal({GetType(Integer), GetType(String), GetType(Date), GetType(Double)}, (From c As Data.DataColumn In Back.Columns Select c.DataType).ToArray)
-        Assert.Equal(Source.Rows(0).ItemArray, Back.Rows(0).ItemArray)
-        Assert.Equal(Source.Rows(1).ItemArray, Back.Rows(1).ItemArray)
+        ' The recordset's rows go into a new table, then again into that table and into the first.
+        Dim Loaded As Integer = Tables.LoadRowsFromADORecordset(-1, Recordset, 4)
+        SameAsSource(Tables.DataTableList(Loaded))
+        Assert.Equal(Loaded, Tables.LoadRowsFromADORecordset(Loaded, Recordset, 4))
+        Assert.Equal(4, Tables.RowsCount(Loaded))
+        Assert.True(Tables.LoadRowsFromADORecordset(Index, Recordset))
+        Assert.Equal(Source.Rows(1).ItemArray, Tables.DataTableList(Index).Rows(3).ItemArray)
+
+        ' The asynchronous conversions answer through the caller's ObjectsEvents.
+        Dim Sink As New EventSink
+        Tables.ConvertADORecAsync(Recordset, Sink)
+        SameAsSource(Sink.WaitFor("ConvertADORecordset"))
+        Tables.GetADORecAsync(Index, Sink)
+        SameAsSource(Tables.ConvertADORecordset(Sink.WaitFor("GetADOData").Find("Set_0").Value))
     End Sub
 
     <Fact>
@@ -101,21 +118,31 @@ Public Class AdoTests
         Dim Connect As Object = Logon()
         Dim Ado As Object = CreateObject("ConnectSQL.DataSourceADO")
         Dim Name As String = "ado " & Guid.NewGuid().ToString("N")
-        Dim Insert As String = "INSERT INTO TestData (Name, Amount) VALUES ('" & Name & "', 1)"
+        Const Insert As String = "INSERT INTO TestData (Name, Amount) VALUES (@Name, 1)"
 
         Assert.True(Ado.StartTransact())
-        Assert.True(Ado.ExecCommandText(Exec(Ado, Insert)))
+        Assert.True(Ado.ExecCommandText(WithName(Ado, Insert, Name)))
         Assert.True(Ado.RollBackTransact())
         Assert.Equal(0, CountRows(Ado, Name))
 
         Assert.True(Ado.StartTransactEx(4096))
-        Assert.True(Ado.ExecCommandText(Exec(Ado, Insert)))
+        Assert.True(Ado.ExecCommandText(WithName(Ado, Insert, Name)))
         Assert.True(Ado.CommitTransact())
         Assert.Equal(1, CountRows(Ado, Name))
     End Sub
 
+    ''' <summary>
+    ''' A text run with the step parameter @Name. A text command has no parameters to refresh from
+    ''' the server, so the step's are appended to it.
+    ''' </summary>
+    Private Shared Function WithName(ByVal Ado As Object, ByVal Sql As String, ByVal Name As String) As Object
+        Dim Params As Object = Exec(Ado, Sql, "@Name", Name)
+        Params.Find("Parameters.Refresh").Value = False
+        Return Params
+    End Function
+
     Private Shared Function CountRows(ByVal Ado As Object, ByVal Name As String) As Integer
-        Dim Params As Object = Exec(Ado, "SELECT count(*) AS N FROM TestData WHERE Name = '" & Name & "'")
+        Dim Params As Object = WithName(Ado, "SELECT count(*) AS N FROM TestData WHERE Name = @Name", Name)
         Assert.True(Ado.ExecCommandText(Params))
         Return CInt(Params.FindEx("Recordsets\1\1").Value.Fields("N").Value)
     End Function

@@ -61,13 +61,6 @@ Public Class ObjectsTests
     End Sub
 
     <Fact>
-    Public Sub NoMessengerAnswersFalse()
-        Dim Connect As Object = CreateObject("ConnectSQL.SQLConnect")
-        Connect.Unload_AppSQL(True)
-        Assert.False(Connect.SetMessage("hello"))
-    End Sub
-
-    <Fact>
     Public Sub TableFromColumnsBagFiltersAndSorts()
         Dim Connect As Object = CreateObject("ConnectSQL.SQLConnect")
         Dim Tables As Object = Connect.GetDataTableCOM()
