@@ -164,6 +164,7 @@ Public Class DictionaryTests
         Assert.Equal(4, Dic.dic_GetDictionaryRec("Currency").RecordCount)
         Assert.Equal(3, UBound(Dic.dic_GetDictionary("Currency"), 2))
         Assert.Equal(3, UBound(Dic.dic_GetDicArrByFilter("Currency", "ID > 0"), 2))
+        Assert.Equal(4, Dic.dic_GetDicRecByFilter("Currency", "ID > 0").RecordCount)
         Dim Cursor As Object = Dic.dic_GetDictionaryObject("Currency", "", 0)
         Dim Changes As Integer = 0
         AddHandler CType(Cursor, DealingDicInProc.DictionaryObject).Change, Sub() Threading.Interlocked.Increment(Changes)
@@ -176,6 +177,7 @@ Public Class DictionaryTests
             Assert.Equal(5, Dic.dic_GetDictionaryRec("Currency").RecordCount)
             Assert.Equal(4, UBound(Dic.dic_GetDictionary("Currency"), 2))
             Assert.Equal(4, UBound(Dic.dic_GetDicArrByFilter("Currency", "ID > 0"), 2))
+            Assert.Equal(5, Dic.dic_GetDicRecByFilter("Currency", "ID > 0").RecordCount)
             Assert.Equal(5, Cursor.Count)
             Assert.Equal(1, Changes)
         Finally
