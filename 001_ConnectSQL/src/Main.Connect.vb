@@ -93,17 +93,25 @@ Partial Module Main
     End Function
 
     ''' <summary>
-    ''' Writes what the dialog's SaveLists writes, the SQL Server parameters and the history lists,
-    ''' under the current SpecialKey. The password and the PostgreSQL settings are never written.
+    ''' The dialog's SaveLists writes through this too: the SQL Server parameters and the history
+    ''' lists, under the current SpecialKey. The PostgreSQL settings are never written.
     ''' </summary>
     Public Sub SaveRegistry()
         On Error Resume Next
-        My.Settings.SettingsKey = CStr(mdDefaultValues.Item("SpecialKey").Value)
+        ' The key is set before any item is written, so every value below is stored under it.
+        My.Settings.SettingsKey = mdDefaultValues.Item("SpecialKey").Value
 
-        For Each sKey As String In New String() {"UserName", "ServerName", "DataBaseName", "Protocol", "Adress", "Port", _
-                                                 "TCPLib", "MultiLib", "Provider", "IntegratedSecutity"}
-            My.Settings.Item(sKey) = mdConnectionParameters.Item(sKey).Value
-        Next
+        ' The password is not among the values written to settings.
+        My.Settings.Item("UserName") = mdConnectionParameters.Item("UserName").Value
+        My.Settings.Item("ServerName") = mdConnectionParameters.Item("ServerName").Value
+        My.Settings.Item("DataBaseName") = mdConnectionParameters.Item("DataBaseName").Value
+        My.Settings.Item("Protocol") = mdConnectionParameters.Item("Protocol").Value
+        My.Settings.Item("Adress") = mdConnectionParameters.Item("Adress").Value
+        My.Settings.Item("Port") = mdConnectionParameters.Item("Port").Value
+        My.Settings.Item("TCPLib") = mdConnectionParameters.Item("TCPLib").Value
+        My.Settings.Item("MultiLib") = mdConnectionParameters.Item("MultiLib").Value
+        My.Settings.Item("Provider") = mdConnectionParameters.Item("Provider").Value
+        My.Settings.Item("IntegratedSecutity") = mdConnectionParameters.Item("IntegratedSecutity").Value
 
         My.Settings.Item("UserNameHSTR") = UserNameHSTR
         My.Settings.Item("ServerNameHSTR") = ServerNameHSTR

@@ -355,28 +355,7 @@ Friend Class frmNewLogin
     End Sub
 
     Public Sub SaveLists()
-        On Error Resume Next
-        ' The key is set before any item is written, so every value below is stored under it.
-        My.Settings.SettingsKey = mdDefaultValues.Item("SpecialKey").Value
-
-        ' The password is not among the values written to settings.
-        My.Settings.Item("UserName") = mdConnectionParameters.Item("UserName").Value
-        My.Settings.Item("ServerName") = mdConnectionParameters.Item("ServerName").Value
-        My.Settings.Item("DataBaseName") = mdConnectionParameters.Item("DataBaseName").Value
-        My.Settings.Item("Protocol") = mdConnectionParameters.Item("Protocol").Value
-        My.Settings.Item("Adress") = mdConnectionParameters.Item("Adress").Value
-        My.Settings.Item("Port") = mdConnectionParameters.Item("Port").Value
-        My.Settings.Item("TCPLib") = mdConnectionParameters.Item("TCPLib").Value
-        My.Settings.Item("MultiLib") = mdConnectionParameters.Item("MultiLib").Value
-        My.Settings.Item("Provider") = mdConnectionParameters.Item("Provider").Value
-        My.Settings.Item("IntegratedSecutity") = mdConnectionParameters.Item("IntegratedSecutity").Value
-
-        My.Settings.Item("UserNameHSTR") = UserNameHSTR
-        My.Settings.Item("ServerNameHSTR") = ServerNameHSTR
-        My.Settings.Item("SQLServerHSTR") = SQLServerHSTR
-        My.Settings.Item("AdressHSTR") = AdressHSTR
-
-        My.Settings.Save()
+        SaveRegistry()
     End Sub
 
     Public Sub RemoveValueFromList(strValue As String, txtControl As TextBox)
