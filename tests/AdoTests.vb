@@ -9,17 +9,18 @@ Public Class AdoTests
         Source.Columns.Add("Name", GetType(String))
         Source.Columns.Add("Made", GetType(Date))
         Source.Columns.Add("Rate", GetType(Double))
-        Source.Rows.Add(1, "first", #2024-01-02 10:30:00#, 1.25)
-        Source.Rows.Add(2, "second", #2024-02-03#, 2.5)
+        Source.Columns.Add("Share", GetType(Single))
+        Source.Rows.Add(1, "first", #2024-01-02 10:30:00#, 1.25, 0.5F)
+        Source.Rows.Add(2, "second", #2024-02-03#, 2.5, 1.75F)
         Dim Index As Integer = Tables.AddTable(Source)
 
         Dim Recordset As Object = Tables.GetADORecordset(Index)
-        Assert.Equal({"ID", "Name", "Made", "Rate"}, Tables.GetData(Index, Recordset))
+        Assert.Equal({"ID", "Name", "Made", "Rate", "Share"}, Tables.GetData(Index, Recordset))
         Assert.Equal(2, Recordset.RecordCount)
         Dim SameAsSource As Action(Of Data.DataTable) =
             Sub(Back)
-                Assert.Equal({"ID", "Name", "Made", "Rate"}, (From c As Data.DataColumn In Back.Columns Select c.ColumnName).ToArray)
-                Assert.Equal({GetType(Integer), GetType(String), GetType(Date), GetType(Double)}, (From c As Data.DataColumn In Back.Columns Select c.DataType).ToArray)
+                Assert.Equal({"ID", "Name", "Made", "Rate", "Share"}, (From c As Data.DataColumn In Back.Columns Select c.ColumnName).ToArray)
+                Assert.Equal({GetType(Integer), GetType(String), GetType(Date), GetType(Double), GetType(Single)}, (From c As Data.DataColumn In Back.Columns Select c.DataType).ToArray)
                 Assert.Equal(Source.Rows(0).ItemArray, Back.Rows(0).ItemArray)
                 Assert.Equal(Source.Rows(1).ItemArray, Back.Rows(1).ItemArray)
             End Sub
@@ -111,6 +112,17 @@ Public Class AdoTests
         Assert.True(EventSink.Pump(Function() Run.IsCompleted))
         Assert.True(Run.Result)
         Assert.Equal(14, Params.Find("OutputParams\ParSet_1\@OutValue").Value)
+
+        ' A step's own AsyncExecute and Parameters.Refresh entries hold for that step.
+        Dim PerStep As Object = CreateObject("ConnectSQL.DataSourceADO")
+        Dim PerStepSink As New EventSink
+        PerStep.Parent = PerStepSink
+        Params = Exec(PerStep, "SELECT Code FROM Currency WHERE ID = @ID", "@ID", 2)
+        Params.Add("CommandType", 1)
+        Params.Add("AsyncExecute", CreateObject("CommonDealing.DMProperties")).Value.Add("Step_1", True)
+        Params.Add("Parameters.Refresh", CreateObject("CommonDealing.DMProperties")).Value.Add("Step_1", False)
+        Assert.True(PerStep.ExecuteEX(Params))
+        Assert.Equal("EUR", PerStepSink.WaitFor("ExecuteComplete").FindEx("Recordsets\1\1").Value.Fields("Code").Value)
     End Sub
 
     <Fact>

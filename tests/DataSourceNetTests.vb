@@ -30,6 +30,7 @@ Public Class DataSourceNetTests
         Dim Source As Object = Connect.GetDataSourceNet()
 
         Dim Params As Object = Exec(Source, "TestParams", "@InValue", 20, "@Note", "x")
+        Params.Add("InputTables", Nothing)
         Assert.True(Source.ExecProc(Params))
         Assert.Equal(40, Params.Find("OutputParams\ParSet_1\@OutValue").Value)
         Assert.Equal("x+20", Params.Find("OutputParams\ParSet_1\@Note").Value)
@@ -61,6 +62,17 @@ Public Class DataSourceNetTests
         Simply.Parent = SimplySink
         Simply.ExecuteEXSimplyAsync(Exec(Simply, "TestParams", "@InValue", 4))
         Assert.Equal(8, SimplySink.WaitFor("ExecuteComplete").Find("OutputParams\ParSet_1\@OutValue").Value)
+
+        ' A step's own AsyncExecute entry of 1 makes ExecuteEX run asynchronously too.
+        Dim PerStep As Object = Connect.GetDataSourceNet()
+        Dim PerStepSink As New EventSink
+        PerStep.Parent = PerStepSink
+        Params = Exec(PerStep, "SELECT Code FROM Currency WHERE ID = @ID", "@ID", 2)
+        Params.Add("CommandType", 1)
+        Params.Add("AsyncExecute", CreateObject("CommonDealing.DMProperties")).Value.Add("Step_1", 1)
+        Params.Add("InputTables", Nothing)
+        Assert.True(PerStep.ExecuteEX(Params))
+        Assert.Equal("EUR", PerStepSink.WaitFor("ExecuteComplete").FindEx("Recordsets\1").Value.GetData(0, 0, "Code"))
     End Sub
 
     <Fact>
@@ -107,6 +119,20 @@ Public Class DataSourceNetTests
         Read.Find("PermanentConnect").Value = True
         Assert.True(Source.ExecCommandText(Read))
         Assert.Equal(New Object() {"stored", 2.5D}, Read.FindEx("Recordsets\1").Value.GetData(0, 0))
+
+        ' A failed upload, run at once or asynchronously, leaves the permanent connection and its table.
+        Dim Sink As New EventSink
+        Source.Parent = Sink
+        For Each Run As Func(Of Object, Boolean) In {Function(p) Source.ExecCommandText(p),
+                                                   Function(p) Source.AsExecCommandText(p) AndAlso Sink.WaitFor("ExecuteComplete") Is Nothing}
+            Dim Failing As Object = Upload(Source, "#Missing", "missing")
+            Failing.Find("CreateTablesScript").Value = ""
+            Failing.Find("PermanentConnect").Value = True
+            Assert.False(Run(Failing))
+            Read = Exec(Source, "SELECT Name FROM #Stored")
+            Read.Find("PermanentConnect").Value = True
+            Assert.True(Source.ExecCommandText(Read), CStr(Source.LastError.Find("Err.Description").Value))
+        Next
         Source.Clear()
     End Sub
 

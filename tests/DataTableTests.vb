@@ -9,6 +9,11 @@ Public Class DataTableTests
         Rows.Add("Row_1", New Object() {1, "USD"})
         Rows.Add("Row_2", New Object() {2, "EUR"})
         Assert.True(Tables.LoadRowsFromCollection(First, Rows))
+        ' A row that does not fit fails the load, and the key is checked again after it.
+        Dim Misfit As Object = Connect.CommonObject.GetDMProperties()
+        Misfit.Add("Row_1", New Object() {"x", "GBP"})
+        Assert.False(Tables.LoadRowsFromCollection(First, Misfit))
+        Assert.False(Tables.LoadRowFromArray(First, New Object() {1, "USD"}))
 
         Dim Second As Integer = Tables.CopyTable(First, "Second")
         Assert.Equal(Second, Tables.FindTable("second"))

@@ -13,6 +13,11 @@ Public Class SignOnTests
         Dim Result As String = ""
         Assert.False(Connect.GetConnectByString(OleString("testuser", "Wrong"), Result, False, False))
         Assert.Contains("18456", Result)
+
+        ' SSPI asks for integrated security as True does.
+        Connect.GetConnectByString(OleString("testuser", "Test123") & ";Integrated Security=SSPI", Result, False, False)
+        Assert.Contains("Integrated=True", CStr(Connect.ConnectionParameters(False)))
+        Assert.True(Connect.GetConnectByString(OleString("testuser", "Test123") & ";Integrated Security=False", Result, False, False), Result)
     End Sub
 
 
@@ -58,6 +63,20 @@ Public Class SignOnTests
         Assert.False(CreateObject("ConnectSQL.SQLConnect").InitDBSQL(1004, "", False))
         CheckDialogs()
         Assert.Equal({"127.0.0.1", "127.0.0.1", Port, "dealing", "testuser", ""}, Shown.ToArray)
+
+        ' With integrated security only, the dialog opens with integrated security on.
+        Dim Integrated As Object = CreateObject("ConnectSQL.SQLConnect")
+        Integrated.DefaultValues("IntegratedSecurityOnly") = True
+        Dim Login As String = ""
+        WhenShown(AddressOf IsLogon, Sub(f)
+                                         Login = FindControl(f, "txtLogin").Text
+                                         Click(f, "btnCancel")
+                                     End Sub)
+        Integrated.InitDBSQL(1004, "", False)
+        Integrated.DefaultValues("IntegratedSecurityOnly") = False
+        Integrated.DefaultValues("EnabledIntegratedSecurity") = False
+        CheckDialogs()
+        Assert.Equal("Windows security", Login)
     End Sub
 
     <Fact>
@@ -113,6 +132,11 @@ Public Class SignOnTests
 
             WhenShown(AddressOf IsNewPassword, Sub(f)
                                                    SetText(f, "txtOldPassword", "Changed123")
+                                                   ' Digits and punctuation alone are refused: letters are wanted too.
+                                                   SetText(f, "txtNewPassword", "1234-5678")
+                                                   SetText(f, "txtConfirmPassword", "1234-5678")
+                                                   Click(f, "btnOk")
+                                                   Assert.True(f.Visible)
                                                    SetText(f, "txtNewPassword", "Changed456")
                                                    SetText(f, "txtConfirmPassword", "Changed456")
                                                    Submit(f)
@@ -146,6 +170,9 @@ Public Class SignOnTests
         Assert.Contains("Network Address=127.0.0.1," & Port, CStr(Connect.ConnStrToSQL))
         Assert.True(Connect.GetConnectByParameters(2, "127.0.0.1," & Port, "dealing", "", "", "", "testuser", "Test123", Result), Result)
         Assert.StartsWith("Protocol=2|ServerName=127.0.0.1," & Port, CStr(Connect.ConnectionParameters))
+
+        ' A string that can't be read does not connect with the parameters of the last logon.
+        Assert.False(Connect.GetConnectByString("Provider=SQLOLEDB;Password='Test123", Result, False, False))
     End Sub
 
     <Fact>

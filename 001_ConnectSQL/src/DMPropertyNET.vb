@@ -31,7 +31,7 @@ Public Class DMPropertyNET
     Public Sub GetObjectData(info As SerializationInfo, context As StreamingContext) Implements ISerializable.GetObjectData
         info.AddValue("Name", vPropertyName)
         info.AddValue("ReadOnly", _ReadOnly)
-        info.AddValue("ValueType", vValue.GetType)
+        info.AddValue("ValueType", vValue?.GetType)
         info.AddValue("Value", vValue)
 
     End Sub

@@ -226,7 +226,7 @@ Partial Public Class DataSourceADO
                 SetEventFromParent("StepComplete", Steps)
             End If
 
-            SetParams.Find("Messages").Value.Add("Mes_" & StepInProcess, vMessagesCollection)
+            SetParams.Find("Messages").Value.Add("Mes_" & StepInProcess, vMessagesCollection.Clone)
 
             ' Steps are numbered from 1, matching the "\N" key suffixes and the Mes_N keys.
             StepInProcess += 1

@@ -76,7 +76,7 @@ Partial Public Class DataSourceADO
         Try
             ' With no global command text, the text of the first step is used.
             If IsNothing(SetParams.Find("CommandText").Value) Then
-                asCommandText = SetParams.FindEx("CommandText/1").Value
+                asCommandText = SetParams.FindEx("CommandText\1").Value
             Else
                 asCommandText = SetParams.Find("CommandText").Value
             End If
@@ -137,7 +137,7 @@ Partial Public Class DataSourceADO
             Try
                 ' Per-step refresh flag; it stays in vProperties, so it also applies to later
                 ' steps that don't set their own.
-                vProperties("RefreshParameters").Value = SetParams.Find("Parameters.Refresh\" & curNumExec).Value
+                vProperties("RefreshParameters").Value = SetParams.FindEx("Parameters.Refresh\" & curNumExec).Value
             Catch
             End Try
 
@@ -214,7 +214,7 @@ Partial Public Class DataSourceADO
                 Me.SetEventFromParent("StepComplete", StepComplete)
             End If
             ' Keys are "Mes_1", "Mes_2" and so on, one per step number.
-            SetParams.Find("Messages").Value.Add("Mes_" & CStr(curNumExec), vMessagesCollection)
+            SetParams.Find("Messages").Value.Add("Mes_" & CStr(curNumExec), vMessagesCollection.Clone())
         Next
 
         ' Удаление подключения

@@ -241,7 +241,7 @@ Partial Public Class DataSourceADO
             End If
 
             ' Messages are stored per set as Mes_1, Mes_2, and so on.
-            NewParams.Find("Messages").Value.Add("Mes_" & CStr(i), vMessagesCollection)
+            NewParams.Find("Messages").Value.Add("Mes_" & CStr(i), vMessagesCollection.Clone())
 
             i += 1
         Next

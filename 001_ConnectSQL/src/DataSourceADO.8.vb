@@ -289,7 +289,7 @@ Partial Public Class DataSourceADO
                 GetDMProperties.Add("StepMessages", vMessagesCollection.Clone)
                 SetEventFromParent("StepComplete", GetDMProperties)
             End If
-            SetParams.Find("Messages").Value.Add("Mes_" & NumExec, vMessagesCollection)
+            SetParams.Find("Messages").Value.Add("Mes_" & NumExec, vMessagesCollection.Clone)
             NumExec = NumExec + 1
             '----------------------------------------------------------------
         Next

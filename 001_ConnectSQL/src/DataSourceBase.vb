@@ -103,10 +103,6 @@ Public MustInherit Class DataSourceBase
                 Else
                     vLastError.Find("Err.Description").Value = EnPrefix & vbCrLf & "Error code [" & .ErrorCode & "]; message" & .Message
                 End If
-                If IsNothing(SetParams) = False Then
-                    SetParams.Find("Errors").Value.Add("Err_" & SetParams.Find("Errors").Value.Count + 1, vLastError.Clone)
-                End If
-                WriteError(SourceName)
             End With
         Else
             vLastError.Find("Err.Number").Value = -2

@@ -44,7 +44,7 @@ Partial Public Class DataSourceNET
 			' evaluates to True. Entries that cannot be converted are skipped.
 			For Each vPropI In SetParams.Find("AsyncExecute").Value.PropCollection
 				Try
-					If Not CBool(Not vPropI) Then
+					If CBool(vPropI.Value) Then
 						vAsnyncFlag = True
 						Exit For
 					End If
@@ -111,7 +111,7 @@ Partial Public Class DataSourceNET
 				Return False
 			ElseIf Not IsNothing(SetParams.FindEx("CommandText\1")) Then
 				vSearchCommandTextFlag = True
-			ElseIf Len(SetParams.Find("CommandText").Value) = 0 And SetParams.Find("InputTables").Value.Count = 0 Then
+			ElseIf Len(SetParams.Find("CommandText").Value) = 0 AndAlso SetParams.Find("InputTables").Value.Count = 0 Then
 				Call ParceError(SetParams, Nothing, "Ошибка выполнения команды TSQL." & vbCrLf & "Не введен текст команды.", "Error Execute TSQL command text." & vbCrLf & "Command text is empty.", "ExecuteEX", False, True)
 				Return False
 			End If
@@ -209,7 +209,7 @@ Partial Public Class DataSourceNET
 				If Not SetParams.Find("InputTables").Value.Count <= 0 Then
 					If Not StoreTables(SetParams, asSQLCommand) Then
 						SetParams.Add("FatalError", True)
-						Call DeactivateConnect()
+						If vPermanent = False And vTransactFlag = False Then Call DeactivateConnect()
 						Return False
 					End If
 				End If

@@ -191,6 +191,7 @@ Partial Public Class DataSourceNET
             Catch ex As Exception
                 ParceError(SetParams, ex, "Ошибка создания таблиц(ы). Текст команды [" & sUseDataBaseCommand & "].",
                            "Error create table(s). Command Text [" & sUseDataBaseCommand & "].", "StoreTables", False, False)
+                If Not bDSTransact And Not vTransactFlag Then DeactivateConnect()
                 Return False
             End Try
         End If

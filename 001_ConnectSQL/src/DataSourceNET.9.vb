@@ -82,7 +82,7 @@ Partial Public Class DataSourceNET
                 If Not IsNothing(SetParams.FindEx("CommandText\1")) Then
                     CommandText = SetParams.FindEx("CommandText\1").Value
                     ' Нет ввода параметров 
-                ElseIf Len(SetParams.Find("CommandText").Value) = 0 And SetParams.Find("InputTables").Value.Count = 0 Then
+                ElseIf Len(SetParams.Find("CommandText").Value) = 0 AndAlso SetParams.Find("InputTables").Value.Count = 0 Then
                     ParceError(SetParams, Nothing, "Ошибка выполнения команды TSQL." & vbCrLf & "Не введен текст команды.", _
                                                 "Error execute TSQL command text." & vbCrLf & "Command text is empty.", "ExecuteEXAsync", True, True)
                     Exit Sub
@@ -163,7 +163,7 @@ Partial Public Class DataSourceNET
             ' Tables are uploaded before any step runs, so the steps can use them.
             If Await StoreTablesAsync(SetParams, asSQLCommand) = False Then
                 SetParams.Add("FatalError", True)
-                DeactivateConnect()
+                If Not PermanentConnect And Not vTransactFlag Then DeactivateConnect()
                 SetEventFromParent("ExecuteComplete", SetParams)
                 Exit Sub
 

@@ -470,6 +470,11 @@ L0:
         Else
             vLastErrDescription = "Error Load Data Collection From Table. " & Err.Description
         End If
+        Resume L1
+L1:
+        ' A failed load leaves the table out of load mode.
+        On Error Resume Next
+        vDataTableList(TableIndex).EndLoadData()
         Return False
     End Function
     ' 07-06-2017 load CSV Rows to Table
@@ -492,6 +497,11 @@ L0:
         Else
             vLastErrDescription = "Error Load String Data Array From Table. " & Err.Description
         End If
+        Resume L1
+L1:
+        ' A failed load leaves the table out of load mode.
+        On Error Resume Next
+        vDataTableList(TableIndex).EndLoadData()
         Return False
     End Function
     ' 05-01-2021 -> Load Row to Table From Array
@@ -514,7 +524,8 @@ L0:
 
         On Error GoTo L0
 
-        ADORecordset.MoveFirst()
+        ' An empty recordset has no first row to move to.
+        If Not (ADORecordset.BOF And ADORecordset.EOF) Then ADORecordset.MoveFirst()
         Dim vRow As Object
         Dim i As Int32
         Dim vCols(ADORecordset.Fields.Count - 1) As Object
@@ -537,6 +548,11 @@ L0:
         Else
             vLastErrDescription = "Error Load ADORecordset Data From Table. " & Err.Description
         End If
+        Resume L1
+L1:
+        ' A failed load leaves the table out of load mode.
+        On Error Resume Next
+        vDataTableList(TableIndex).EndLoadData()
         Return False
     End Function
     ' 09-04-2022
@@ -661,7 +677,7 @@ L0:
     ' 07-04-2022
     <System.Runtime.ExceptionServices.HandleProcessCorruptedStateExceptions()>
     Public Function DeCompressAndDeSerialize(ByVal inArray As Object) As Object
-        Dim BF As Runtime.Serialization.Formatters.Binary.BinaryFormatter = New Runtime.Serialization.Formatters.Binary.BinaryFormatter
+        Dim BF As Runtime.Serialization.Formatters.Binary.BinaryFormatter = New Runtime.Serialization.Formatters.Binary.BinaryFormatter With {.Binder = New TableBinder}
         Dim Result As DataTable = Nothing
         Dim outfs As IO.MemoryStream = New IO.MemoryStream
         GC.Collect()
@@ -690,7 +706,7 @@ L0:
     ' 11-01-2022
     <System.Runtime.ExceptionServices.HandleProcessCorruptedStateExceptions()>
     Public Function DeCompressAndDeSerialize(ByVal InArray As Object, ByVal TableIndex As Int32) As Boolean
-        Dim BF As Runtime.Serialization.Formatters.Binary.BinaryFormatter = New Runtime.Serialization.Formatters.Binary.BinaryFormatter
+        Dim BF As Runtime.Serialization.Formatters.Binary.BinaryFormatter = New Runtime.Serialization.Formatters.Binary.BinaryFormatter With {.Binder = New TableBinder}
         Dim vTabName As String = ""
         ' 02-08-2021
         If vDataTableList.Count = 0 Then
@@ -842,8 +858,10 @@ L0:
                 Return 20
             Case TypeCode.Char, TypeCode.Byte
                 Return 16
-            Case TypeCode.SByte, TypeCode.Single
+            Case TypeCode.SByte
                 Return 2
+            Case TypeCode.Single
+                Return 4
             Case TypeCode.DateTime 'Date
                 Return 135
             Case TypeCode.Double, TypeCode.Decimal
@@ -966,13 +984,19 @@ L0:
         ' Получаем кол-во таблиц
         ReDim vRes(0)
 
-        If TableIndex >= 0 Then
-            vRes(0) = Await GetADODataAsync(TableIndex)
-        Else
-            vRes = Await Task.WhenAll(vDataTableList.Select(Function(ntab As DataTable)
-                                                                Return GetADODataAsync(vDataTableList.IndexOf(ntab))
-                                                            End Function))
-        End If
+        Try
+            If TableIndex >= 0 Then
+                vRes(0) = Await GetADODataAsync(TableIndex)
+            Else
+                vRes = Await Task.WhenAll(vDataTableList.Select(Function(ntab As DataTable)
+                                                                    Return GetADODataAsync(vDataTableList.IndexOf(ntab))
+                                                                End Function))
+            End If
+        Catch ex As Exception
+            ' The parent still gets its event, and the error stays in ErrorNumber and ErrorDescription.
+            vLastErrNumber = -2
+            vLastErrDescription = ex.Message
+        End Try
 
 
         Try
@@ -995,8 +1019,8 @@ L0:
         Dim i As Int32
         Dim vInsertAsync As Task
 
-        oRS = GetADORecordset(TableIndex)
         ClearError()
+        oRS = GetADORecordset(TableIndex)
         If IsNothing(oRS) Then
             Return Nothing
         End If
@@ -1040,5 +1064,19 @@ L0:
 
 
 #End Region
+
+    ''' <summary>
+    ''' Lets DeCompressAndDeSerialize read back only what SerializeAndCompress writes: a table and
+    ''' the version of its format.
+    ''' </summary>
+    Private NotInheritable Class TableBinder
+        Inherits Runtime.Serialization.SerializationBinder
+
+        Public Overrides Function BindToType(ByVal assemblyName As String, ByVal typeName As String) As Type
+            If typeName = GetType(DataTable).FullName Then Return GetType(DataTable)
+            If typeName = GetType(Version).FullName Then Return GetType(Version)
+            Throw New Runtime.Serialization.SerializationException("Unexpected type " & typeName & ".")
+        End Function
+    End Class
 
 End Class

@@ -94,10 +94,8 @@ Partial Module Main
                 End Try
                 ' Получаем выходные параметры
                 Try
-                    ' If the procedure returns NULL in @CheckResult, CStr throws before the return
-                    ' code is read. nRes then stays -1 and the call counts as failed even if the
-                    ' procedure returned 0.
-                    sError = CStr(sqlComm.Parameters("@CheckResult").Value)
+                    ' A NULL @CheckResult reads as an empty text.
+                    sError = sqlComm.Parameters("@CheckResult").Value.ToString()
                     nRes = CInt(sqlComm.Parameters("@RETURN_VALUE").Value)
                 Catch ex As Exception
                 End Try
@@ -242,9 +240,8 @@ Partial Module Main
                 End Try
                 ' Получаем выходные параметры
                 Try
-                    ' As above, a NULL @CheckResult skips reading @RETURN_VALUE and leaves nRes at
-                    ' -1, so the change is reported as failed.
-                    sError = CStr(sqlComm.Parameters("@CheckResult").Value)
+                    ' As above, a NULL @CheckResult reads as an empty text.
+                    sError = sqlComm.Parameters("@CheckResult").Value.ToString()
                     nRes = CInt(sqlComm.Parameters("@RETURN_VALUE").Value)
                 Catch err As Exception
                 End Try

@@ -302,10 +302,12 @@ Partial Module Main
                 Dim msgMess As Object = mdGetMessageParams(False)
                 msgMess.Add("CurrentIcon", "Information")
 
-                If System.Threading.Thread.CurrentThread.CurrentCulture.Name.ToUpper.StartsWith("RU") Then
-                    Call mdMsgActivate("Пароль пользователя изменен успешно.", msgMess)
-                Else
-                    Call mdMsgActivate("Password Changed Successfully.", msgMess)
+                If iError = 0 Then
+                    If System.Threading.Thread.CurrentThread.CurrentCulture.Name.ToUpper.StartsWith("RU") Then
+                        Call mdMsgActivate("Пароль пользователя изменен успешно.", msgMess)
+                    Else
+                        Call mdMsgActivate("Password Changed Successfully.", msgMess)
+                    End If
                 End If
 
                 Return iError = 0

@@ -133,10 +133,10 @@ Partial Module Main
                     If (InColumn.MaxLength <= 200) And (InColumn.MaxLength > 0) Then
                         FixSize += InColumn.MaxLength * 2
                     Else
-                        ListFloatCol.Add(New String() {InColumn.Caption, "S"})
+                        ListFloatCol.Add(New String() {InColumn.ColumnName, "S"})
                     End If
                 Case TypeCode.Object
-                    ListFloatCol.Add(New String() {InColumn.Caption, "O"})
+                    ListFloatCol.Add(New String() {InColumn.ColumnName, "O"})
                 Case Else
                     If Not InColumn.DataType.Equals(System.Type.GetType("System.Byte[]", True)) Then
                         FixSize += 32
@@ -144,7 +144,7 @@ Partial Module Main
                         If (InColumn.MaxLength <= 200) And (InColumn.MaxLength > 0) Then
                             FixSize += InColumn.MaxLength
                         Else
-                            ListFloatCol.Add(New String() {InColumn.Caption, "B"})
+                            ListFloatCol.Add(New String() {InColumn.ColumnName, "B"})
                         End If
                     End If
             End Select

@@ -119,11 +119,10 @@ Partial Module Main
                 End Try
 
                 Try
-                    ' If either output cannot be read, for example when a DBNull @CheckResult
-                    ' cannot convert to String, the exception is swallowed. nReturn then stays 0
-                    ' and sERR stays "", so the login falls through to the generic "Access denied"
-                    ' branch.
-                    sERR = sqlCommand.Parameters("@CheckResult").Value
+                    ' A NULL @CheckResult reads as an empty text. If an output still cannot be
+                    ' read, the exception is swallowed. nReturn then stays 0 and sERR stays "", so
+                    ' the login falls through to the generic "Access denied" branch.
+                    sERR = sqlCommand.Parameters("@CheckResult").Value.ToString()
                     nReturn = sqlCommand.Parameters("@RETURN_VALUE").Value
 
                 Catch ex As Exception

@@ -171,6 +171,11 @@ Public Class SQLConnect
         ' Address key, further down in the loop.
         mdConnectionParameters.Item("Protocol").Value = "Multi"
         Dim cnBuilder As New System.Data.Common.DbConnectionStringBuilder() With {.ConnectionString = Con_Str}
+        ' A string that can't be read connects with nothing of an earlier connection.
+        If cnBuilder Is Nothing Then
+            ConnectResult = Err.Description
+            Return False
+        End If
         Dim cnValue As Object = Nothing
         mdConnectionParameters.Item("Provider").Value = IIf(cnBuilder.TryGetValue("Provider", cnValue), cnValue, "")
         mdConnectionParameters.Item("ServerName").Value = IIf(cnBuilder.TryGetValue("Data Source", cnValue), cnValue, "")
@@ -197,7 +202,7 @@ Public Class SQLConnect
             ElseIf 0 = String.Compare("User ID", elmKey.Key, True) Then
                 mdConnectionParameters.Item("UserName").Value = CStr(elmKey.Value)
             ElseIf 0 = String.Compare("Integrated Security", elmKey.Key, True) Then
-                mdConnectionParameters.Item("IntegratedSecutity").Value = CStr(elmKey.Value)
+                mdConnectionParameters.Item("IntegratedSecutity").Value = (0 = String.Compare("SSPI", CStr(elmKey.Value), True)) OrElse CBool(elmKey.Value)
             End If
         Next
 
@@ -241,9 +246,9 @@ Public Class SQLConnect
                                             Optional vStartMessenger As Boolean = True, _
                                             Optional vLogonType As Integer = 0) As Boolean
 
-        ' res starts at 0 here, unlike the -1 in the other connect methods, so its value on return
-        ' depends only on GetSQLConnect.
-        Dim res As Integer
+        ' res starts at -1, as in the other connect methods, so a GetSQLConnect that fails with an
+        ' error is no success.
+        Dim res As Integer = -1
 
         On Error Resume Next
         mdConnectionParameters.Item("ServerName").Value = ServerName

@@ -307,7 +307,7 @@ Friend Class frmNewLogin
 
         ' The key string "IntegratedSecutity" is also used in btnDialog_Click and SaveLists; all
         ' three must stay identical to reach the same value.
-        CType(ListsMenu.Items(3), ToolStripButton).Checked = mdConnectionParameters.Item("IntegratedSecutity").Value And mdDefaultValues.Item("EnabledIntegratedSecurity").Value
+        CType(ListsMenu.Items(3), ToolStripButton).Checked = (mdConnectionParameters.Item("IntegratedSecutity").Value Or mdDefaultValues.Item("IntegratedSecurityOnly").Value) And mdDefaultValues.Item("EnabledIntegratedSecurity").Value
         txtLogin.Text = mdConnectionParameters.Item("UserName").Value
         If cmbProvider.Text.Length = 0 Then cmbProvider.Text = "SQLOLEDB"
 

@@ -77,7 +77,7 @@ Friend Class frmNewPassword
                     mdMsgActivate("The New Password is Too Simple." & vbCrLf & _
                           "The New Password Must Contain Both Numbers and Letters.", Nothing)
                 End If
-            ElseIf Me.txtNewPassword.Text Like "*#*" = False Then
+            ElseIf Me.txtNewPassword.Text Like "*#*" = False OrElse Not Me.txtNewPassword.Text.Any(AddressOf Char.IsLetter) Then
                 If Thread.CurrentThread.CurrentCulture.Name.ToUpper.StartsWith("RU") Then
                     mdMsgActivate("Новый пароль слишком прост." & vbCrLf & _
                          "По условиям комплектования паролей он должен содержать как числовые, так и буквенные символы.", Nothing)
