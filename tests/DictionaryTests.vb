@@ -112,6 +112,7 @@ Public Class DictionaryTests
         Assert.Equal(1, UBound(Active, 1))
         Assert.Equal(1, UBound(Active, 2))
         Assert.Equal("Second Bank", Active(0, 0))
+        Assert.Null(Dic.dic_GetAnyArray("Counterparty", "Nonsense = 1", "", "Name"))
 
         Assert.Equal(131, Dic.dic_GetFieldType("Counterparty", "CreditLimit").dicfType)
     End Sub
@@ -123,6 +124,8 @@ Public Class DictionaryTests
         Assert.True(Dic.dic_LoadListFromListEx(List, "Country", "Name", "Code", "Code <> 'RU'", "Name DESC"))
         Assert.Equal({"United States", "United Kingdom"}, List.Items.ToArray)
         Assert.Equal({"US", "GB"}, List.Data.ToArray)
+        ' A key without a Length (the ID 3 of Country) is refused, as the other loaders refuse it.
+        Assert.False(Dic.dic_LoadListFromList(List, 3, "Name"))
 
         Dim Column As New GridColumn
         Assert.True(Dic.dic_LoadListFromGridByComText(Column, "SELECT ID, Name FROM Currency WHERE ID < 3 ORDER BY ID", "ID", "Name"))

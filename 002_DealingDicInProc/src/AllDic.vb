@@ -36,13 +36,14 @@ Friend Class AllDic
 
         On Error GoTo errAdd
 
-        ' Only the name is checked. An existing name has RefreshAsync called without awaiting it
-        ' and is reported as success, leaving vNewKey, vNewID and the ID map untouched. A new name
-        ' needs an ID not already in mDicIDs, since Dictionary.Add throws on a repeated key.
+        ' An existing name has RefreshAsync called without awaiting it and is reported as
+        ' success, leaving vNewKey, vNewID and the ID map untouched. A new name with an ID already
+        ' in mDicIDs fails through errAdd before either map changes.
         If mDicCollection.ContainsKey(Dic_Name) Then
             mDicCollection(Dic_Name).RefreshAsync()
             Return True
         End If
+        If mDicIDs.ContainsKey(Dic_ID) Then Err.Raise(457, , "Dictionary ID " & Dic_ID & " is already loaded.")
 
         Dim iDic As New SingleDic
 
@@ -167,10 +168,12 @@ errAdd:
                         iDic = New SingleDic
                         iDic.DicSource = itFileName
                         ' DicActivate runs outside the lock, so rows activate in parallel; the
-                        ' lock guards only the name check and the two map inserts.
+                        ' lock guards only the name check and the two map inserts. A name or ID
+                        ' another row took meanwhile throws before either map changes.
                         ts.SetResult(iDic.DicActivate(itId, itName, Nothing, Nothing, Nothing, itIni))
                         If ts.Task.Result Then
                             SyncLock mDicCollection
+                                If mDicIDs.ContainsKey(itId) Then Throw New ArgumentException("Dictionary ID " & itId & " is already loaded.")
                                 mDicCollection.Add(itName, iDic)
                                 mDicIDs.Add(itId, iDic)
                                 ' Rows finish in any order, so vNewKey and vNewID end up holding
@@ -185,7 +188,7 @@ errAdd:
                             vNewID = -1
                         End If
                     Catch ex As Exception
-                        ts.SetResult(False)
+                        ts.TrySetResult(False)
                     End Try
                 Else
                     ts.SetResult(False)

@@ -245,6 +245,7 @@ Friend Module DicModule
         DicCol.InitSync()
 
         isActivated = True
+        mdActivateDic = True
 
     End Function
 
@@ -525,7 +526,7 @@ Friend Module DicModule
             Case TypeCode.UInt64
                 Return 20 ' adBigInt
             Case TypeCode.Single
-                Return 2 ' adSmallInt
+                Return 4 ' adSingle
             Case TypeCode.Double
                 Return 5 ' adDouble
             Case TypeCode.Decimal
@@ -559,7 +560,7 @@ Friend Module DicModule
                     200,
                     201,
                     202,
-                    2013
+                    203
                     Return Type.GetType("System.String", True, True)
                 Case 6,
                     131,
@@ -572,8 +573,8 @@ Friend Module DicModule
                     Return Type.GetType("System.DateTime", True, True)
                 Case 5 ' adDouble
                     Return Type.GetType("System.Double", True, True)
-                Case 2014,
-                    2015
+                Case 204,
+                    205
                     Return Type.GetType("System.Byte[]", True, True)
                 Case 4,
                     2,

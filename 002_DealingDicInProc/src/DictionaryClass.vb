@@ -408,7 +408,7 @@ PROC_ERR:
         'Load listbox from dictionary cache object using list object
         Dim RS As Object = Nothing
 
-        On Error GoTo PROC_ERR
+        On Error Resume Next
 
         ListObj.Clear()
 
@@ -437,7 +437,7 @@ PROC_ERR:
             Return True
         End If
 
-
+        On Error GoTo PROC_ERR
         While Not RS.EOF
             '# Check On DbNull Values #
             If Not IsDBNull(RS.Fields(fData).value) And Not IsDBNull(RS.Fields(fText).value) Then
@@ -454,8 +454,8 @@ PROC_NEXT:
 
         Return True
 
-' Every error resumes at PROC_NEXT, so a row whose fields fail to read is skipped and the loop
-' carries on with the next record.
+' In the loop over data rows every error resumes at PROC_NEXT, so a row whose fields fail to read
+' is skipped and the loop carries on with the next record. Before that loop errors resume next.
 PROC_ERR:
         Err.Clear()
         Resume PROC_NEXT

@@ -374,7 +374,7 @@ errDo:
 
         Return (ArrPar)
 errCPT:
-        ConnectSQL.StoreErrorToLog(Err.Number, "Error Get Variant Array By List Of Fields. Dictionary Key [" & vParent.DirectoryName & "]. Dictionary Object [" & vKey & "]." & vbCrLf & Err.Description)
+        ConnectSQL.StoreErrorToLog(Err.Number, "Error Get Variant Array By List Of Fields. Dictionary Key [" & vParent?.DirectoryName & "]. Dictionary Object [" & vKey & "]." & vbCrLf & Err.Description)
         Err.Clear()
         Return (Nothing)
     End Function
@@ -383,12 +383,15 @@ errCPT:
     Public Function Move(ByVal RowCount As Integer, Optional ByVal FieldKey As Object = Nothing) As Boolean
         On Error GoTo errMove
         ' A relative move that would leave the rows stops at the first or last row. From row 8 of
-        ' 10, Move(5) lands on row 10.
-        If vRecordset.AbsolutePosition + RowCount > vRecordset.RecordCount Then
+        ' 10, Move(5) lands on row 10. Before the first row counts as row 0, past the last as 11.
+        Dim Pos As Integer = vRecordset.AbsolutePosition
+        If vRecordset.BOF Then Pos = 0
+        If vRecordset.EOF Then Pos = vRecordset.RecordCount + 1
+        If Pos + RowCount > vRecordset.RecordCount Then
             vRecordset.MoveLast()
             Return (True)
         End If
-        If vRecordset.AbsolutePosition + RowCount < 1 Then
+        If Pos + RowCount < 1 Then
             vRecordset.MoveFirst()
             Return (True)
         End If
@@ -401,7 +404,7 @@ errMove:
         vLastError.dicErrState = ""
         vLastError.dicNativeError = CStr(0)
         ConnectSQL.StoreErrorToLog(Err.Number, "Error Move To Row Position. Row Position " & CStr(RowCount) & ". Directory Object [" & vKey & "]." & vbCrLf & Err.Description)
-        Resume Next
+        Return (False)
     End Function
     Public Function MoveFirst(Optional ByVal FieldKey As Object = Nothing) As Boolean
         On Error GoTo errMoveFirst
@@ -414,7 +417,7 @@ errMoveFirst:
         vLastError.dicErrState = ""
         vLastError.dicNativeError = CStr(0)
         ConnectSQL.StoreErrorToLog(Err.Number, "Error Move To First Row. Directory Object [" & vKey & "]." & vbCrLf & Err.Description)
-        Resume Next
+        Return (False)
     End Function
     Public Function MoveLast(Optional ByVal FieldKey As Object = Nothing) As Boolean
         On Error GoTo errMoveLast
@@ -427,7 +430,7 @@ errMoveLast:
         vLastError.dicErrState = ""
         vLastError.dicNativeError = CStr(0)
         ConnectSQL.StoreErrorToLog(Err.Number, "Error Move To Last Row. Directory Object [" & vKey & "]." & vbCrLf & Err.Description)
-        Resume Next
+        Return (False)
     End Function
     Public Function MoveNext(Optional ByVal FieldKey As Object = Nothing) As Boolean
         On Error GoTo errMoveNext
@@ -445,7 +448,7 @@ errMoveNext:
         vLastError.dicErrState = ""
         vLastError.dicNativeError = CStr(0)
         ConnectSQL.StoreErrorToLog(Err.Number, "Error Move To Next Row. Directory Object [" & vKey & "]." & vbCrLf & Err.Description)
-        Resume Next
+        Return (False)
     End Function
     Public Function MovePrevious(Optional ByVal FieldKey As Object = Nothing) As Boolean
         On Error GoTo errMovePrevious
@@ -463,7 +466,7 @@ errMovePrevious:
         vLastError.dicErrState = ""
         vLastError.dicNativeError = CStr(0)
         ConnectSQL.StoreErrorToLog(Err.Number, "Error Move To Previous Row. Directory Object [" & vKey & "]." & vbCrLf & Err.Description)
-        Resume Next
+        Return (False)
     End Function
 
 End Class

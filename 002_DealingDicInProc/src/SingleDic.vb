@@ -50,12 +50,12 @@ Friend Class SingleDic
         If UBound(ParList) < 0 Then Return Nothing
         If vMainTable Is Nothing And vRecordset Is Nothing Then Refresh()
         If vRecordset Is Nothing Then vRecordset = DicModule.ConvertDataTable(vMainTable)
-        If vRecordset.RecordCount = 0 Then Return Nothing
+        If vRecordset Is Nothing OrElse vRecordset.RecordCount = 0 Then Return Nothing
 
         tmpRec = vRecordset.Clone()
 
-        ' A bad filter or sort is logged and the call goes on with the clone unfiltered or
-        ' unsorted, so the array can hold more rows, or a different order, than asked for.
+        ' A bad filter is logged and returns Nothing, as GetRecByFilter does. A bad sort is logged
+        ' and the call goes on with the clone unsorted, so the rows can come in another order.
         Try
             tmpRec.Filter = FilterStr
         Catch ex As Exception
@@ -65,6 +65,7 @@ Friend Class SingleDic
             vLastError.dicErrState = ""
             vLastError.dicNativeError = 0
             DicModule.ConnectSQL.StoreErrorToLog(-2, "[GetAnyArray] Error Apply Filter [" + FilterStr + "]. Dictionary Key [" + vName + "]. " + vbNewLine + vLastError.dicErrDescription)
+            Return Nothing
         End Try
 
         Try
@@ -587,6 +588,7 @@ L0:
         Dim TmpFilerStr As DicModule.dicFltRecType
 
         If vRecordset Is Nothing Then Refresh()
+        If vRecordset Is Nothing Then Return Nothing
 
         ' Results are cached per filter string. A cached entry is served without reading
         ' vRecordset again until the next Refresh empties these caches.
@@ -638,6 +640,7 @@ L0:
         Dim TmpFilerStr As DicModule.dicFltVarType
 
         If vRecordset Is Nothing Then Refresh()
+        If vRecordset Is Nothing Then Return Nothing
 
         ' The cached array is returned as the same object to every caller, so a write by one
         ' caller is seen by the rest.
@@ -762,6 +765,8 @@ L0:
                 Return False
             End If
 
+            ' Cleared here so that only an error CheckMessage records below is kept at the end.
+            vDicState = DicModule.dicDictionaryState.dicStateInit
             If vDicSource.Length > 0 Then
                 Try
                     ' A custom source is taken as the first recordset of the first set. A lookup
@@ -793,15 +798,17 @@ L0:
             End If
         End Using
 
-        If IsNothing(vRecordset) Then
+        If vDicState = DicModule.dicDictionaryState.dicStateError Then
+            ' A message set with a non-zero RetValue keeps the error that CheckMessage recorded.
+        ElseIf IsNothing(vRecordset) Then
             vDicState = DicModule.dicDictionaryState.dicStateNothing
         Else
             vDicState = DicModule.dicDictionaryState.dicStateOpen
             RefreshAllDicObj()
         End If
 
-        ' Returns True even when no data set came back. State tells dicStateOpen and
-        ' dicStateNothing apart.
+        ' Returns True even when no data set came back. State tells dicStateOpen, dicStateNothing
+        ' and dicStateError apart.
         Return True
     End Function
 
@@ -1015,6 +1022,7 @@ L0:
                     Return
                 End If
 
+                vDicState = DicModule.dicDictionaryState.dicStateInit
                 If vDicSource.Length > 0 Then
                     Try
                         vRecordset = tmpDTC.FindEX("Recordsets\1\1").Value
@@ -1036,7 +1044,9 @@ L0:
                 End If
             End Using
 
-            If IsNothing(vRecordset) Then
+            If vDicState = DicModule.dicDictionaryState.dicStateError Then
+                ' As in Refresh, the error CheckMessage recorded is kept.
+            ElseIf IsNothing(vRecordset) Then
                 vDicState = DicModule.dicDictionaryState.dicStateNothing
             Else
                 vDicState = DicModule.dicDictionaryState.dicStateOpen
