@@ -113,16 +113,23 @@ Public Class AdoTests
         Assert.True(Run.Result)
         Assert.Equal(14, Params.Find("OutputParams\ParSet_1\@OutValue").Value)
 
-        ' A step's own AsyncExecute and Parameters.Refresh entries hold for that step.
+        ' Steps handed on to the asynchronous run keep their own Parameters.Refresh: the procedure
+        ' reads its parameters from the server, the text takes the step's own.
         Dim PerStep As Object = CreateObject("ConnectSQL.DataSourceADO")
         Dim PerStepSink As New EventSink
         PerStep.Parent = PerStepSink
-        Params = Exec(PerStep, "SELECT Code FROM Currency WHERE ID = @ID", "@ID", 2)
-        Params.Add("CommandType", 1)
+        Params = Steps(PerStep)
+        Params.Find("CommandText").Value.Add("Step_2", "SELECT Code FROM Currency WHERE ID = @ID")
+        Params.Find("CommandType").Value.Add("Step_2", 1)
+        Params.Find("Parameters").Value.Add("Set_2", CreateObject("CommonDealing.DMProperties")).Value.Add("@ID", 2)
         Params.Add("AsyncExecute", CreateObject("CommonDealing.DMProperties")).Value.Add("Step_1", True)
-        Params.Add("Parameters.Refresh", CreateObject("CommonDealing.DMProperties")).Value.Add("Step_1", False)
+        Dim Refresh As Object = Params.Add("Parameters.Refresh", CreateObject("CommonDealing.DMProperties")).Value
+        Refresh.Add("Step_1", True)
+        Refresh.Add("Step_2", False)
         Assert.True(PerStep.ExecuteEX(Params))
-        Assert.Equal("EUR", PerStepSink.WaitFor("ExecuteComplete").FindEx("Recordsets\1\1").Value.Fields("Code").Value)
+        Dim Stepped As Object = PerStepSink.WaitFor("ExecuteComplete")
+        Assert.Equal(3, Stepped.FindEx("Recordsets\1\1").Value.RecordCount)
+        Assert.Equal("EUR", Stepped.FindEx("Recordsets\2\1").Value.Fields("Code").Value)
     End Sub
 
     <Fact>
