@@ -120,11 +120,12 @@ Public Class DataSourceNetTests
         Assert.True(Source.ExecCommandText(Read))
         Assert.Equal(New Object() {"stored", 2.5D}, Read.FindEx("Recordsets\1").Value.GetData(0, 0))
 
-        ' A failed upload, run at once or asynchronously, leaves the permanent connection and its table.
+        ' A failed upload, run at once or asynchronously (its failure told by ExecuteComplete), leaves
+        ' the permanent connection and its table.
         Dim Sink As New EventSink
         Source.Parent = Sink
         For Each Run As Func(Of Object, Boolean) In {Function(p) Source.ExecCommandText(p),
-                                                   Function(p) Source.AsExecCommandText(p) AndAlso Sink.WaitFor("ExecuteComplete") Is Nothing}
+                                                   Function(p) Source.AsExecCommandText(p) AndAlso Not Sink.WaitFor("ExecuteComplete").Find("FatalError").Value}
             Dim Failing As Object = Upload(Source, "#Missing", "missing")
             Failing.Find("CreateTablesScript").Value = ""
             Failing.Find("PermanentConnect").Value = True

@@ -470,13 +470,19 @@ L0:
         Else
             vLastErrDescription = "Error Load Data Collection From Table. " & Err.Description
         End If
-        Resume L1
-L1:
-        ' A failed load leaves the table out of load mode.
-        On Error Resume Next
-        vDataTableList(TableIndex).EndLoadData()
+        EndLoadAfterError(TableIndex)
         Return False
     End Function
+    ''' <summary>
+    ''' Takes a table whose load failed out of load mode; an error that EndLoadData raises in turn
+    ''' is dropped, since the load already reports its own.
+    ''' </summary>
+    Private Sub EndLoadAfterError(ByVal TableIndex As Int32)
+        Try
+            vDataTableList(TableIndex).EndLoadData()
+        Catch ex As Exception
+        End Try
+    End Sub
     ' 07-06-2017 load CSV Rows to Table
     Public Function LoadRowsFromStringArray(ByVal TableIndex As Int32, ByVal DataArray As Object, Optional ByVal SplitChar As String = ",") As Boolean
         Dim i As Int32
@@ -497,11 +503,7 @@ L0:
         Else
             vLastErrDescription = "Error Load String Data Array From Table. " & Err.Description
         End If
-        Resume L1
-L1:
-        ' A failed load leaves the table out of load mode.
-        On Error Resume Next
-        vDataTableList(TableIndex).EndLoadData()
+        EndLoadAfterError(TableIndex)
         Return False
     End Function
     ' 05-01-2021 -> Load Row to Table From Array
@@ -548,11 +550,7 @@ L0:
         Else
             vLastErrDescription = "Error Load ADORecordset Data From Table. " & Err.Description
         End If
-        Resume L1
-L1:
-        ' A failed load leaves the table out of load mode.
-        On Error Resume Next
-        vDataTableList(TableIndex).EndLoadData()
+        EndLoadAfterError(TableIndex)
         Return False
     End Function
     ' 09-04-2022
