@@ -20,15 +20,15 @@ Partial Module Main
         ' The connection string is built from NewPsw, not from the stored ConnectionStringNET that
         ' ChangeUserPassword uses. If this connection does not open, nothing is recorded and False
         ' is returned.
-        Dim sConn As String = CStr(GetNETConString("", NewPsw, False))
-        Using nPSQLConnect As New SqlConnection
+        Dim sConn As String = GetNETConString("", NewPsw, False)
+        Using sqlConnect As New SqlConnection
             Using sqlComm As New SqlCommand
                 Try
-                    nPSQLConnect.ConnectionString = sConn
-                    nPSQLConnect.Open()
+                    sqlConnect.ConnectionString = sConn
+                    sqlConnect.Open()
                     ' The handler is attached only after Open succeeds, so the Open failure paths
                     ' above need no RemoveHandler. Every return below this point must detach it.
-                    AddHandler nPSQLConnect.InfoMessage, AddressOf OnMessageConnect
+                    AddHandler sqlConnect.InfoMessage, AddressOf OnMessageConnect
                 Catch err As SqlException
                     ' Every SqlError in the exception is logged separately with its own number.
                     ' The method returns False without running the procedure.
@@ -50,7 +50,7 @@ Partial Module Main
                     End If
                     Return False
                 End Try
-                sqlComm.Connection = nPSQLConnect
+                sqlComm.Connection = sqlConnect
                 ' Allows up to 300 seconds for the procedure before the client raises a timeout
                 ' SqlException.
                 sqlComm.CommandTimeout = 300         ' Длительность выполнения команды 300 секунд
@@ -81,7 +81,7 @@ Partial Module Main
                             mdStoreErrorToLog(er.Number, "[mdStoreChangeUserPassword] Change Users Password. " & "SQL Err Number " & er.Number & "; Procedure " & er.Procedure & "; Line Number " & er.LineNumber & "; " & er.Message, -1)
                         End If
                     Next
-                    RemoveHandler nPSQLConnect.InfoMessage, AddressOf OnMessageConnect
+                    RemoveHandler sqlConnect.InfoMessage, AddressOf OnMessageConnect
                     Return False
                 Catch Err As Exception
                     If System.Threading.Thread.CurrentThread.CurrentCulture.Name.ToUpper.StartsWith("RU") Then
@@ -89,7 +89,7 @@ Partial Module Main
                     Else
                         mdStoreMessageToLog("[mdStoreChangeUserPassword] Error store change users password. " & Err.Message, -1)
                     End If
-                    RemoveHandler nPSQLConnect.InfoMessage, AddressOf OnMessageConnect
+                    RemoveHandler sqlConnect.InfoMessage, AddressOf OnMessageConnect
                     Return False
                 End Try
                 ' Получаем выходные параметры
@@ -111,10 +111,10 @@ Partial Module Main
                         sError = "[mdStoreChangeUserPassword] " & "Store error change users password. " & IIf(sError.Length = 0, "Error description is absent.", sError)
                     End If
                     mdStoreMessageToLog(sError, -1)
-                    RemoveHandler nPSQLConnect.InfoMessage, AddressOf OnMessageConnect
+                    RemoveHandler sqlConnect.InfoMessage, AddressOf OnMessageConnect
                     Return False
                 End If
-                RemoveHandler nPSQLConnect.InfoMessage, AddressOf OnMessageConnect
+                RemoveHandler sqlConnect.InfoMessage, AddressOf OnMessageConnect
                 If System.Threading.Thread.CurrentThread.CurrentCulture.Name.ToUpper.StartsWith("RU") Then
                     mdStoreMessageToLog("[mdStoreChangeUserPassword] Запись результата смены пароля пользователем прошла успешно.", -1)
                 Else
@@ -132,15 +132,15 @@ Partial Module Main
         ' Смена пароля пользователя
         Dim nRes As Integer = -1                             ' Результат выполнения хранимой процедуры
         Dim sError As String = ""                            ' Наименование ошибки, если она случилась
-        Using nPSQLConnect As New SqlConnection
+        Using sqlConnect As New SqlConnection
             Using sqlComm As New SqlCommand
                 Try
                     ' This uses the current stored connection string, so the old credentials must
                     ' still allow a login. A missing key throws KeyNotFoundException, which the
                     ' general Catch below turns into False.
-                    nPSQLConnect.ConnectionString = mdDefaultValues("ConnectionStringNET").Value
-                    nPSQLConnect.Open()
-                    AddHandler nPSQLConnect.InfoMessage, AddressOf OnMessageConnect
+                    sqlConnect.ConnectionString = mdDefaultValues("ConnectionStringNET").Value
+                    sqlConnect.Open()
+                    AddHandler sqlConnect.InfoMessage, AddressOf OnMessageConnect
                 Catch ex As SqlException
                     ' Error 18487 is the SQL Server login failure for an expired password, and
                     ' 18488 is the one for a password that must be changed before login. Either
@@ -187,7 +187,7 @@ Partial Module Main
                     End If
                     Return False
                 End Try
-                sqlComm.Connection = nPSQLConnect
+                sqlComm.Connection = sqlConnect
                 sqlComm.CommandTimeout = 300         ' Длительность выполнения команды 300 секунд
                 sqlComm.CommandType = CommandType.StoredProcedure
                 sqlComm.CommandText = "ChangeUserLogon"             ' Наименование хранимой процедуры - смена пароля пользователем
@@ -219,7 +219,7 @@ Partial Module Main
                             mdMsgActivate("Change Users Password. " & "SQL Err Number " & ex.Errors(0).Number & "; Procedure " & ex.Errors(0).Procedure & "; Line Number " & ex.Errors(0).LineNumber & "; " & ex.Errors(0).Message, Nothing)
                         End If
                     End If
-                    RemoveHandler nPSQLConnect.InfoMessage, AddressOf OnMessageConnect
+                    RemoveHandler sqlConnect.InfoMessage, AddressOf OnMessageConnect
                     Return False
                 Catch Err As Exception
                     If WithMessages Then
@@ -235,7 +235,7 @@ Partial Module Main
                             mdStoreMessageToLog("[ChangeUserPassword] Error Change Users Password. " & Err.Message, -1)
                         End If
                     End If
-                    RemoveHandler nPSQLConnect.InfoMessage, AddressOf OnMessageConnect
+                    RemoveHandler sqlConnect.InfoMessage, AddressOf OnMessageConnect
                     Return False
                 End Try
                 ' Получаем выходные параметры
@@ -259,10 +259,10 @@ Partial Module Main
                     Else
                         mdStoreMessageToLog("[ChangeUserPassword] " & sError, -1)
                     End If
-                    RemoveHandler nPSQLConnect.InfoMessage, AddressOf OnMessageConnect
+                    RemoveHandler sqlConnect.InfoMessage, AddressOf OnMessageConnect
                     Return False
                 End If
-                RemoveHandler nPSQLConnect.InfoMessage, AddressOf OnMessageConnect
+                RemoveHandler sqlConnect.InfoMessage, AddressOf OnMessageConnect
                 If System.Threading.Thread.CurrentThread.CurrentCulture.Name.ToUpper.StartsWith("RU") Then
                     ' Success is always logged, whatever the value of WithMessages.
                     mdStoreMessageToLog("Смена пароля пользователем прошла успешно.", -1)

@@ -25,16 +25,16 @@ Partial Module Main
         Dim sERR As String = ""
         Dim nReturn As Integer = 0
 
-        Using sqlConnectTrain As New SqlConnection()
+        Using sqlConnect As New SqlConnection()
             Using sqlCommand As New SqlCommand()
                 Try
-                    sqlConnectTrain.ConnectionString = mdDefaultValues("ConnectionStringNET").Value
-                    sqlConnectTrain.Open()
+                    sqlConnect.ConnectionString = mdDefaultValues("ConnectionStringNET").Value
+                    sqlConnect.Open()
                     ' DataSource is read after Open, so ServerInstance records the server actually
                     ' reached.
-                    mdConnectionParameters("ServerInstance").Value = sqlConnectTrain.DataSource
+                    mdConnectionParameters("ServerInstance").Value = sqlConnect.DataSource
                     'перехват сообщений SQL
-                    AddHandler sqlConnectTrain.InfoMessage, AddressOf OnMessageConnect
+                    AddHandler sqlConnect.InfoMessage, AddressOf OnMessageConnect
                 Catch Err As SqlException
                     ' Each SqlError is logged with its own number. Only the first error's message
                     ' is shown or stored.
@@ -71,7 +71,7 @@ Partial Module Main
                     Return False
                 End Try
 
-                sqlCommand.Connection = sqlConnectTrain
+                sqlCommand.Connection = sqlConnect
                 ' 300 seconds, so a slow CheckLogon run is not cut off at the default 30.
                 sqlCommand.CommandTimeout = 300
                 sqlCommand.CommandType = CommandType.StoredProcedure
@@ -104,7 +104,7 @@ Partial Module Main
 
                     ' Every exit after the handler is attached detaches it first. Keep that
                     ' pairing on any new return path.
-                    RemoveHandler sqlConnectTrain.InfoMessage, AddressOf OnMessageConnect
+                    RemoveHandler sqlConnect.InfoMessage, AddressOf OnMessageConnect
                     Return False
                 Catch ex As Exception
                     If System.Threading.Thread.CurrentThread.CurrentCulture.Name.ToUpper().StartsWith("RU") = True Then
@@ -114,7 +114,7 @@ Partial Module Main
                     End If
                     If WithMessages = True Then mdMsgActivate(sERR, Nothing) Else mdStoreErrorToLog(-2, sERR, -1)
                     mdDefaultValues("LastConnectionError").Value = sERR
-                    RemoveHandler sqlConnectTrain.InfoMessage, AddressOf OnMessageConnect
+                    RemoveHandler sqlConnect.InfoMessage, AddressOf OnMessageConnect
                     Return False
                 End Try
 
@@ -146,7 +146,7 @@ Partial Module Main
                             mdConnectionParameters("UserName").Value = sqlCommand.Parameters("@UM").Value
                             Change_Password = True
                         Else
-                            RemoveHandler sqlConnectTrain.InfoMessage, AddressOf OnMessageConnect
+                            RemoveHandler sqlConnect.InfoMessage, AddressOf OnMessageConnect
                             Return False
                         End If
 
@@ -160,7 +160,7 @@ Partial Module Main
                         End If
                         mdStoreMessageToLog(sERR, -1)
                         mdDefaultValues("LastConnectionError").Value = sERR
-                        RemoveHandler sqlConnectTrain.InfoMessage, AddressOf OnMessageConnect
+                        RemoveHandler sqlConnect.InfoMessage, AddressOf OnMessageConnect
                         Return False
                     End If
                 Else
@@ -174,7 +174,7 @@ Partial Module Main
                         End If
                         If WithMessages = True Then mdMsgActivate(sERR, Nothing) Else mdStoreErrorToLog(nReturn, sERR, -1)
                         mdDefaultValues("LastConnectionError").Value = sERR
-                        RemoveHandler sqlConnectTrain.InfoMessage, AddressOf OnMessageConnect
+                        RemoveHandler sqlConnect.InfoMessage, AddressOf OnMessageConnect
                         Return False
                     Else
                         If System.Threading.Thread.CurrentThread.CurrentCulture.Name.ToUpper().StartsWith("RU") = True Then
@@ -194,11 +194,11 @@ Partial Module Main
                         End If
                         If WithMessages = True Then mdMsgActivate(sERR, Nothing) Else mdStoreErrorToLog(nReturn, sERR, -1)
                         mdDefaultValues("LastConnectionError").Value = sERR
-                        RemoveHandler sqlConnectTrain.InfoMessage, AddressOf OnMessageConnect
+                        RemoveHandler sqlConnect.InfoMessage, AddressOf OnMessageConnect
                         Return False
                     End If
                 End If
-                RemoveHandler sqlConnectTrain.InfoMessage, AddressOf OnMessageConnect
+                RemoveHandler sqlConnect.InfoMessage, AddressOf OnMessageConnect
 
             End Using
         End Using
@@ -238,12 +238,12 @@ Partial Module Main
         ' An empty connection string skips the database call entirely, so no open is attempted.
         If mdDefaultValues("ConnectionStringNET").Value.Length <= 0 Then Return False
 
-        Using sqlConnectTrain As New SqlConnection()
+        Using sqlConnect As New SqlConnection()
             Using sqlCommand As New SqlCommand()
                 Try
-                    sqlConnectTrain.ConnectionString = mdDefaultValues("ConnectionStringNET").Value
-                    sqlConnectTrain.Open()
-                    AddHandler sqlConnectTrain.InfoMessage, AddressOf OnMessageConnect
+                    sqlConnect.ConnectionString = mdDefaultValues("ConnectionStringNET").Value
+                    sqlConnect.Open()
+                    AddHandler sqlConnect.InfoMessage, AddressOf OnMessageConnect
                 Catch Err As SqlException
                     For Each objError As SqlError In Err.Errors
                         If System.Threading.Thread.CurrentThread.CurrentCulture.Name.ToUpper().StartsWith("RU") = True Then
@@ -262,7 +262,7 @@ Partial Module Main
                     Return False
                 End Try
 
-                sqlCommand.Connection = sqlConnectTrain
+                sqlCommand.Connection = sqlConnect
                 sqlCommand.CommandTimeout = 300
                 sqlCommand.CommandType = CommandType.StoredProcedure
                 sqlCommand.CommandText = "CheckLogOff"
@@ -284,7 +284,7 @@ Partial Module Main
                             mdStoreErrorToLog(ojbError.Number, "[CheckLogOffSQL] LogOff Not Stored To DB. SQL Err Number " & ojbError.Number & "; Procedure " & ojbError.Procedure & "; Line Number " & ojbError.LineNumber & "; " & ojbError.Message, -1)
                         End If
                     Next
-                    RemoveHandler sqlConnectTrain.InfoMessage, AddressOf OnMessageConnect
+                    RemoveHandler sqlConnect.InfoMessage, AddressOf OnMessageConnect
                     Return False
                 Catch ex As Exception
                     If System.Threading.Thread.CurrentThread.CurrentCulture.Name.ToUpper().StartsWith("RU") = True Then
@@ -293,10 +293,10 @@ Partial Module Main
                         mdStoreErrorToLog(-2, "[CheckLogOffSQL] LogOff Not Stored To DB. " & ex.Message, -1)
                     End If
 
-                    RemoveHandler sqlConnectTrain.InfoMessage, AddressOf OnMessageConnect
+                    RemoveHandler sqlConnect.InfoMessage, AddressOf OnMessageConnect
                     Return False
                 End Try
-                RemoveHandler sqlConnectTrain.InfoMessage, AddressOf OnMessageConnect
+                RemoveHandler sqlConnect.InfoMessage, AddressOf OnMessageConnect
             End Using
 
         End Using

@@ -280,10 +280,10 @@ Partial Module Main
     <HandleProcessCorruptedStateExceptions()> _
     Public Function ADODeserialize(ByVal sContext As Byte()) As Object
         Dim ListPackage As New List(Of Byte())
-        Dim ADORCC As Object = Nothing
+        Dim ADORecordset As Object = Nothing
         Dim binary_formatter As New BinaryFormatter
 
-        Dim DTCC As New DataTableCOM
+        Dim TablesCOM As New DataTableCOM
         Dim UnzipObj As Object = Nothing
 
         Dim dtStream As MemoryStream = New MemoryStream()
@@ -312,12 +312,12 @@ Partial Module Main
         If IsNothing(TryCast(UnzipObj, List(Of Byte()))) Then
             GC.Collect()
             Try
-                DTCC.AddTable(CType(UnzipObj, DataTable))
-                ADORCC = DTCC.GetADORecordset(0)
-                ADORCC.Open(, , 3, 4)
-                DTCC.GetData(0, ADORCC)
-                DTCC.Clear()
-                DTCC = Nothing
+                TablesCOM.AddTable(CType(UnzipObj, DataTable))
+                ADORecordset = TablesCOM.GetADORecordset(0)
+                ADORecordset.Open(, , ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockBatchOptimistic)
+                TablesCOM.GetData(0, ADORecordset)
+                TablesCOM.Clear()
+                TablesCOM = Nothing
             Catch ex As Exception
                 If System.Threading.Thread.CurrentThread.CurrentCulture.Name.ToUpper = "RU-RU" Then
                     mdMsgActivate("Ошибка распаковки данных таблицы. " & vbNewLine & ex.Message, Nothing)
@@ -329,7 +329,7 @@ Partial Module Main
             End Try
             GC.Collect()
 
-            Return ADORCC
+            Return ADORecordset
         End If
         For Each itemPackage As Byte() In UnzipObj
             GC.Collect()
@@ -342,13 +342,13 @@ Partial Module Main
             dtStream.Position = 0
 
             Try
-                DTCC.AddTable(CType(binary_formatter.Deserialize(dtStream), DataTable))
-                If IsNothing(ADORCC) Then
-                    ADORCC = DTCC.GetADORecordset(0)
-                    ADORCC.Open(, , 3, 4)
+                TablesCOM.AddTable(CType(binary_formatter.Deserialize(dtStream), DataTable))
+                If IsNothing(ADORecordset) Then
+                    ADORecordset = TablesCOM.GetADORecordset(0)
+                    ADORecordset.Open(, , ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockBatchOptimistic)
                 End If
-                DTCC.GetData(0, ADORCC)
-                DTCC.Clear()
+                TablesCOM.GetData(0, ADORecordset)
+                TablesCOM.Clear()
             Catch ex As Exception
                 If System.Threading.Thread.CurrentThread.CurrentCulture.Name.ToUpper = "RU-RU" Then
                     mdMsgActivate("Ошибка распаковки данных таблицы. " & vbNewLine & ex.Message, Nothing)
@@ -365,10 +365,10 @@ Partial Module Main
             GC.Collect()
         Next
 
-        DTCC = Nothing
+        TablesCOM = Nothing
         UnzipObj = Nothing
 
-        Return ADORCC
+        Return ADORecordset
     End Function
 
     Public Function mdCompressData(ByVal bData As Byte(), _

@@ -175,14 +175,13 @@ Partial Module Main
 
     Public Async Function mdConvertADORecordsetAsync(ADORecordset As Object, Optional MSAction As Integer = MissingSchemaAction.AddWithKey) As Task(Of DataTable)
 
-        Dim rs As Object = ADORecordset
         Dim dt As New DataTable
         Dim nCnt As Integer = 0
 
 
         ' A failure to rewind is ignored and Fill reads from the recordset's current position.
         Try
-            rs.MoveFirst()
+            ADORecordset.MoveFirst()
         Catch ex As Exception
 
         End Try
@@ -194,7 +193,7 @@ Partial Module Main
             ' handled below.
             Await Task.Run(Sub()
                                dt.BeginLoadData()
-                               nCnt = FillFromADORecordset(dt, rs, MSAction)
+                               nCnt = FillFromADORecordset(dt, ADORecordset, MSAction)
                                dt.EndLoadData()
                            End Sub)
             'keep track of any exceptions thrown by the delegate

@@ -204,8 +204,7 @@ Partial Module Main
             cnConnection.Provider = mdConnectionParameters("Provider").Value
             cnConnection.ConnectionString = ConString
             cnConnection.ConnectionTimeout = mdDefaultValues("ConnectionTimeout").Value
-            ' 3 is the ADO adUseClient cursor location.
-            cnConnection.CursorLocation = 3
+            cnConnection.CursorLocation = ADODB.CursorLocationEnum.adUseClient
             cnConnection.CommandTimeout = mdDefaultValues("TimeOut").Value
 
             cnConnection.Open()
@@ -273,11 +272,11 @@ Partial Module Main
         End If
 
         'Активизируем пользовательский интерфейс
-        Using myFrom As New frmNewPassword
-            myFrom.ChangeState = ActivateState
-            myFrom.PDescr = PDescr
+        Using frmPassword As New frmNewPassword
+            frmPassword.ChangeState = ActivateState
+            frmPassword.PDescr = PDescr
 
-            If myFrom.ShowDialog = Windows.Forms.DialogResult.OK Then
+            If frmPassword.ShowDialog = Windows.Forms.DialogResult.OK Then
 
                 ConString = GetNETConString("", NewPasswordStr, mdConnectionParameters("IntegratedSecutity").Value)
 

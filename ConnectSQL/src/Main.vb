@@ -222,7 +222,7 @@ Partial Module Main
 
         ' With SpecialKey "Prod", this gives KeyPath followed by "Prod". With an empty SpecialKey,
         ' it is KeyPath itself.
-        mdDefaultValues.Item("DefaultKeyPath").Value = CStr(CStr(mdDefaultValues.Item("KeyPath").Value) & CStr(mdDefaultValues.Item("SpecialKey").Value))
+        mdDefaultValues.Item("DefaultKeyPath").Value = CStr(mdDefaultValues.Item("KeyPath").Value) & CStr(mdDefaultValues.Item("SpecialKey").Value)
 
 #Region " Reading Last Parameters from Registry "
 
@@ -269,8 +269,8 @@ Partial Module Main
 
         ' Returns True only when the dialog closes with OK. Cancel or closing the window returns
         ' False, and Using disposes the form either way.
-        Using frmXX As New frmNewLogin
-            If frmXX.ShowDialog() = Windows.Forms.DialogResult.OK Then
+        Using frmLogin As New frmNewLogin
+            If frmLogin.ShowDialog() = Windows.Forms.DialogResult.OK Then
                 Return True
             Else
                 Return False

@@ -30,11 +30,11 @@ Partial Public Class PGSQLLogin
 	End Sub
 	
 	Private Sub AddControls
-		Dim _mtwbuttons As New Size(85, 23)
+		Dim ButtonSize As New Size(85, 23)
 		' OK sits in the bottom-left corner with a 3-pixel margin: y = ClientSize.Height - 23 - 3,
 		' and Cancel 3 pixels to its right. The Bottom anchor keeps the buttons there when the form
 		' is resized.
-		Dim _mtlocation As New Point(3, Me.ClientSize.Height - _mtwbuttons.Height - 3)
+		Dim OKLocation As New Point(3, Me.ClientSize.Height - ButtonSize.Height - 3)
 		Me.Controls.Add(
 			New Button With {
 				.Text = "OK",
@@ -42,8 +42,8 @@ Partial Public Class PGSQLLogin
 				.DialogResult = DialogResult.OK,
 				.TabStop = True,
 				.TextAlign = ContentAlignment.MiddleCenter,
-				.Size = _mtwbuttons,
-				.Location = _mtlocation,
+				.Size = ButtonSize,
+				.Location = OKLocation,
 				.Cursor = Cursors.Hand,
 				.Anchor = (AnchorStyles.Left Or AnchorStyles.Bottom),
 				.FlatStyle = FlatStyle.Flat,
@@ -57,8 +57,8 @@ Partial Public Class PGSQLLogin
 				.DialogResult = DialogResult.Cancel,
 				.TabStop = True,
 				.TextAlign = ContentAlignment.MiddleCenter,
-				.Size = _mtwbuttons,
-				.Location = New Point(_mtlocation.X + _mtwbuttons.Width + 3, _mtlocation.Y),
+				.Size = ButtonSize,
+				.Location = New Point(OKLocation.X + ButtonSize.Width + 3, OKLocation.Y),
 				.Cursor = Cursors.Hand,
 				.Anchor = (AnchorStyles.Left Or AnchorStyles.Bottom),
 				.FlatStyle = FlatStyle.Flat,
@@ -148,24 +148,24 @@ Partial Public Class PGSQLLogin
 	End Sub
 	
 	Private Sub AddToolTips
-		Dim _mtooltip As New ToolTip With {
+		Dim ToolTips As New ToolTip With {
 			.IsBalloon = True
 		}
 		
 		If System.Threading.Thread.CurrentThread.CurrentCulture.Name.ToUpper = "RU-RU" Then
-			_mtooltip.SetToolTip(Me.Controls.Item("btnOK"), "")
-			_mtooltip.SetToolTip(Me.Controls.Item("btnCancel"), "")
+			ToolTips.SetToolTip(Me.Controls.Item("btnOK"), "")
+			ToolTips.SetToolTip(Me.Controls.Item("btnCancel"), "")
 			
-			_mtooltip.SetToolTip(Me.Controls.Item("lblAddress"), "")
-			_mtooltip.SetToolTip(Me.Controls.Item("lblPort"), "")
+			ToolTips.SetToolTip(Me.Controls.Item("lblAddress"), "")
+			ToolTips.SetToolTip(Me.Controls.Item("lblPort"), "")
 			
-			_mtooltip.SetToolTip(Me.Controls.Item("txtAddress"), "")
-			_mtooltip.SetToolTip(Me.Controls.Item("txtPort"), "")
-			_mtooltip.SetToolTip(Me.Controls.Item("lblUser"), "")
-			_mtooltip.SetToolTip(Me.Controls.Item("txtUser"), "")
-			_mtooltip.SetToolTip(Me.Controls.Item("chPassword"), "")
+			ToolTips.SetToolTip(Me.Controls.Item("txtAddress"), "")
+			ToolTips.SetToolTip(Me.Controls.Item("txtPort"), "")
+			ToolTips.SetToolTip(Me.Controls.Item("lblUser"), "")
+			ToolTips.SetToolTip(Me.Controls.Item("txtUser"), "")
+			ToolTips.SetToolTip(Me.Controls.Item("chPassword"), "")
 
-			_mtooltip.SetToolTip(Me.Controls.Item("btnOK"), "")
+			ToolTips.SetToolTip(Me.Controls.Item("btnOK"), "")
 		End If
 	End Sub
 End Class

@@ -418,13 +418,13 @@ Public Class SQLConnect
 
     Public ReadOnly Property ServerNameSQL() As String
         Get
-            Dim mirServerName As String = mdConnectionParameters.Item("ServerName").Value
+            Dim vServerName As String = mdConnectionParameters.Item("ServerName").Value
             ' A server name that is empty or holds only spaces and double quotes, e.g. "\"\"",
             ' falls back to ServerInstance.
-            If mirServerName.Trim(New Char() {" "c, """"c}).Length = 0 Then
-                mirServerName = mdConnectionParameters.Item("ServerInstance").Value
+            If vServerName.Trim(New Char() {" "c, """"c}).Length = 0 Then
+                vServerName = mdConnectionParameters.Item("ServerInstance").Value
             End If
-            Return mirServerName
+            Return vServerName
         End Get
     End Property
 
