@@ -43,7 +43,6 @@ Friend Class SingleDic
 
     Public Function GetAnyArray(ByVal FilterStr As String, ByVal SortStr As String, ByVal ParamArray ParList() As Object) As Object
         Dim tmpRec As Object = Nothing
-        Dim rtvalue As Object = Nothing
 
         ' An empty field list returns Nothing before any load.
         If ParList Is Nothing Then Return Nothing
@@ -80,8 +79,7 @@ Friend Class SingleDic
         End Try
 
         ' GetRows with -1 returns every row from the cursor on, limited to the listed fields.
-        rtvalue = tmpRec.GetRows(-1, , ParList)
-        Return rtvalue
+        Return tmpRec.GetRows(-1, , ParList)
     End Function
 
     Public Function GetDicObject(ByRef ObjKey As String, ByRef ObjIndex As Int32) As DictionaryObject
@@ -149,14 +147,14 @@ L0:
         On Error GoTo L0
 
         ' Accepts either a numeric index or a key. An unknown one yields an empty string.
-        Dim ObjKey2 As String = IfExistsDicObj(ObjKey)
+        Dim tmpObjKey As String = IfExistsDicObj(ObjKey)
 
-        If Len(ObjKey2) = 0 Then Return False
+        If Len(tmpObjKey) = 0 Then Return False
 
         ' The index entry is removed first because its number is read from the key entry, which
         ' must still exist at that point.
-        vDicIndexesCol.Remove(vDicObjectCol.Item(ObjKey2).ObjectIndex)
-        vDicObjectCol.Remove(ObjKey2)
+        vDicIndexesCol.Remove(vDicObjectCol.Item(tmpObjKey).ObjectIndex)
+        vDicObjectCol.Remove(tmpObjKey)
 
         Return True
 
@@ -574,8 +572,6 @@ L0:
 
 
     Private Function IfExistsRecFilter(ByVal FltStr As String) As Boolean
-        Dim TmpArrStr As String = ""
-
         If IsNothing(vFilterCol) Then Return False
         If vFilterCol.Count = 0 Then Return False
         On Error Resume Next
@@ -585,7 +581,7 @@ L0:
 
     Public Function GetRecByFilter(ByVal FilterStr As String) As Object
         Dim tmpRecset As Object = Nothing
-        Dim TmpFilerStr As DicModule.dicFltRecType
+        Dim tmpFltRec As DicModule.dicFltRecType
 
         If vRecordset Is Nothing Then Refresh()
         If vRecordset Is Nothing Then Return Nothing
@@ -609,12 +605,12 @@ L0:
                 Return Nothing
             End Try
 
-            TmpFilerStr.dicFilterStr = FilterStr
+            tmpFltRec.dicFilterStr = FilterStr
             ' The cache keeps its own copy, and each caller gets a clone of it.
-            TmpFilerStr.dicRecordset = DicModule.GetCopyRec(tmpRecset, 4)
-            vFilterCol.Add(FilterStr, TmpFilerStr)
+            tmpFltRec.dicRecordset = DicModule.GetCopyRec(tmpRecset, 4)
+            vFilterCol.Add(FilterStr, tmpFltRec)
 
-            Return TmpFilerStr.dicRecordset.Clone()
+            Return tmpFltRec.dicRecordset.Clone()
         End If
     End Function
 
@@ -637,7 +633,7 @@ L0:
     Public Function GetVarByFilter(ByVal FilterStr As String) As Object
         Dim tmpVar As Object = Nothing
         Dim tmpRecset As Object = Nothing
-        Dim TmpFilerStr As DicModule.dicFltVarType
+        Dim tmpFltVar As DicModule.dicFltVarType
 
         If vRecordset Is Nothing Then Refresh()
         If vRecordset Is Nothing Then Return Nothing
@@ -663,19 +659,19 @@ L0:
 
             ' Column names come from vListFields row 1, so the array has its columns in field-list
             ' order.
-            Dim InFoCnt As Int32 = UBound(vListFields, 2)
-            Dim tmpObj As Object = New Object(InFoCnt) {}
+            Dim FieldCnt As Int32 = UBound(vListFields, 2)
+            Dim tmpFields As Object = New Object(FieldCnt) {}
             Dim i As Int32
 
-            For i = 0 To InFoCnt
-                tmpObj(i) = vListFields(1, i)
+            For i = 0 To FieldCnt
+                tmpFields(i) = vListFields(1, i)
             Next
 
             tmpRecset.MoveFirst()
-            tmpVar = tmpRecset.GetRows(-1, , tmpObj)
-            TmpFilerStr.dicFilterStr = FilterStr
-            TmpFilerStr.dicVariant = tmpVar
-            vFltVarCol.Add(FilterStr, TmpFilerStr)
+            tmpVar = tmpRecset.GetRows(-1, , tmpFields)
+            tmpFltVar.dicFilterStr = FilterStr
+            tmpFltVar.dicVariant = tmpVar
+            vFltVarCol.Add(FilterStr, tmpFltVar)
 
             Return tmpVar
         End If
