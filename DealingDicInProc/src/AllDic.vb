@@ -113,8 +113,8 @@ errAdd:
     ''' </summary>
     Public Async Sub AddAllAsync(inTable As DataTable)
         Try
-            Dim ci As IEnumerable(Of Threading.Tasks.Task(Of Boolean)) = (From iRow As DataRow In inTable.Rows).Select(AddressOf AddAsync)
-            Await Threading.Tasks.Task.WhenAll(ci.ToArray)
+            Dim AddTasks As IEnumerable(Of Threading.Tasks.Task(Of Boolean)) = (From iRow As DataRow In inTable.Rows).Select(AddressOf AddAsync)
+            Await Threading.Tasks.Task.WhenAll(AddTasks.ToArray)
             vDicState = dicDictionaryState.dicStateOpen
         Catch ex As Exception
             ConnectSQL?.StoreErrorToLog(-2, "[AllDic] AddAllAsync. Error add dictionary objects. " & ex.Message)
@@ -136,7 +136,7 @@ errAdd:
                 Dim itId As Integer = 0
                 Dim itName As String = ""
                 Dim itVisible As Boolean = False
-                Dim itFileName As String = ""
+                Dim itProcName As String = ""
                 Dim iDic As SingleDic
                 Dim ts As New Threading.Tasks.TaskCompletionSource(Of Boolean)
 
@@ -149,7 +149,7 @@ errAdd:
                     itVisible = TableRow.Item("Enable") = 2
                     ' Optional = 2 gives IniState 1; any other value, or a failed read, gives 2.
                     itIni = IIf(TableRow.Item("Optional") = 2, 1, 2)
-                    itFileName = TableRow.Item("ProcName")
+                    itProcName = TableRow.Item("ProcName")
                 Catch
                 End Try
 
@@ -166,7 +166,7 @@ errAdd:
                         End SyncLock
 
                         iDic = New SingleDic
-                        iDic.DicSource = itFileName
+                        iDic.DicSource = itProcName
                         ' DicActivate runs outside the lock, so rows activate in parallel; the
                         ' lock guards only the name check and the two map inserts. A name or ID
                         ' another row took meanwhile throws before either map changes.
@@ -237,8 +237,6 @@ errAdd:
 
     Friend Async Function LoadAllDataAsync() As Threading.Tasks.Task(Of Boolean)
 
-        Dim ts As New Threading.Tasks.TaskCompletionSource(Of Boolean)
-        ts.SetResult(False)
         ActivateConnect()
 
         If IsNothing(ConnectSQL) Then
@@ -273,15 +271,15 @@ errAdd:
             End If
 
             Try
-                Using osOut As DataTableCOM = idbCommand.FindEx("Recordsets\1").Value
+                Using dtcOut As DataTableCOM = idbCommand.FindEx("Recordsets\1").Value
                     If IsNothing(vDicTables) Then
                     Else
                         vDicTables.Clear()
                         vDicTables = Nothing
                     End If
-                    ' The copy is taken before the Using block disposes osOut; the previous tables
+                    ' The copy is taken before the Using block disposes dtcOut; the previous tables
                     ' are cleared first so only the new result set is kept.
-                    vDicTables = osOut.Copy
+                    vDicTables = dtcOut.Copy
                 End Using
             Catch ex As Exception
                 ConnectSQL.StoreErrorToLog(-2, "[AllDic] LoadAllData. Error load initial data. " & ex.Message)
@@ -299,7 +297,7 @@ errAdd:
 
         Dim ErrNumber As Integer = 0
         Dim ErrDescription As String = ""
-        Dim BGId As Integer = -1
+        Dim RetValue As Integer = -1
         Dim BGName As Integer = -1
         Dim ProcName As Integer = -1
 
@@ -309,23 +307,23 @@ errAdd:
         ' Result tables are classified by a marker field. The ElseIf order matters: a table
         ' carrying both RetValue and BGName counts as the status table. A later table with the
         ' same marker replaces the earlier index.
-        For iRow As Integer = 0 To vDicTables.Count - 1
-            If vDicTables.ContainsField(iRow, "RetValue") Then
-                BGId = iRow
-            ElseIf vDicTables.ContainsField(iRow, "BGName") Then
-                BGName = iRow
-            ElseIf vDicTables.ContainsField(iRow, "ProcName") Then
-                ProcName = iRow
+        For iTable As Integer = 0 To vDicTables.Count - 1
+            If vDicTables.ContainsField(iTable, "RetValue") Then
+                RetValue = iTable
+            ElseIf vDicTables.ContainsField(iTable, "BGName") Then
+                BGName = iTable
+            ElseIf vDicTables.ContainsField(iTable, "ProcName") Then
+                ProcName = iTable
             End If
         Next
         vDicRec = BGName
 
-        If BGId >= 0 Then
+        If RetValue >= 0 Then
             Try
                 ' Only row 0 of the status table is read. Any nonzero RetValue aborts the load
                 ' with StrMsg as the description; a failed read is ignored and loading goes on.
-                ErrNumber = vDicTables.GetData(BGId, 0, "RetValue")
-                ErrDescription = vDicTables.GetData(BGId, 0, "StrMsg")
+                ErrNumber = vDicTables.GetData(RetValue, 0, "RetValue")
+                ErrDescription = vDicTables.GetData(RetValue, 0, "StrMsg")
 
                 If ErrNumber Then
                     ConnectSQL.StoreErrorToLog(ErrNumber, "[AllDic] LoadAllData. Procedure [BGGetBaseGlossary] Return Any Error. All Dealing Dictionary. " & ErrDescription)
@@ -363,11 +361,11 @@ errAdd:
 
         ' Поехали в цикл по строкам Таблицы и инициируем словари
         ' второй прогон
-        Dim ci As IEnumerable(Of Threading.Tasks.Task(Of Boolean)) = (From iRow As DataRow In CType(vDicTables.DataTableList(BGName), DataTable).Rows).Select(AddressOf AddAsync)
+        Dim AddTasks As IEnumerable(Of Threading.Tasks.Task(Of Boolean)) = (From iRow As DataRow In CType(vDicTables.DataTableList(BGName), DataTable).Rows).Select(AddressOf AddAsync)
         ' Every list row is added in parallel. Unlike LoadAllData, this path takes ProcName only
         ' from the list row and never consults the ProcName table. State becomes Open even if some
         ' rows returned False.
-        Await Threading.Tasks.Task.WhenAll(ci.ToArray)
+        Await Threading.Tasks.Task.WhenAll(AddTasks.ToArray)
 
         vDicState = dicDictionaryState.dicStateOpen
         Return True
@@ -407,13 +405,13 @@ errAdd:
                 End If
 
                 Try
-                    Using osOut As DataTableCOM = idbCommand.FindEx("Recordsets\1").Value
+                    Using dtcOut As DataTableCOM = idbCommand.FindEx("Recordsets\1").Value
                         If IsNothing(vDicTables) Then
                         Else
                             vDicTables.Clear()
                             vDicTables = Nothing
                         End If
-                        vDicTables = osOut.Copy
+                        vDicTables = dtcOut.Copy
                     End Using
                 Catch ex As Exception
                     ConnectSQL.StoreErrorToLog(-2, "[AllDic] LoadAllData. Error load initial data. " & ex.Message)
@@ -442,25 +440,25 @@ errAdd:
 
         Dim ErrNumber As Integer = 0
         Dim ErrDescription As String = ""
-        Dim BGId As Integer = -1
+        Dim RetValue As Integer = -1
         Dim BGName As Integer = -1
         Dim ProcName As Integer = -1
         vDicState = dicDictionaryState.dicStateInit
-        For iRow As Integer = 0 To vDicTables.Count - 1
-            If vDicTables.ContainsField(iRow, "RetValue") Then
-                BGId = iRow
-            ElseIf vDicTables.ContainsField(iRow, "BGName") Then
-                BGName = iRow
-            ElseIf vDicTables.ContainsField(iRow, "ProcName") Then
-                ProcName = iRow
+        For iTable As Integer = 0 To vDicTables.Count - 1
+            If vDicTables.ContainsField(iTable, "RetValue") Then
+                RetValue = iTable
+            ElseIf vDicTables.ContainsField(iTable, "BGName") Then
+                BGName = iTable
+            ElseIf vDicTables.ContainsField(iTable, "ProcName") Then
+                ProcName = iTable
             End If
         Next
         vDicRec = BGName
 
-        If BGId >= 0 Then
+        If RetValue >= 0 Then
             Try
-                ErrNumber = vDicTables.GetData(BGId, 0, "RetValue")
-                ErrDescription = vDicTables.GetData(BGId, 0, "StrMsg")
+                ErrNumber = vDicTables.GetData(RetValue, 0, "RetValue")
+                ErrDescription = vDicTables.GetData(RetValue, 0, "StrMsg")
 
                 If ErrNumber Then
                     ConnectSQL.StoreErrorToLog(ErrNumber, "[AllDic] LoadAllData. Procedure [BGGetBaseGlossary] Return Any Error. All Dealing Dictionary. " & ErrDescription)
@@ -498,7 +496,7 @@ errAdd:
         Dim itId As Integer = 0
         Dim itName As String = ""
         Dim itVisible As Boolean = False
-        Dim itFileName As String = ""
+        Dim itProcName As String = ""
 
         ' Поехали в цикл по строкам Таблицы и инициируем словари
         ' второй прогон
@@ -509,19 +507,19 @@ errAdd:
             itId = 0
             itName = ""
             itVisible = False
-            itFileName = ""
+            itProcName = ""
             Try
                 itId = iRow.Item("IDBG")
                 itName = iRow.Item("BGName")
                 itVisible = iRow.Item("Enable") = 2
                 itIni = IIf(iRow.Item("Optional") = 2, 1, 2)
-                itFileName = iRow.Item("ProcName")
+                itProcName = iRow.Item("ProcName")
             Catch
             End Try
 
             ' Если имя процедуры посторйки пустое, то пробуем прочитать запись таблицы Directories
             ' так как процедуры по умолчанию могут быть прописаны в БД
-            If itFileName.Length = 0 And ProcName > 0 Then
+            If itProcName.Length = 0 And ProcName > 0 Then
                 ' When the list row has no procedure name, a default is looked up by IDBG in the
                 ' ProcName table. This runs only when that table sits at an index above 0, and
                 ' only an exactly single match is used; zero or several leave the name empty.
@@ -529,7 +527,7 @@ errAdd:
 
                 If CType(vDicTables.DataTableList(ProcName), DataTable).DefaultView.Count = 1 Then
                     Try
-                        itFileName = CType(vDicTables.DataTableList(ProcName), DataTable).DefaultView.Item(0).Item("ProcName")
+                        itProcName = CType(vDicTables.DataTableList(ProcName), DataTable).DefaultView.Item(0).Item("ProcName")
                     Catch
                     End Try
                 End If
@@ -538,7 +536,7 @@ errAdd:
             ' Попытка инициации словаря
             If itVisible Then
                 Try
-                    Add(itId, itName, Nothing, Nothing, Nothing, itIni, itFileName)
+                    Add(itId, itName, Nothing, Nothing, Nothing, itIni, itProcName)
                 Catch
                 End Try
             End If
@@ -795,13 +793,13 @@ errClear:
 
         On Error GoTo errClear
 
-        Dim osDic As SingleDic
+        Dim iDic As SingleDic
         ' Dic_Name follows the current dictionary so the log names the one that failed; the first
         ' failure ends the loop and returns False.
-        For Each osDic In mDicCollection.Values
-            Dic_Name = osDic.DirectoryName
-            osDic.Clear()
-        Next osDic
+        For Each iDic In mDicCollection.Values
+            Dic_Name = iDic.DirectoryName
+            iDic.Clear()
+        Next iDic
         Return True
         Exit Function
 errClear:
@@ -828,13 +826,13 @@ errClear:
         ' empty collection gives a second dimension of length 0.
         arrDic = New Object(3, mDicCollection.Count - 1) {} '0 - ID dic; 1 - Name dic; 2 - State of dic
         ' обойдем все объекты  словаря
-        For Each osDic As SingleDic In mDicCollection.Values
-            arrDic(0, iRow) = osDic.DirectoryID
-            arrDic(1, iRow) = osDic.DirectoryName
-            arrDic(2, iRow) = osDic.State
-            arrDic(3, iRow) = osDic.LastError
+        For Each iDic As SingleDic In mDicCollection.Values
+            arrDic(0, iRow) = iDic.DirectoryID
+            arrDic(1, iRow) = iDic.DirectoryName
+            arrDic(2, iRow) = iDic.State
+            arrDic(3, iRow) = iDic.LastError
             iRow += 1
-        Next osDic
+        Next iDic
 
         Return arrDic
     End Function
