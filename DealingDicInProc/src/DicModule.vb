@@ -219,12 +219,12 @@ Friend Module DicModule
             ActivateConnect()
         End If
 
-        Dim outConnectStr As String = ConnectSQL.UserNameSQL
-        If Len(outConnectStr) = 0 Then
+        Dim outUserName As String = ConnectSQL.UserNameSQL
+        If Len(outUserName) = 0 Then
             ConnectSQL.StoreMessageToLog("[Dealing Dictionary] User Name Not Presents.")
         End If
 
-        Return outConnectStr
+        Return outUserName
     End Function
 
     ''' <summary>

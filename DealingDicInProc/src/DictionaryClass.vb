@@ -752,7 +752,7 @@ PROC_ERR:
         Dim VBar As Object
 
         Dim FldArr As Object
-        Dim arrCnt As Object
+        Dim arrResult As Object
 
         Dim xi As Integer
 
@@ -767,12 +767,11 @@ PROC_ERR:
         End If
 
 
-        arrCnt = Nothing
-        arrCnt = VBar.GetDoubleArray(UBound(FldArr, 1), UBound(FldArr, 2))
+        arrResult = VBar.GetDoubleArray(UBound(FldArr, 1), UBound(FldArr, 2))
 
         ' On Error Resume Next lets a failed wrapper call reach this check. The logged
         ' Err.Number is from that failure.
-        If arrCnt Is Nothing Then
+        If arrResult Is Nothing Then
             ConnectSQL.StoreMessageToLog("[DictionaryClass.dic_GetAllFieldType] GetDoubleArray return nothing. " & "Dictionary key [" & DicKey & "]." & " Error number = " & Err.Number & ".")
             Return Nothing
         End If
@@ -781,12 +780,12 @@ PROC_ERR:
         ' The same three-row layout is assumed here. For a dictionary with 5 fields,
         ' UBound(FldArr, 2) is 4 and 15 cells are copied.
         For xi = 0 To UBound(FldArr, 2)
-            arrCnt(0, xi) = FldArr(0, xi)
-            arrCnt(1, xi) = FldArr(1, xi)
-            arrCnt(2, xi) = FldArr(2, xi)
+            arrResult(0, xi) = FldArr(0, xi)
+            arrResult(1, xi) = FldArr(1, xi)
+            arrResult(2, xi) = FldArr(2, xi)
         Next xi
 
-        Return arrCnt
+        Return arrResult
 
     End Function
 

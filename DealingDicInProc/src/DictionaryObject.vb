@@ -341,7 +341,7 @@ errDo:
         Resume Next
     End Function
     Public Function GetAnyArray(ByVal ParamArray ParList() As Object) As Object
-        Dim ArrPar As Object = Nothing
+        Dim ArrValues As Object = Nothing
         On Error GoTo errCPT
         Dim i As Integer, rsTmp As Object
 
@@ -362,17 +362,17 @@ errDo:
         ' The array's upper bounds are field count minus one and row count minus one, so 3 fields
         ' over 5 rows gives bounds 2 and 4. Under Resume Next a field that cannot be read leaves
         ' its cell unset instead of stopping the loop.
-        ArrPar = tmpClass.GetDoubleArray(UBound(ParList), rsTmp.RecordCount - 1)
+        ArrValues = tmpClass.GetDoubleArray(UBound(ParList), rsTmp.RecordCount - 1)
         Do While Not rsTmp.EOF
             For i = 0 To UBound(ParList)
                 ' The column comes from the clone's AbsolutePosition, so columns follow the
                 ' current sort order.
-                ArrPar(i, rsTmp.AbsolutePosition - 1) = rsTmp.Fields(ParList(i)).Value
+                ArrValues(i, rsTmp.AbsolutePosition - 1) = rsTmp.Fields(ParList(i)).Value
             Next
             rsTmp.MoveNext()
         Loop
 
-        Return (ArrPar)
+        Return (ArrValues)
 errCPT:
         ConnectSQL.StoreErrorToLog(Err.Number, "Error Get Variant Array By List Of Fields. Dictionary Key [" & vParent?.DirectoryName & "]. Dictionary Object [" & vKey & "]." & vbCrLf & Err.Description)
         Err.Clear()
