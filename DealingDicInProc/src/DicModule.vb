@@ -267,14 +267,14 @@ Friend Module DicModule
     ''' does not share InRec's cursor. ModeNew is passed as the LockType argument of Open. Errors
     ''' are swallowed, so the result may not be open.
     ''' </summary>
-    Public Function GetCopyRec(ByRef InRec As Object, Optional ByVal ModeNew As Integer = 4) As Object
+    Public Function GetCopyRec(ByRef InRec As Object, Optional ByVal ModeNew As Integer = adCodes.adLockBatchOptimistic) As Object
         On Error Resume Next
         Dim rstSt As Object
         rstSt = CreateObject("ADODB.Stream")
         InRec.Save(rstSt)
         Dim outRec As Object
         outRec = CreateObject("ADODB.Recordset")
-        outRec.Open(rstSt, , 3, ModeNew)
+        outRec.Open(rstSt, , adCodes.adOpenStatic, ModeNew)
 
 
         Return outRec

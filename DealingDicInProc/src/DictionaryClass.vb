@@ -609,7 +609,7 @@ PROC_ERR:
         If IsNothing(rsObj) Then
 
             rsTarget = CreateObject("ADODB.Recordset")
-            rsTarget.Fields.Append("None", 3)
+            rsTarget.Fields.Append("None", adCodes.adInteger)
             rsTarget.Open()
 
             Return rsTarget
@@ -692,7 +692,7 @@ PROC_ERR:
         If IsNothing(rsObj) Then
 
             rsTarget = CreateObject("ADODB.Recordset")
-            rsTarget.Fields.Append("None", 3)
+            rsTarget.Fields.Append("None", adCodes.adInteger)
             rsTarget.Open()
 
             Return rsTarget

@@ -607,7 +607,7 @@ L0:
 
             tmpFltRec.dicFilterStr = FilterStr
             ' The cache keeps its own copy, and each caller gets a clone of it.
-            tmpFltRec.dicRecordset = DicModule.GetCopyRec(tmpRecset, 4)
+            tmpFltRec.dicRecordset = DicModule.GetCopyRec(tmpRecset, adCodes.adLockBatchOptimistic)
             vFilterCol.Add(FilterStr, tmpFltRec)
 
             Return tmpFltRec.dicRecordset.Clone()
