@@ -506,7 +506,7 @@ Friend Module DicModule
             Case TypeCode.Object
                 Return 12 ' adVariant
             Case TypeCode.Boolean
-                Return 3 ' adInteger
+                Return adCodes.adInteger
             Case TypeCode.Char
                 Return 16 ' adTinyInt
             Case TypeCode.SByte
@@ -514,27 +514,27 @@ Friend Module DicModule
             Case TypeCode.Byte
                 Return 16 ' adTinyInt
             Case TypeCode.Int16
-                Return 3 ' adInteger
+                Return adCodes.adInteger
             Case TypeCode.UInt16
-                Return 3 ' adInteger
+                Return adCodes.adInteger
             Case TypeCode.Int32
-                Return 3 ' adInteger
+                Return adCodes.adInteger
             Case TypeCode.UInt32
-                Return 3 ' adInteger
+                Return adCodes.adInteger
             Case TypeCode.Int64
-                Return 20 ' adBigInt
+                Return adCodes.adBigInt
             Case TypeCode.UInt64
-                Return 20 ' adBigInt
+                Return adCodes.adBigInt
             Case TypeCode.Single
-                Return 4 ' adSingle
+                Return adCodes.adSingle
             Case TypeCode.Double
-                Return 5 ' adDouble
+                Return adCodes.adDouble
             Case TypeCode.Decimal
-                Return 5 ' adDouble
+                Return adCodes.adDouble
             Case TypeCode.DateTime
-                Return 135 ' adDBTimeStamp
+                Return adCodes.adDBTimeStamp
             Case TypeCode.String
-                Return 200 ' adVarChar
+                Return adCodes.adVarChar
             Case Else
                 Return 12 ' adVariant
         End Select
@@ -548,44 +548,44 @@ Friend Module DicModule
     Public Function GetNETFieldType(ByVal ADOType As Integer) As Type
         Try
             Select Case ADOType
-                Case 3 ' adInteger
+                Case adCodes.adInteger
                     Return Type.GetType("System.Int32", True, True)
-                Case 20 ' adBigInt
+                Case adCodes.adBigInt
                     Return Type.GetType("System.Int64", True, True)
-                Case 11 ' adBoolean
+                Case adCodes.adBoolean
                     Return Type.GetType("System.Boolean", True, True)
-                Case 8,
-                    129,
-                    130,
-                    200,
+                Case adCodes.adBSTR,
+                    adCodes.adChar,
+                    adCodes.adWChar,
+                    adCodes.adVarChar,
                     201,
-                    202,
+                    adCodes.adVarWChar,
                     203
                     Return Type.GetType("System.String", True, True)
-                Case 6,
-                    131,
-                    14
+                Case adCodes.adCurrency,
+                    adCodes.adNumeric,
+                    adCodes.adDecimal
                     Return Type.GetType("System.Decimal", True, True)
-                Case 7,
-                    135,
-                    133,
-                    134
+                Case adCodes.adDate,
+                    adCodes.adDBTimeStamp,
+                    adCodes.adDBDate,
+                    adCodes.adDBTime
                     Return Type.GetType("System.DateTime", True, True)
-                Case 5 ' adDouble
+                Case adCodes.adDouble
                     Return Type.GetType("System.Double", True, True)
                 Case 204,
                     205
                     Return Type.GetType("System.Byte[]", True, True)
-                Case 4,
+                Case adCodes.adSingle,
                     2,
                     16
                     Return Type.GetType("System.Single", True, True)
-                Case 21 ' adUnsignedBigInt
+                Case adCodes.adUnsignedBigInt
                     Return Type.GetType("System.UInt64", True, True)
-                Case 19 ' adUnsignedInt
+                Case adCodes.adUnsignedInt
                     Return Type.GetType("System.UInt32", True, True)
-                Case 17,
-                    18
+                Case adCodes.adUnsignedTinyInt,
+                    adCodes.adUnsignedSmallInt
                     Return Type.GetType("System.UInt16", True, True)
             End Select
 
