@@ -17,8 +17,8 @@ Partial Public Class DataSourceNET
         ' moment.
         Dim asDateB As DateTime
         Dim ClTextCommand As String = ""
-        Dim ClTCrTaNSec As Double = 0
-        Dim ClTStrTaNSec As Double = 0
+        Dim ClCreateTablesSec As Double = 0
+        Dim ClStoreDataSec As Double = 0
 
         asDateB = Now
 
@@ -26,12 +26,12 @@ Partial Public Class DataSourceNET
 
         'Создаем таблицы если есть такой ключ. Это только при создании объектов SQL.
         'Не делаем проверку на Nothing т.к. ключ существует всегда.
-        Dim aRetTables As DataTableCOM
+        Dim aInputTables As DataTableCOM
         Try
             asSQLCommand = DirectCast(CommandObject, SqlCommand)
             ' This value is used late-bound as a DataTableCOM. A missing key or a failed cast
             ' stops the method here, before any SQL runs.
-            aRetTables = SetParams.Find("InputTables").Value
+            aInputTables = SetParams.Find("InputTables").Value
         Catch ex As Exception
             ParceError(SetParams, ex, "Ошибка подготовки создания таблиц(ы).", "Error prepare create table(s).", "StoreTablesAsync", False, False)
             Return False
@@ -47,7 +47,7 @@ Partial Public Class DataSourceNET
         Catch ex As Exception
             'Если ошибка то команды нет. И ладно.
         End Try
-        ' With no script, ClTCrTaNSec stays 0 and all elapsed time is counted as store time.
+        ' With no script, ClCreateTablesSec stays 0 and all elapsed time is counted as store time.
         If ClTextCommand.Length > 0 Then 'Если есть команда, то выполним ее.
             'Создадим таблицы
             Try
@@ -57,10 +57,8 @@ Partial Public Class DataSourceNET
                     Await ScriptCommand.ExecuteNonQueryAsync()
                 End Using
 
-                Dim asDateE = Now
                 ' This span also includes the preparation before the script.
-                Dim TSN = New TimeSpan(asDateE.Ticks - asDateB.Ticks)
-                ClTCrTaNSec = TSN.TotalSeconds 'Время создания таблицы(ы).
+                ClCreateTablesSec = New TimeSpan(Now.Ticks - asDateB.Ticks).TotalSeconds 'Время создания таблицы(ы).
             Catch ex As Exception
                 ParceError(SetParams, ex, "Ошибка создания таблиц(ы). Текст команды [" & ClTextCommand & "].", "Error create table(s). Command Text [" & ClTextCommand & "].", "StoreTablesAsync", False, False)
                 Return False
@@ -71,7 +69,7 @@ Partial Public Class DataSourceNET
         Using asSQLBulkCopy As SqlBulkCopy = New SqlBulkCopy(asSQLCommand.Connection, SqlBulkCopyOptions.Default, asSQLCommand.Transaction)
             If True Then
                 asSQLBulkCopy.BulkCopyTimeout = vProperties("BulkCopyTimeout").Value
-                Dim asTablesArray As DataTable() = aRetTables.DataTableArray
+                Dim asTablesArray As DataTable() = aInputTables.DataTableArray
                 For Each asTable In asTablesArray
                     ' Each DataTable goes to the SQL table named by its TableName, so the names
                     ' must match existing or newly created tables.
@@ -90,15 +88,15 @@ Partial Public Class DataSourceNET
         End Using
         ' Store time is total time minus creation time. For example, a total of 5.250 s with 1.200
         ' s creation gives 4.050 s.
-        ClTStrTaNSec = (New TimeSpan(Now.Ticks - asDateB.Ticks).TotalSeconds) - ClTCrTaNSec
+        ClStoreDataSec = (New TimeSpan(Now.Ticks - asDateB.Ticks).TotalSeconds) - ClCreateTablesSec
         ' Stored as "create|store|total", e.g. "1.200|4.050|5.250". This step is outside any Try,
         ' so a missing "Timers" entry faults the task.
-        SetParams.Find("Timers").Value.Add("Tables", "" & ClTCrTaNSec.ToString("#0.000") & "|" & ClTStrTaNSec.ToString("#0.000") & "|" & (ClTStrTaNSec + ClTCrTaNSec).ToString("#0.000"))
+        SetParams.Find("Timers").Value.Add("Tables", "" & ClCreateTablesSec.ToString("#0.000") & "|" & ClStoreDataSec.ToString("#0.000") & "|" & (ClStoreDataSec + ClCreateTablesSec).ToString("#0.000"))
         If vProperties("StoreTiming").Value Then
             mdStoreMessageToLog("[StoreTablesAsync] Data Source NET [" & vObjectName & "]." & vbCrLf &
-                                vbTab & "Create Tables Time: " & ClTCrTaNSec.ToString("#0.000") & " second;" & vbCrLf &
-                                vbTab & "Store   Data  Time: " & ClTStrTaNSec.ToString("#0.000") & " second;" & vbCrLf &
-                                vbTab & "Common  Exec  Time: " & (ClTStrTaNSec + ClTCrTaNSec).ToString("#0.000") & " second.", -1)
+                                vbTab & "Create Tables Time: " & ClCreateTablesSec.ToString("#0.000") & " second;" & vbCrLf &
+                                vbTab & "Store   Data  Time: " & ClStoreDataSec.ToString("#0.000") & " second;" & vbCrLf &
+                                vbTab & "Common  Exec  Time: " & (ClStoreDataSec + ClCreateTablesSec).ToString("#0.000") & " second.", -1)
         End If
         Return True
     End Function
