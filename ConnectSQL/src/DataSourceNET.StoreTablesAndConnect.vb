@@ -30,20 +30,20 @@ Partial Public Class DataSourceNET
 
     Public Function StoreTables(ByRef SetParams As Object, ByRef CommandObject As Object) As Boolean
 
-        Dim sUseDataBaseCommand As String = ""
+        Dim sCreateTablesScript As String = ""
         Dim ComObj As SqlCommand
 
-        Dim dsTM As DataTableCOM
+        Dim dsInputTables As DataTableCOM
 
-        Dim dbTm As Double = 0.0
-        Dim dbST As Double = 0.0
+        Dim dbCreateTime As Double = 0.0
+        Dim dbStoreTime As Double = 0.0
         Dim dtStartExec As Date
 
         dtStartExec = DateTime.Now
 
         Try
             ComObj = CommandObject
-            dsTM = SetParams.Find("InputTables").Value
+            dsInputTables = SetParams.Find("InputTables").Value
         Catch ex As Exception
             ParceError(SetParams, ex, "Ошибка подготовки создания таблиц(ы).",
                        "Error prepare create table(s).", "StoreTables", False, False)
@@ -54,26 +54,26 @@ Partial Public Class DataSourceNET
         ' skips table creation.
         Try
             If Not IsNothing(SetParams.Find("CreateTablesScript")) Then
-                sUseDataBaseCommand = SetParams.Find("CreateTablesScript").Value
+                sCreateTablesScript = SetParams.Find("CreateTablesScript").Value
             End If
         Catch ex As Exception
 
         End Try
 
-        If sUseDataBaseCommand.Length > 0 Then
+        If sCreateTablesScript.Length > 0 Then
             Try
                 ' CommandTimeout is in seconds, so the TimeOut property is read as seconds.
                 ' The same applies to BulkCopyTimeout.
-                Using ScriptCommand As New SqlCommand(sUseDataBaseCommand, ComObj.Connection, ComObj.Transaction)
+                Using ScriptCommand As New SqlCommand(sCreateTablesScript, ComObj.Connection, ComObj.Transaction)
                     ScriptCommand.CommandTimeout = vProperties.Item("TimeOut").Value
                     ScriptCommand.CommandType = CommandType.Text
                     ScriptCommand.ExecuteNonQuery()
                 End Using
                 'Создание таблиц
-                dbTm = (New TimeSpan(DateTime.Now.Ticks - dtStartExec.Ticks)).TotalSeconds
+                dbCreateTime = (New TimeSpan(DateTime.Now.Ticks - dtStartExec.Ticks)).TotalSeconds
             Catch ex As Exception
-                ParceError(SetParams, ex, "Ошибка создания таблиц(ы). Текст команды [" & sUseDataBaseCommand & "].",
-                           "Error create table(s). Command Text [" & sUseDataBaseCommand & "].", "StoreTables", False, False)
+                ParceError(SetParams, ex, "Ошибка создания таблиц(ы). Текст команды [" & sCreateTablesScript & "].",
+                           "Error create table(s). Command Text [" & sCreateTablesScript & "].", "StoreTables", False, False)
                 Return False
             End Try
         End If
@@ -82,7 +82,7 @@ Partial Public Class DataSourceNET
             SqlB.BulkCopyTimeout = vProperties.Item("BulkCopyTimeout").Value
             ' The first table that fails to load ends the call with False, and the remaining
             ' tables are not sent.
-            For Each dt As System.Data.DataTable In dsTM.DataTableArray
+            For Each dt As System.Data.DataTable In dsInputTables.DataTableArray
                 SqlB.DestinationTableName = dt.TableName
                 Try
                     SqlB.WriteToServer(dt)
@@ -95,18 +95,18 @@ Partial Public Class DataSourceNET
             Next
         End Using
 
-        ' dbTm stays 0 when no script ran, so dbST then covers the whole elapsed time.
-        ' Example: 5.2 s total with 1.5 s of table creation gives dbST 3.7.
-        dbST = (New TimeSpan(DateTime.Now.Ticks - dtStartExec.Ticks)).TotalSeconds - dbTm
+        ' dbCreateTime stays 0 when no script ran, so dbStoreTime then covers the whole elapsed
+        ' time. Example: 5.2 s total with 1.5 s of table creation gives dbStoreTime 3.7.
+        dbStoreTime = (New TimeSpan(DateTime.Now.Ticks - dtStartExec.Ticks)).TotalSeconds - dbCreateTime
 
         ' Stored as "create|store|total", for example "1.500|3.700|5.200".
-        SetParams.Find("Timers").Value.Add("Tables", dbTm.ToString("#0.000") & "|" & dbST.ToString("#0.000") & "|" & (dbST + dbTm).ToString("#0.000"))
+        SetParams.Find("Timers").Value.Add("Tables", dbCreateTime.ToString("#0.000") & "|" & dbStoreTime.ToString("#0.000") & "|" & (dbStoreTime + dbCreateTime).ToString("#0.000"))
 
         If CBool(vProperties.Item("StoreTiming").Value) Then
             Dim sTiming As String = "[StoreTables] Data Source NET [" & vObjectName & "]." & vbCrLf
-            sTiming &= vbTab & "Create Tables Time: " & dbTm.ToString("#0.000") & " second;" & vbCrLf
-            sTiming &= vbTab & "Store   Data  Time: " & dbST.ToString("#0.000") & " second;" & vbCrLf
-            sTiming &= vbTab & "Common  Exec  Time: " & (dbST + dbTm).ToString("#0.000") & " second."
+            sTiming &= vbTab & "Create Tables Time: " & dbCreateTime.ToString("#0.000") & " second;" & vbCrLf
+            sTiming &= vbTab & "Store   Data  Time: " & dbStoreTime.ToString("#0.000") & " second;" & vbCrLf
+            sTiming &= vbTab & "Common  Exec  Time: " & (dbStoreTime + dbCreateTime).ToString("#0.000") & " second."
 
             mdStoreMessageToLog(sTiming, -1)
         End If
@@ -117,19 +117,19 @@ Partial Public Class DataSourceNET
 
     Public Function StoreTables(ByRef SetParams As Object) As Boolean
 
-        Dim sUseDataBaseCommand As String = ""
-        Dim dsTM As DataTableCOM
+        Dim sCreateTablesScript As String = ""
+        Dim dsInputTables As DataTableCOM
 
-        Dim bDSTransact As Boolean = False
+        Dim bKeepConnect As Boolean = False
 
         Try
-            bDSTransact = CBool(SetParams.Find("PermanentConnect").Value)
+            bKeepConnect = CBool(SetParams.Find("PermanentConnect").Value)
         Catch ex As Exception
 
         End Try
 
-        Dim dbTm As Double = 0.0
-        Dim dbST As Double = 0.0
+        Dim dbCreateTime As Double = 0.0
+        Dim dbStoreTime As Double = 0.0
         Dim dtStartExec As Date
 
         dtStartExec = DateTime.Now
@@ -137,7 +137,7 @@ Partial Public Class DataSourceNET
         ' With a transaction flag or PermanentConnect, an existing open connection is reused
         ' and a new one is opened only when none exists or it is closed. Otherwise
         ' ActivateConnect always replaces the connection.
-        If vTransactFlag Or bDSTransact Then
+        If vTransactFlag Or bKeepConnect Then
             If IsNothing(asConnect) Then
                 If Not ActivateConnect() Then
                     ' The key follows the current error count. With 2 errors already stored,
@@ -165,40 +165,40 @@ Partial Public Class DataSourceNET
         End If
 
         Try
-            dsTM = SetParams.Find("InputTables").Value
+            dsInputTables = SetParams.Find("InputTables").Value
         Catch ex As Exception
             ParceError(SetParams, ex, "Ошибка подготовки создания таблиц(ы).",
                        "Error prepare create table(s).", "StoreTables", False, False)
             ' The connection is closed only when it was opened just for this call. A
             ' transaction or permanent connection stays open for later calls.
-            If Not bDSTransact And Not vTransactFlag Then DeactivateConnect()
+            If Not bKeepConnect And Not vTransactFlag Then DeactivateConnect()
             Return False
         End Try
 
         If Not IsNothing(SetParams.Find("CreateTablesScript")) Then
-            sUseDataBaseCommand = SetParams.Find("CreateTablesScript").Value
+            sCreateTablesScript = SetParams.Find("CreateTablesScript").Value
         End If
 
-        If sUseDataBaseCommand.Length > 0 Then
+        If sCreateTablesScript.Length > 0 Then
             Try
-                Using ComObj As New SqlCommand(sUseDataBaseCommand, asConnect, vTransaction)
+                Using ComObj As New SqlCommand(sCreateTablesScript, asConnect, vTransaction)
                     ComObj.CommandTimeout = vProperties.Item("TimeOut").Value
                     ComObj.CommandType = CommandType.Text
                     ComObj.ExecuteNonQuery()
                 End Using
                 'Создание таблиц
-                dbTm = (New TimeSpan(DateTime.Now.Ticks - dtStartExec.Ticks)).TotalSeconds
+                dbCreateTime = (New TimeSpan(DateTime.Now.Ticks - dtStartExec.Ticks)).TotalSeconds
             Catch ex As Exception
-                ParceError(SetParams, ex, "Ошибка создания таблиц(ы). Текст команды [" & sUseDataBaseCommand & "].",
-                           "Error create table(s). Command Text [" & sUseDataBaseCommand & "].", "StoreTables", False, False)
-                If Not bDSTransact And Not vTransactFlag Then DeactivateConnect()
+                ParceError(SetParams, ex, "Ошибка создания таблиц(ы). Текст команды [" & sCreateTablesScript & "].",
+                           "Error create table(s). Command Text [" & sCreateTablesScript & "].", "StoreTables", False, False)
+                If Not bKeepConnect And Not vTransactFlag Then DeactivateConnect()
                 Return False
             End Try
         End If
 
         Using SqlB As New SqlBulkCopy(asConnect, SqlBulkCopyOptions.Default, vTransaction)
             SqlB.BulkCopyTimeout = vProperties.Item("BulkCopyTimeout").Value
-            For Each dt As System.Data.DataTable In dsTM.DataTableArray
+            For Each dt As System.Data.DataTable In dsInputTables.DataTableArray
                 SqlB.DestinationTableName = dt.TableName
                 Try
                     SqlB.WriteToServer(dt)
@@ -206,23 +206,23 @@ Partial Public Class DataSourceNET
 
                     ParceError(SetParams, ex, "Ошибка сохранения данных в таблицу.  Имя таблицы [" & dt.TableName & "].",
                       "Error store data to table. Table name [" & dt.TableName & "].", "StoreTables", False, False)
-                    If Not bDSTransact And Not vTransactFlag Then DeactivateConnect()
+                    If Not bKeepConnect And Not vTransactFlag Then DeactivateConnect()
                     Return False
                 End Try
             Next
         End Using
 
-        dbST = (New TimeSpan(DateTime.Now.Ticks - dtStartExec.Ticks)).TotalSeconds - dbTm
+        dbStoreTime = (New TimeSpan(DateTime.Now.Ticks - dtStartExec.Ticks)).TotalSeconds - dbCreateTime
 
-        If Not bDSTransact And Not vTransactFlag Then DeactivateConnect()
+        If Not bKeepConnect And Not vTransactFlag Then DeactivateConnect()
 
-        SetParams.Find("Timers").Value.Add("Tables", dbTm.ToString("#0.000") & "|" & dbST.ToString("#0.000") & "|" & (dbST + dbTm).ToString("#0.000"))
+        SetParams.Find("Timers").Value.Add("Tables", dbCreateTime.ToString("#0.000") & "|" & dbStoreTime.ToString("#0.000") & "|" & (dbStoreTime + dbCreateTime).ToString("#0.000"))
 
         If CBool(vProperties.Item("StoreTiming").Value) Then
             Dim sTiming As String = "[StoreTables] Data Source NET [" & vObjectName & "]." & vbCrLf
-            sTiming &= vbTab & "Create Tables Time: " & dbTm.ToString("#0.000") & " second;" & vbCrLf
-            sTiming &= vbTab & "Store   Data  Time: " & dbST.ToString("#0.000") & " second;" & vbCrLf
-            sTiming &= vbTab & "Common  Exec  Time: " & (dbST + dbTm).ToString("#0.000") & " second."
+            sTiming &= vbTab & "Create Tables Time: " & dbCreateTime.ToString("#0.000") & " second;" & vbCrLf
+            sTiming &= vbTab & "Store   Data  Time: " & dbStoreTime.ToString("#0.000") & " second;" & vbCrLf
+            sTiming &= vbTab & "Common  Exec  Time: " & (dbStoreTime + dbCreateTime).ToString("#0.000") & " second."
 
             mdStoreMessageToLog(sTiming, -1)
         End If
