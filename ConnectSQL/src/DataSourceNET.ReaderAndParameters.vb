@@ -13,12 +13,12 @@ Partial Public Class DataSourceNET
     <HandleProcessCorruptedStateExceptions>
     Private Function ExecuteReader(ByRef ComObj As SqlCommand, ByRef SetParams As Object, ByVal NumExec As Integer,
                                    Optional ByVal ComBehavior As Integer = CommandBehavior.Default) As Boolean
-        Dim io As Integer = 0
-        Dim aoRdt As SqlDataReader = Nothing
-        Dim ltpt As Double = 0.0
+        Dim iNumRec As Integer = 0
+        Dim dbReader As SqlDataReader = Nothing
+        Dim dbReadTime As Double = 0.0
         Dim coDataTable As New DataTableCOM
-        Dim dateLoc2 As Date = Date.Now
-        Dim psngExec As Double = 0.0
+        Dim dtStTime As Date = Date.Now
+        Dim dbExecTime As Double = 0.0
         Dim sComText As String = ""
 
         Try
@@ -26,46 +26,42 @@ Partial Public Class DataSourceNET
             ' Zero is CommandBehavior.Default, so the parameterless overload gives the same
             ' result.
             If ComBehavior > 0 Then
-                aoRdt = ComObj.ExecuteReader(CType(ComBehavior, CommandBehavior))
+                dbReader = ComObj.ExecuteReader(CType(ComBehavior, CommandBehavior))
             Else
-                aoRdt = ComObj.ExecuteReader()
+                dbReader = ComObj.ExecuteReader()
             End If
 
-            Dim dateLoc3 As Date = Date.Now
             ' Execute time covers only the time until the first result is available, not the
             ' reading of rows.
-            Dim ulngPass = New TimeSpan(dateLoc3.Ticks - dateLoc2.Ticks)
-            psngExec = CDbl(ulngPass.TotalSeconds)
+            dbExecTime = New TimeSpan(Date.Now.Ticks - dtStTime.Ticks).TotalSeconds
 
             ' DataTable.Load reads the current result set and moves the reader to the next one,
             ' closing it after the last. The loop therefore ends when the reader closes, or when a
             ' result set has no columns.
-            Do Until (aoRdt.IsClosed())
-                If aoRdt.FieldCount <= 0 Then
-                    aoRdt.Close()
+            Do Until (dbReader.IsClosed())
+                If dbReader.FieldCount <= 0 Then
+                    dbReader.Close()
                 Else
                     ' Tables are named by position within this call: Rec_0, Rec_1, and so on.
-                    coDataTable.DataTableList.Add(New DataTable("Rec_" & io))
+                    coDataTable.DataTableList.Add(New DataTable("Rec_" & iNumRec))
                     coDataTable.DataTableList.Last.BeginLoadData()
-                    coDataTable.DataTableList.Last.Load(aoRdt)
+                    coDataTable.DataTableList.Last.Load(dbReader)
                     coDataTable.DataTableList.Last.EndLoadData()
-                    io += 1
+                    iNumRec += 1
                 End If
             Loop
-            Dim dateLoc4 As Date = Date.Now
-            Dim ulngPass2 = New TimeSpan(dateLoc4.Ticks - dateLoc2.Ticks)
             ' Load time is total elapsed time minus execute time. For example, 1.000 s total minus
             ' 0.250 s to the first result gives 0.750 s.
-            ltpt = CDbl(ulngPass2.TotalSeconds) - psngExec
+            dbReadTime = New TimeSpan(Date.Now.Ticks - dtStTime.Ticks).TotalSeconds - dbExecTime
         Catch ex As Exception
             ParceError(SetParams, ex, "Ошибка получения данных. Текст команды [" & sComText & "].",
                        "Error retrieve data.Command Text [" & sComText & "].",
                        "ExecuteReader", False, False)
-            If Not IsNothing(aoRdt) Then
-                If Not aoRdt.IsClosed Then
+            If Not IsNothing(dbReader) Then
+                If Not dbReader.IsClosed Then
                     Try
-                        aoRdt.Close()
-                        aoRdt = Nothing
+                        dbReader.Close()
+                        dbReader = Nothing
                     Catch exCS As Exception
 
                     End Try
@@ -74,11 +70,11 @@ Partial Public Class DataSourceNET
             ' On failure nothing is added to Recordsets, OutputParams or Timers for this NumExec.
             Return False
         End Try
-        If Not (IsNothing(aoRdt)) Then
-            If Not aoRdt.IsClosed Then
+        If Not (IsNothing(dbReader)) Then
+            If Not dbReader.IsClosed Then
                 Try
-                    aoRdt.Close()
-                    aoRdt = Nothing
+                    dbReader.Close()
+                    dbReader = Nothing
                 Catch exCS As Exception
 
                 End Try
@@ -93,41 +89,41 @@ Partial Public Class DataSourceNET
 
         ' Stored as "execute|load|total", for example "0.250|0.750|1.000".
         SetParams.Find("Timers").Value.Add("Time_" & NumExec,
-                                            Format$(psngExec, "#0.000") & "|" &
-                                            Format$(ltpt, "#0.000") & "|" &
-                                            Format$((ltpt + psngExec), "#0.000"))
+                                            Format$(dbExecTime, "#0.000") & "|" &
+                                            Format$(dbReadTime, "#0.000") & "|" &
+                                            Format$((dbReadTime + dbExecTime), "#0.000"))
 
         If vProperties("StoreTiming").Value Then
             mdStoreMessageToLog("[ExecuteReader] Data Source NET [" & vObjectName & "]. Result No " & NumExec & "." +
                                 vbCrLf & vbTab & "Execute Time: " &
-                                Format$(psngExec, "#0.000") & " second;" & vbCrLf & vbTab &
+                                Format$(dbExecTime, "#0.000") & " second;" & vbCrLf & vbTab &
                                 "Loading Time: " &
-                                Format$(ltpt, "#0.000") & " second;" & vbCrLf & vbTab &
+                                Format$(dbReadTime, "#0.000") & " second;" & vbCrLf & vbTab &
                                 "Common  Time: " &
-                                Format$((ltpt + psngExec), "#0.000") & " second.", -1)
+                                Format$((dbReadTime + dbExecTime), "#0.000") & " second.", -1)
         End If
 
         Return True
     End Function
     <HandleProcessCorruptedStateExceptions>
     Private Function GetOutputParams(ByRef ComObj As SqlCommand) As Object
-        Dim ApPar As Object = Nothing
+        Dim objOutParams As Object = Nothing
         Try
             ' If the property collection cannot be created, Nothing is returned and no output
             ' values are collected.
-            ApPar = CommonObject.GETDMProperties()
+            objOutParams = CommonObject.GETDMProperties()
         Catch ex As Exception
-            Return ApPar
+            Return objOutParams
         End Try
         For Each par As SqlParameter In ComObj.Parameters
             Try
                 ' A parameter that cannot be added is skipped, and the rest are still collected.
-                ApPar.Add(par.ParameterName, par.Value)
+                objOutParams.Add(par.ParameterName, par.Value)
             Catch ex As Exception
 
             End Try
         Next
-        Return ApPar
+        Return objOutParams
     End Function
     <HandleProcessCorruptedStateExceptions>
     Private Function ApplyParametersWithAdd(ByRef mComObj As SqlCommand,
@@ -230,11 +226,9 @@ Partial Public Class DataSourceNET
     Public Function GetSecondCount(ByVal StartTickCount As Double, Optional ByVal EndTickCount As Double = -1) As Double Implements _DataSourceNET.GetSecondCount
         ' Zero or a negative end value means the interval is measured up to now.
         If EndTickCount > 0 Then
-            Dim nDate = New TimeSpan(EndTickCount - StartTickCount)
-            Return nDate.TotalSeconds
+            Return New TimeSpan(EndTickCount - StartTickCount).TotalSeconds
         Else
-            Dim nDate = New TimeSpan(Date.Now.Ticks - StartTickCount)
-            Return nDate.TotalSeconds
+            Return New TimeSpan(Date.Now.Ticks - StartTickCount).TotalSeconds
         End If
     End Function
 End Class
