@@ -23,13 +23,13 @@ Partial Public Class DataSourceNET
 		Dim vStepFlag As Boolean = False
 		Dim vTSQL As String = ""
 		Dim vNoRecordsets As Boolean = False
-		Dim vCommandType As Integer = 4
+		Dim vCommandType As Integer = CommandType.StoredProcedure
 		Dim vAsnyncFlag As Boolean = False
 		Dim vStep As Integer = 1
 		Dim vStepProperty As Object
 		Dim vSearchCommandTextFlag As Boolean = False
 		Dim vParametersRefresh As Boolean = True
-		Dim vSelectDirectFlag As Boolean = False
+		Dim vStepNoRecordsets As Boolean = False
 
 
 		'Асинхронное выполнение TSQL команды на таблицах
@@ -249,10 +249,10 @@ Partial Public Class DataSourceNET
 
 			' NoRecordsets is reset to the top-level value on every step, so one step's
 			' override does not carry into the next.
-			vSelectDirectFlag = vNoRecordsets
+			vStepNoRecordsets = vNoRecordsets
 
 			Try
-				vSelectDirectFlag = SetParams.FindEx("NoRecordsets\" & vStep).Value
+				vStepNoRecordsets = SetParams.FindEx("NoRecordsets\" & vStep).Value
 
 			Catch ex As Exception
 
@@ -265,7 +265,7 @@ Partial Public Class DataSourceNET
 			asSQLCommand.Parameters.Clear()
 
 			'Перестраиваем коллекцию параметров только для контроля!
-			If vParametersRefresh And vCommandType = 4 Then
+			If vParametersRefresh And vCommandType = CommandType.StoredProcedure Then
 
 				Try
 					' The parameter list is queried from the server only for stored procedures
@@ -319,7 +319,7 @@ Partial Public Class DataSourceNET
 			End If
 
 			'Выполнение команды. ExecuteNonQuery
-			If vSelectDirectFlag Then
+			If vStepNoRecordsets Then
 				' NoRecordsets runs the step without a reader, so no result sets are read.
 				If Not ExecuteNonQuery(asSQLCommand, SetParams, vStep) Then
 					SetParams.Find("Errors").Value.Add("Err_" & SetParams.Find("Errors").Value.Count + 1, vLastError.Clone())

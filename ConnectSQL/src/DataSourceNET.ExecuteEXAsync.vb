@@ -22,10 +22,10 @@ Partial Public Class DataSourceNET
         Dim CommandBehavior As Integer = 0
         Dim CommandText As String = ""
         Dim fl_NoRecordsets As Boolean = False
-        ' 4 is CommandType.StoredProcedure, so a step with no CommandType\i entry and no plain
-        ' CommandType value runs as a stored procedure.
-        Dim CommandType As Integer = 4
-        Dim fl_Prepare As Boolean = False
+        ' A step with no CommandType\i entry and no plain CommandType value runs as a stored
+        ' procedure.
+        Dim CommandType As Integer = System.Data.CommandType.StoredProcedure
+        Dim fl_StepNoRecordsets As Boolean = False
         Dim i As Integer = 1
         ' One bag is reused for every StepComplete event and cleared before each step.
         Dim oStepParams As Object = Main.CommonObject.GetDMProperties
@@ -195,10 +195,10 @@ Partial Public Class DataSourceNET
             Catch ex As Exception
             End Try
             '
-            fl_Prepare = fl_NoRecordsets
+            fl_StepNoRecordsets = fl_NoRecordsets
 
             Try
-                fl_Prepare = SetParams.FindEx("NoRecordsets\" & i).Value
+                fl_StepNoRecordsets = SetParams.FindEx("NoRecordsets\" & i).Value
             Catch ex As Exception
             End Try
             asSQLCommand.CommandText = CommandText
@@ -207,7 +207,7 @@ Partial Public Class DataSourceNET
 
 
             'Получение параметров процедуры в SQLCommand
-            If fl_Refresh And CommandType = 4 Then
+            If fl_Refresh And CommandType = System.Data.CommandType.StoredProcedure Then
                 Try 'Отработка ошибки извлечения параметров процедуры
                     ' DeriveParameters is a blocking server round trip, so it runs off the calling
                     ' thread.
@@ -249,7 +249,7 @@ Partial Public Class DataSourceNET
 
             ' NoRecordsets selects ExecuteNonQuery. Otherwise a reader runs with this step's
             ' CommandBehavior.
-            If fl_Prepare Then
+            If fl_StepNoRecordsets Then
 
                 If Await ExecuteNonQueryAsync(asSQLCommand, SetParams, i) Then
 
