@@ -20,8 +20,8 @@ Partial Public Class DataSourceNET
         Dim CommandBehavior As Integer = 0
         Dim CommandText As String = ""
         Dim NoRecordsets As Boolean = False
-        ' 4 is CommandType.StoredProcedure, the default when the settings give no CommandType.
-        Dim CommandType As Integer = 4
+        ' A stored procedure is the default when the settings give no CommandType.
+        Dim CommandType As Integer = System.Data.CommandType.StoredProcedure
         Dim RefreshParameters As Boolean = True
 
         ' Each setting is read in its own Try, so a missing key or a failed conversion keeps the
@@ -67,7 +67,7 @@ Partial Public Class DataSourceNET
 
                 ' Only stored procedures get their parameter list from the server. Otherwise
                 ' parameters are added from the set by ApplyParametersWithAdd.
-                If RefreshParameters And CommandType = 4 Then
+                If RefreshParameters And CommandType = System.Data.CommandType.StoredProcedure Then
                     Try
                         SqlCommandBuilder.DeriveParameters(DBCommand)
                     Catch mExcp As Exception

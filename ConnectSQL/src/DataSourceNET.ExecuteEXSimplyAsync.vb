@@ -12,33 +12,33 @@ Partial Public Class DataSourceNET
     Public Async Sub ExecuteEXSimplyAsync(SetParams As Object)
 
         'Добавление возможности  выполнения не запроса а таблицы
-        Dim strCommandBehavior As Integer = 0
+        Dim intCommandBehavior As Integer = 0
         Dim strExecute As String = ""
-        Dim strNoRecordsets As Boolean = False
+        Dim blnNoRecordsets As Boolean = False
         ' Defaults are a stored procedure, derived parameters, and a reader; the options below may
         ' change them.
-        Dim strCommandType As Integer = CommandType.StoredProcedure
-        Dim strApplyParameters As Boolean = True
+        Dim intCommandType As Integer = CommandType.StoredProcedure
+        Dim blnRefreshParameters As Boolean = True
         Dim blnFatalError As Boolean = False
 
         ' Each option is read in its own Try so a missing or unconvertible entry keeps its default
         ' without affecting the others.
         Try
-            strCommandBehavior = CInt(SetParams.Find("CommandBehavior").Value)
+            intCommandBehavior = CInt(SetParams.Find("CommandBehavior").Value)
         Catch ex As Exception
 
         End Try
 
         Try
             If SetParams.Find("NoRecordsets") IsNot Nothing Then
-                strNoRecordsets = SetParams.Find("NoRecordsets").Value
+                blnNoRecordsets = SetParams.Find("NoRecordsets").Value
             End If
         Catch ex As Exception
 
         End Try
         Try
             If SetParams.Find("Parameters.Refresh") IsNot Nothing Then
-                strApplyParameters = SetParams.Find("Parameters.Refresh").Value
+                blnRefreshParameters = SetParams.Find("Parameters.Refresh").Value
             End If
         Catch ex As Exception
 
@@ -47,7 +47,7 @@ Partial Public Class DataSourceNET
         ' Runs after the Find lookup, so a CommandBehavior found by FindEx overrides it; a failed
         ' lookup keeps the earlier value.
         Try
-            strCommandBehavior = CInt(SetParams.FindEx("CommandBehavior").Value)
+            intCommandBehavior = CInt(SetParams.FindEx("CommandBehavior").Value)
         Catch ex As Exception
 
         End Try
@@ -58,7 +58,7 @@ Partial Public Class DataSourceNET
 
         End Try
         Try
-            strCommandType = SetParams.FindEx("CommandType").Value
+            intCommandType = SetParams.FindEx("CommandType").Value
         Catch ex As Exception
 
         End Try
@@ -108,9 +108,9 @@ Partial Public Class DataSourceNET
                     ' passed none.
                     SetParams.Find("Parameters").Value.Add("Set_1", Main.CommonObject.GetDMProperties)
                 End If
-                clSQLCommand.CommandType = CType(strCommandType, CommandType)
+                clSQLCommand.CommandType = CType(intCommandType, CommandType)
 
-                If strApplyParameters And strCommandType = CommandType.StoredProcedure Then
+                If blnRefreshParameters And intCommandType = CommandType.StoredProcedure Then
                     ' I move call of "DeriveParameters" to thread from threadpool for minimize losts of 
                     'IO Thread Peeping time
                     Try
@@ -200,7 +200,7 @@ Partial Public Class DataSourceNET
 
                 End If
 
-                If strNoRecordsets Then
+                If blnNoRecordsets Then
 
                     If Not Await ExecuteNonQueryAsync(clSQLCommand,
                                                       SetParams, 1) Then
@@ -220,7 +220,7 @@ Partial Public Class DataSourceNET
                 Else
 
                     If Not Await ExecuteReaderAsync(clSQLCommand,
-                       SetParams, 1, strCommandBehavior) Then ' Here we add Restoring Structure of Tables
+                       SetParams, 1, intCommandBehavior) Then ' Here we add Restoring Structure of Tables
 
                         SetParams.Find("Errors").Value.Add("Err_" &
                     (SetParams.Find("Errors").Value.Count + 1),
