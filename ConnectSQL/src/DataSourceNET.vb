@@ -423,14 +423,14 @@ Partial Public Class DataSourceNET
     Public Function StartTransact(ByVal TransLevel As Integer) As Boolean
 
         'Приведение уровня к сиситемному.
-        Dim vLoc As IsolationLevel
+        Dim vLevel As IsolationLevel
         Try
-            vLoc = CType(TransLevel, IsolationLevel)
+            vLevel = CType(TransLevel, IsolationLevel)
             ' Any integer converts to IsolationLevel without complaint, so this handler rarely
             ' fires. The value is the enum's flag value, not an index: 4096 gives ReadCommitted
             ' and 1048576 gives Serializable, while 2 is undefined and is passed on to
             ' BeginTransaction.
-            [Enum].GetName(GetType(IsolationLevel), vLoc)
+            [Enum].GetName(GetType(IsolationLevel), vLevel)
         Catch ex As Exception
             ParceError(Nothing, ex, "Ошибка начала транзакции, уровень [" & TransLevel & "] не является корректным.", "Error start transacion, level [" & TransLevel & "] not found.", "StartTransact", False, True)
             Return False
@@ -453,10 +453,10 @@ Partial Public Class DataSourceNET
         End If
 
         Try
-            vTransaction = asConnect.BeginTransaction(vLoc)
+            vTransaction = asConnect.BeginTransaction(vLevel)
         Catch ex As Exception
             DeactivateTransact()
-            ParceError(Nothing, ex, "Ошибка начала транзакции, уровень [" & [Enum].GetName(GetType(IsolationLevel), vLoc) & "].", "Error start transacion, level [" & [Enum].GetName(GetType(IsolationLevel), vLoc) & "].", "StartTransact", False, True)
+            ParceError(Nothing, ex, "Ошибка начала транзакции, уровень [" & [Enum].GetName(GetType(IsolationLevel), vLevel) & "].", "Error start transacion, level [" & [Enum].GetName(GetType(IsolationLevel), vLevel) & "].", "StartTransact", False, True)
             Return False
         End Try
 
