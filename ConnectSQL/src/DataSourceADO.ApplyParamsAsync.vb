@@ -24,9 +24,9 @@ Partial Public Class DataSourceADO
             Prop As Object = Nothing,
             NoRecordsets As Boolean = False,
             RecSet As Object = Nothing,
-            ExecTimeTicks As Double = 0,
+            ExecTimeSecs As Double = 0,
             DownTime As Double = 0,
-            bReCall As Boolean = False
+            bRecordsetsStored As Boolean = False
 
         Try
 
@@ -112,7 +112,7 @@ Partial Public Class DataSourceADO
             ' On this path DownTime stays 0, so the loading time is always 0.000 and the total
             ' equals the execution time. For example, 1.2345 s is stored as
             ' "1.235|0.000|1.235".
-            ExecTimeTicks = ExecTime.TotalSeconds
+            ExecTimeSecs = ExecTime.TotalSeconds
 
             ' Output parameters are read only after execution finishes. Failures are ignored
             ' so they cannot fail a step that already ran.
@@ -129,16 +129,16 @@ Partial Public Class DataSourceADO
                 ' succeeds.
                 If Not IsNothing(SetParams.Find("Timers")) Then
 
-                    SetParams.Find("Timers").Value.Add("Time_" & StepN, ExecTimeTicks.ToString("#0.000") & "|" & DownTime.ToString("#0.000") & "|" & (DownTime + ExecTimeTicks).ToString("#0.000"))
+                    SetParams.Find("Timers").Value.Add("Time_" & StepN, ExecTimeSecs.ToString("#0.000") & "|" & DownTime.ToString("#0.000") & "|" & (DownTime + ExecTimeSecs).ToString("#0.000"))
 
                 End If
 
                 If Me.vProperties("StoreTiming").Value Then
 
                     mdStoreMessageToLog("[ApplyParamsExecute] Data Source ADO [" & Me.vObjectName & "]. Result No " & StepN & "." & vbCrLf & _
-                                        vbTab & "Execute Time: " & ExecTimeTicks.ToString("#0.000") & " second;" & vbCrLf & _
+                                        vbTab & "Execute Time: " & ExecTimeSecs.ToString("#0.000") & " second;" & vbCrLf & _
                                         vbTab & "Loading Time: " & DownTime.ToString("#0.000") & " second;" & vbCrLf & _
-                                        vbTab & "Common  Time: " & (DownTime + ExecTimeTicks).ToString("#0.000") & " second.", -1)
+                                        vbTab & "Common  Time: " & (DownTime + ExecTimeSecs).ToString("#0.000") & " second.", -1)
 
                 End If
 
@@ -233,7 +233,7 @@ Partial Public Class DataSourceADO
             Dim TimerFinish As System.DateTime = System.DateTime.Now(),
                 ExecTime As New System.TimeSpan(TimerFinish.Ticks - Me.StartExecTime.Ticks)
 
-            ExecTimeTicks = ExecTime.TotalSeconds
+            ExecTimeSecs = ExecTime.TotalSeconds
 
             Try
                 GetOutputParams(Cmd, SetParams)
@@ -253,13 +253,13 @@ Partial Public Class DataSourceADO
                 ' The result of loading the record sets becomes the method's return value, so
                 ' True here means the sets were processed, not just that the command ran. Any
                 ' exception counts as False.
-                bReCall = Await GetAllRecordsetsAsync(SetParams, RecSet)
+                bRecordsetsStored = Await GetAllRecordsetsAsync(SetParams, RecSet)
 
 
             Catch ex As Exception
 
                 ' При возвращение в начальный набор могут возникать ошибки команды.
-                bReCall = False
+                bRecordsetsStored = False
 
             End Try
 
@@ -285,18 +285,18 @@ Partial Public Class DataSourceADO
                 ' Loading time is total elapsed time minus execution time, so it covers output
                 ' parameters and GetAllRecordsetsAsync. For example, 2.0 s to execute and 5.5
                 ' s in total gives "2.000|3.500|5.500".
-                DownTime = ExecTime.TotalSeconds - ExecTimeTicks
+                DownTime = ExecTime.TotalSeconds - ExecTimeSecs
 
                 ' There is no check for "Timers" here. A missing list raises an exception
                 ' inside this Try and only skips the timing record.
-                SetParams.Find("Timers").Value.Add("Time_" & StepN, ExecTimeTicks.ToString("#0.000") & "|" & DownTime.ToString("#0.000") & "|" & (DownTime + ExecTimeTicks).ToString("#0.000"))
+                SetParams.Find("Timers").Value.Add("Time_" & StepN, ExecTimeSecs.ToString("#0.000") & "|" & DownTime.ToString("#0.000") & "|" & (DownTime + ExecTimeSecs).ToString("#0.000"))
 
                 If Me.vProperties("StoreTiming").Value Then
 
                     mdStoreMessageToLog("[ApplyParamsExecuteAsync] Data Source ADO [" & Me.vObjectName & "]. Result No " & StepN & "." & vbCrLf & _
-                                        vbTab & "Execute Time: " & ExecTimeTicks.ToString("#0.000") & " second;" & vbCrLf & _
+                                        vbTab & "Execute Time: " & ExecTimeSecs.ToString("#0.000") & " second;" & vbCrLf & _
                                         vbTab & "Loading Time: " & DownTime.ToString("#0.000") & " second;" & vbCrLf & _
-                                        vbTab & "Common  Time: " & (DownTime + ExecTimeTicks).ToString("#0.000") & " second.", -1)
+                                        vbTab & "Common  Time: " & (DownTime + ExecTimeSecs).ToString("#0.000") & " second.", -1)
 
                 End If
 
@@ -308,7 +308,7 @@ Partial Public Class DataSourceADO
 
             End Try
 
-            Return bReCall
+            Return bRecordsetsStored
 
         End If
 

@@ -61,7 +61,7 @@ Partial Public Class DataSourceADO
         Dim lNoRecordsets As Boolean = False
         Dim dblExecTime As Double = 0
         Dim dblLoadTime As Double = 0
-        Dim bUseUnacceptableTimeouts As Boolean = False
+        Dim bRecordsetsStored As Boolean = False
 
         On Error Resume Next
         ' The step key "NoRecordsets\N" overrides the general "NoRecordsets". If both lookups
@@ -77,8 +77,7 @@ Partial Public Class DataSourceADO
 
         If Not Params Is Nothing Then
             For Each PropCol In Params.PropCollection
-                Dim oneParam1 = CheckParams(ComObj, PropCol, SetParams)
-                If oneParam1 = False Then
+                If CheckParams(ComObj, PropCol, SetParams) = False Then
                     SetParams.Add("FatalError", True)
                     Exit Function
                 End If
@@ -88,9 +87,7 @@ Partial Public Class DataSourceADO
         StartExecTime = Now
         If lNoRecordsets Then
             ComObj.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
-            Dim tt2 As Date = Now
-            Dim Timer1 As TimeSpan = New TimeSpan(tt2.Ticks - StartExecTime.Ticks)
-            dblExecTime = Timer1.TotalSeconds
+            dblExecTime = New TimeSpan(Now.Ticks - StartExecTime.Ticks).TotalSeconds
             GetOutputParams(ComObj, SetParams)
             ' Timers entry is "exec|load|total" to three decimals. Without rows, load stays zero,
             ' e.g. "0.800|0.000|0.800".
@@ -121,19 +118,15 @@ Partial Public Class DataSourceADO
                 objSetResult = ComObj.Execute
             End If
 
-            Dim tt3 As Date = Now
-            Dim Timer2 As TimeSpan = New TimeSpan(tt3.Ticks - StartExecTime.Ticks)
-            dblExecTime = Timer2.TotalSeconds
+            dblExecTime = New TimeSpan(Now.Ticks - StartExecTime.Ticks).TotalSeconds
 
             GetOutputParams(ComObj, SetParams)
 
-            bUseUnacceptableTimeouts = GetAllRecordsets(SetParams, objSetResult)
+            bRecordsetsStored = GetAllRecordsets(SetParams, objSetResult)
 
-            Dim tt4 As Date = Now
-            Dim Timer3 As TimeSpan = New TimeSpan(tt4.Ticks - StartExecTime.Ticks)
             ' Load time is the total elapsed since the start minus execute time, e.g. 2.500 s
             ' total and 0.800 s execute give 1.700 s load.
-            dblLoadTime = Timer3.TotalSeconds - dblExecTime
+            dblLoadTime = New TimeSpan(Now.Ticks - StartExecTime.Ticks).TotalSeconds - dblExecTime
 
             SetParams.Find("Timers").Value.Add("Time_" & StepN, dblExecTime.ToString("#0.000") & "|" & dblLoadTime.ToString("#0.000") & "|" & (dblLoadTime + dblExecTime).ToString("#0.000"))
 
@@ -145,7 +138,7 @@ Partial Public Class DataSourceADO
             End If
 
             ' Returns the result of GetAllRecordsets, not always True.
-            ApplyParamsExecute = bUseUnacceptableTimeouts
+            ApplyParamsExecute = bRecordsetsStored
             Exit Function
         End If
 
