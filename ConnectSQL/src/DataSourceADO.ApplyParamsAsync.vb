@@ -85,10 +85,9 @@ Partial Public Class DataSourceADO
 
             Try
 
-                ' The option 128 is ADO's adExecuteNoRecords, so the command runs without
-                ' building a recordset. It runs in Task.Run so the caller is not blocked while
-                ' the database works.
-                Await Task.Run(Sub() Cmd.Execute(, , 128))
+                ' adExecuteNoRecords runs the command without building a recordset. It runs in
+                ' Task.Run so the caller is not blocked while the database works.
+                Await Task.Run(Sub() Cmd.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords))
 
             Catch ex As Exception
 
@@ -165,11 +164,11 @@ Partial Public Class DataSourceADO
                     ' not registered on the machine.
                     RecSet = CreateObject("ADODB.Recordset")
 
-                    RecSet.CursorLocation = 3 ' adUseClient
+                    RecSet.CursorLocation = ADODB.CursorLocationEnum.adUseClient
 
                     ' establish cursor\lock type
-                    RecSet.CursorType = 3 ' adOpenStatic
-                    RecSet.LockType = 4 ' adLockBatchOptimistic
+                    RecSet.CursorType = ADODB.CursorTypeEnum.adOpenStatic
+                    RecSet.LockType = ADODB.LockTypeEnum.adLockBatchOptimistic
 
                 Catch ex As Exception
 
@@ -184,10 +183,9 @@ Partial Public Class DataSourceADO
 
                 Try
 
-                    ' Cursor type 3 and lock type 4 repeat adOpenStatic and
-                    ' adLockBatchOptimistic set just above, so the Open call does not override
-                    ' them.
-                    Await Task.Run(Sub() RecSet.Open(Cmd, , 3, 4))
+                    ' The cursor and lock types repeat those set just above, so the Open call
+                    ' does not override them.
+                    Await Task.Run(Sub() RecSet.Open(Cmd, , ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockBatchOptimistic))
 
                 Catch ex As Exception
 
@@ -339,7 +337,7 @@ Partial Public Class DataSourceADO
             ' В случае пересылки командой всех отдельностоящие параметры команды объединяются
             ' и всю работу по подключению к БД и передачи от/к командам управляет объект-соединение (Connection)
             ' настраиваю Timeout на подключение
-            Me.asConnect.CursorLocation = 3 ' adUseClient
+            Me.asConnect.CursorLocation = ADODB.CursorLocationEnum.adUseClient
 
             ' The timeouts and cursor location must be set before Open below, because
             ' ConnectionTimeout only affects opening.
@@ -348,7 +346,7 @@ Partial Public Class DataSourceADO
             ' Timeout на выполнении запроса
             Me.asConnect.CommandTimeout = Me.vProperties("TimeOut").Value
 
-            Me.asConnect.IsolationLevel = 256 ' adXactReadUncommitted
+            Me.asConnect.IsolationLevel = ADODB.IsolationLevelEnum.adXactReadUncommitted
 
 
         Catch ex As Exception

@@ -21,7 +21,7 @@ Partial Public Class DataSourceADO
         Dim setActiveParamsPermanent = False
         Dim setActiveStepNotify = False
         Dim asCommandText As String = ""
-        Dim asCommandType As Integer = 4
+        Dim asCommandType As Integer = ADODB.CommandTypeEnum.adCmdStoredProc
         Dim curNumExec As Integer = 1
         Dim asErrorOccur = False
         ' Marks the component as busy; every exit path below sets it back to False, so a new early

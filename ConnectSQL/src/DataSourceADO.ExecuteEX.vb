@@ -11,7 +11,7 @@ Partial Public Class DataSourceADO
         Dim KeepConnect As Boolean = False
         Dim lAsyncRequest As Boolean
         Dim ProcedureName As String = ""
-        Dim CommandType As Integer = 4
+        Dim CommandType As Integer = ADODB.CommandTypeEnum.adCmdStoredProc
         Dim StepInProcess As Integer = 1
         Dim StepNotify As Boolean = False
         Dim Steps As Object
@@ -115,7 +115,7 @@ Partial Public Class DataSourceADO
                 Else
                     ' A State of 0 (closed) forces a reopen. Any other state uses the connection
                     ' as it is.
-                    If asConnect.State <> 0 OrElse Me.OpenConnect Then
+                    If asConnect.State <> ADODB.ObjectStateEnum.adStateClosed OrElse Me.OpenConnect Then
                     Else
                         SetParams.Find("Errors").Value.Add("Err_" & (SetParams.Find("Errors").Value.Count + 1), vLastError.Clone)
                         SetParams.Add("FatalError", True)

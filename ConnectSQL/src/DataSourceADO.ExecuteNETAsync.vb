@@ -34,8 +34,8 @@ Partial Public Class DataSourceADO
         Dim blROnly As Boolean = False
         Dim blKeepConnected As Boolean = False
         Dim blNotifyStep As Boolean = False
-        ' 4 is ADO adCmdStoredProc, used when no CommandType option is given.
-        Dim iCommandType As Integer = 4
+        ' adCmdStoredProc is used when no CommandType option is given.
+        Dim iCommandType As Integer = ADODB.CommandTypeEnum.adCmdStoredProc
 
         NewParams = SetParams
         vAsPause.Flag.Value = False
@@ -120,7 +120,7 @@ Partial Public Class DataSourceADO
                         Return False
                     End If
 
-                ElseIf asConnect.State = 0 Then
+                ElseIf asConnect.State = ADODB.ObjectStateEnum.adStateClosed Then
                     If Not Await OpenConnectAsync() Then
                         NewParams.Find("Errors").Value.Add("Err_" & (NewParams.Find("Errors").Value.Count + 1), vLastError.Clone)
                         NewParams.Add("FatalError", True)

@@ -25,7 +25,7 @@ Partial Public Class DataSourceADO
             Try
                 ' State 1 is ADO adStateOpen; closed sets are skipped without using a number, so
                 ' keys stay Rec_0, Rec_1 with no gaps.
-                If Not (RecordSet.State <> 1) Then
+                If RecordSet.State = ADODB.ObjectStateEnum.adStateOpen Then
                     Params.Add("Rec_" & CStr(tRC), RecordSet)
                     tRC = tRC + 1
                 End If

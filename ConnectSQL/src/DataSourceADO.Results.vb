@@ -48,7 +48,7 @@ Partial Public Class DataSourceADO
         ' Находим все Recordsets
         Do While Not IsNothing(InRec)
             ' Only open recordsets (state 1) are kept; keys run Rec_0, Rec_1, ... without gaps.
-            If InRec.State = 1 Then
+            If InRec.State = ADODB.ObjectStateEnum.adStateOpen Then
                 vSet.Add("Rec_" & numRS, InRec)
                 numRS += 1
             End If

@@ -61,7 +61,7 @@ Partial Public Class DataSourceADO
                 StartTransact = False
                 Exit Function
             End If
-        ElseIf asConnect.State = 0 Then
+        ElseIf asConnect.State = ADODB.ObjectStateEnum.adStateClosed Then
             ' Если соединение находится в закрытом состоянии, то открываем его
             If Not OpenConnect() Then
                 StartTransact = False
@@ -70,7 +70,7 @@ Partial Public Class DataSourceADO
         End If
 
         ' ADO applies IsolationLevel at the next BeginTrans, so it must be set before that call.
-        asConnect.IsolationLevel = 256 ' adXactBrowse
+        asConnect.IsolationLevel = ADODB.IsolationLevelEnum.adXactReadUncommitted
 
         asConnect.BeginTrans()
 
@@ -103,7 +103,7 @@ TrapError:
                 Exit Function
             End If
 
-        ElseIf asConnect.State = 0 Then
+        ElseIf asConnect.State = ADODB.ObjectStateEnum.adStateClosed Then
             ' Если cоединение находится в закрытом состоянии, то открываем его
             If Not OpenConnect() Then
                 StartTransactEx = False
@@ -140,7 +140,7 @@ TrapError:
 
         vTransactFlag = False
         ' Resets to the same 256 level that StartTransact uses.
-        vTransLevel = 256 ' Значение по умолчанию
+        vTransLevel = ADODB.IsolationLevelEnum.adXactReadUncommitted ' Значение по умолчанию
 
         Exit Function
 TrapError:
@@ -160,7 +160,7 @@ TrapError:
         asConnect.CommitTrans()
 
         vTransactFlag = False
-        vTransLevel = 256 ' Значение по умолчанию
+        vTransLevel = ADODB.IsolationLevelEnum.adXactReadUncommitted ' Значение по умолчанию
 
         CommitTransact = True
         Exit Function
