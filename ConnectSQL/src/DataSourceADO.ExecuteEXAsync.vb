@@ -16,10 +16,10 @@ Partial Public Class DataSourceADO
         ' As an Async Sub this can't be awaited, so callers learn of completion through the
         ' ExecuteComplete event. Every read of SetParams below sits in its own Try, so a missing
         ' key leaves the default in place.
-        Dim bRefresh As Boolean
+        Dim bNoRecordsets As Boolean
         Dim bReadOnly As Boolean
         Dim bAsyncExecute As Boolean
-        Dim FlagNewConnect As Boolean = False
+        Dim FlagPermanentConnect As Boolean = False
         Dim StepNotify As Boolean = False
         Dim ErrorFlag As Boolean = False
         Dim SPName As String = ""
@@ -28,8 +28,8 @@ Partial Public Class DataSourceADO
 
         Try
             ' This read doesn't check for Nothing first, so when the key is absent the exception
-            ' is swallowed and bRefresh stays False.
-            bRefresh = SetParams.Find("NoRecordsets").Value
+            ' is swallowed and bNoRecordsets stays False.
+            bNoRecordsets = SetParams.Find("NoRecordsets").Value
         Catch Ex As Exception
         End Try
         Try
@@ -38,7 +38,7 @@ Partial Public Class DataSourceADO
         End Try
         Try
             If Not SetParams.Find("PermanentConnect") Is Nothing Then
-                FlagNewConnect = SetParams.Find("PermanentConnect").Value
+                FlagPermanentConnect = SetParams.Find("PermanentConnect").Value
             End If
         Catch ExPC As Exception
         End Try
@@ -50,7 +50,7 @@ Partial Public Class DataSourceADO
         End Try
         Try
             If Not SetParams.Find("NoRecordsets") Is Nothing Then
-                bRefresh = SetParams.Find("NoRecordsets").Value
+                bNoRecordsets = SetParams.Find("NoRecordsets").Value
             End If
         Catch Ex2 As Exception
         End Try
@@ -90,7 +90,7 @@ Partial Public Class DataSourceADO
             asExecute = False
             Exit Sub
         End Try
-        Dim GetDMProperties As Object = Main.CommonObject.GetDMProperties()
+        Dim StepComplete As Object = Main.CommonObject.GetDMProperties()
         Try
             ' "CommandType\1" takes precedence over "CommandType". If neither is present,
             ' adCmdStoredProc is used.
@@ -105,11 +105,10 @@ Partial Public Class DataSourceADO
         Try
             ' Inside a transaction or with a permanent connection, an existing open connection is
             ' reused. Otherwise a connection is always opened for this call.
-            If vTransactFlag Or FlagNewConnect Then
+            If vTransactFlag Or FlagPermanentConnect Then
 
                 If IsNothing(asConnect) Then
-                    Dim OpenResult = Await OpenConnectAsync()
-                    If Not OpenResult Then
+                    If Not Await OpenConnectAsync() Then
                         ' Error keys continue the existing count. For example, with 2 errors
                         ' already stored the new key is "Err_3".
                         SetParams.Find("Errors").Value.Add("Err_" & SetParams.Find("Errors").Value.Count + 1, vLastError.Clone())
@@ -119,8 +118,7 @@ Partial Public Class DataSourceADO
                         Exit Sub
                     End If
                 ElseIf asConnect.State = ObjectStateEnum.adStateClosed Then
-                    Dim OpenResult = Await OpenConnectAsync()
-                    If Not OpenResult Then
+                    If Not Await OpenConnectAsync() Then
                         SetParams.Find("Errors").Value.Add("Err_" & SetParams.Find("Errors").Value.Count + 1, vLastError.Clone())
                         SetParams.Add("FatalError", True)
                         Clear()
@@ -130,8 +128,7 @@ Partial Public Class DataSourceADO
                 End If
 
             Else
-                Dim OpenResult = Await OpenConnectAsync()
-                If Not OpenResult Then
+                If Not Await OpenConnectAsync() Then
                     SetParams.Find("Errors").Value.Add("Err_" & SetParams.Find("Errors").Value.Count + 1, vLastError.Clone())
                     SetParams.Add("FatalError", True)
                     Clear()
@@ -159,7 +156,7 @@ Partial Public Class DataSourceADO
                                      & " Procedure name (TSQL command) [" & SPName & "].",
                                        "ExecuteEXAsync", True, True)
             ' The connection is cleared only when it isn't meant to outlive this call.
-            If Not (FlagNewConnect Or vTransactFlag) Then Clear()
+            If Not (FlagPermanentConnect Or vTransactFlag) Then Clear()
             asExecute = False
             Exit Sub
         End Try
@@ -179,7 +176,7 @@ Partial Public Class DataSourceADO
             Try
                 ' When a per-step key is absent, the variable keeps its value from the previous
                 ' step. Settings from step N therefore carry into step N+1 unless overridden.
-                bRefresh = SetParams.FindEx("NoRecordset\" & NumExec).Value
+                bNoRecordsets = SetParams.FindEx("NoRecordset\" & NumExec).Value
             Catch se As Exception
             End Try
             Try
@@ -187,7 +184,7 @@ Partial Public Class DataSourceADO
             Catch se_2 As Exception
             End Try
             Try
-                bRefresh = SetParams.FindEx("NoRecordset\" & NumExec).Value
+                bNoRecordsets = SetParams.FindEx("NoRecordset\" & NumExec).Value
             Catch se_3 As Exception
             End Try
             Try
@@ -223,7 +220,7 @@ Partial Public Class DataSourceADO
                                      & " Procedure Name (TSQL command)" _
                                      & " [" & SPName & "].",
                                        "ExecuteEXAsync", True, True)
-                If Not (FlagNewConnect Or vTransactFlag) Then Clear()
+                If Not (FlagPermanentConnect Or vTransactFlag) Then Clear()
                 asExecute = False
                 Exit Sub
             End Try
@@ -236,8 +233,8 @@ Partial Public Class DataSourceADO
                     Await Task.Run(
                         Sub()
                             Try
-                                gSCmd = asCommand
-                                gSCmd.Parameters.Refresh()
+                                vRefreshCommand = asCommand
+                                vRefreshCommand.Parameters.Refresh()
                             Catch exRefresh As Exception
                                 ParceError(SetParams, exRefresh, "Ошибка получения описания параметров процедуры или команды TSQL." _
                                                      & " Имя процедуры (команда TSQL) [" & SPName & "].",
@@ -249,7 +246,7 @@ Partial Public Class DataSourceADO
                             End Try
                         End Sub)
                     If ErrorFlag Then
-                        If Not (FlagNewConnect Or vTransactFlag) Then Clear()
+                        If Not (FlagPermanentConnect Or vTransactFlag) Then Clear()
                         asExecute = False
                         Exit Sub
                     End If
@@ -260,7 +257,7 @@ Partial Public Class DataSourceADO
                                          & " Procedure Name (TSQL command)" _
                                          & " [" & SPName & "].",
                                            "ExecuteEXAsync", True, True)
-                    If Not (FlagNewConnect Or vTransactFlag) Then Clear()
+                    If Not (FlagPermanentConnect Or vTransactFlag) Then Clear()
                     asExecute = False
                     Exit Sub
                 End Try
@@ -268,10 +265,8 @@ Partial Public Class DataSourceADO
 
             ' On failure, ExecuteComplete is still raised with whatever earlier steps stored in
             ' SetParams.
-            Dim Result = Await ApplyParamsExecuteAsync(asCommand, Pr.Value, SetParams, NumExec)
-
-            If Not Result Then
-                If Not (FlagNewConnect Or vTransactFlag) Then Clear()
+            If Not Await ApplyParamsExecuteAsync(asCommand, Pr.Value, SetParams, NumExec) Then
+                If Not (FlagPermanentConnect Or vTransactFlag) Then Clear()
                 SetEventFromParent("ExecuteComplete", SetParams)
                 asExecute = False
                 Exit Sub
@@ -280,14 +275,14 @@ Partial Public Class DataSourceADO
             If StepNotify Then
                 ' A single properties object is reused for every step event, so a listener sees it
                 ' cleared and refilled on the next step.
-                GetDMProperties.Clear()
-                GetDMProperties.Add("StepComplete", NumExec)
-                GetDMProperties.Add("StepParams", SetParams.FindEx("OutputParams\" & NumExec).Value)
-                GetDMProperties.Add("StepRecordsets", SetParams.FindEx("Recordsets\" & NumExec).Value)
+                StepComplete.Clear()
+                StepComplete.Add("StepComplete", NumExec)
+                StepComplete.Add("StepParams", SetParams.FindEx("OutputParams\" & NumExec).Value)
+                StepComplete.Add("StepRecordsets", SetParams.FindEx("Recordsets\" & NumExec).Value)
                 ' A clone is sent so the listener gets a snapshot that the next step's Clear
                 ' doesn't empty.
-                GetDMProperties.Add("StepMessages", vMessagesCollection.Clone)
-                SetEventFromParent("StepComplete", GetDMProperties)
+                StepComplete.Add("StepMessages", vMessagesCollection.Clone)
+                SetEventFromParent("StepComplete", StepComplete)
             End If
             SetParams.Find("Messages").Value.Add("Mes_" & NumExec, vMessagesCollection.Clone)
             NumExec = NumExec + 1
@@ -297,7 +292,7 @@ Partial Public Class DataSourceADO
         SetEventFromParent("ExecuteComplete", SetParams)
 
         ' Connections used for transactions or marked permanent stay open for later calls.
-        If Not (FlagNewConnect Or vTransactFlag) Then
+        If Not (FlagPermanentConnect Or vTransactFlag) Then
             DeactivateConnect()
         End If
         asExecute = False

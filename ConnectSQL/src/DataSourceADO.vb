@@ -11,7 +11,7 @@ Imports System.Runtime.InteropServices.Marshal
     Dim Disposed As Boolean = False
     Dim AsNumExec As Integer = 0
     ' The command whose parameters are refreshed off the calling thread.
-    Dim gSCmd As Object = Nothing
+    Dim vRefreshCommand As Object = Nothing
     ' Pause state of a running execution: Cancel sets the flag, ExecuteNETAsync reads it.
     Private ReadOnly vAsPause As New AsPauseState
     Private NotInheritable Class AsPauseState
