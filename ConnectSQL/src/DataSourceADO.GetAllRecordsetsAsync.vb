@@ -18,7 +18,7 @@ Partial Public Class DataSourceADO
         ' Заполнение всех наборов из командной строки
         Dim RecordSet As Object = InRec
         ' Цикл по количеству передаваемых наборов
-        Dim tRC As Long = 0
+        Dim numRS As Long = 0
         Dim VCommand As String = TryCast(SetParams.Find("CommandText").Value, String)
         Dim Params As Object = CommonObject.GetDMProperties
         While Not IsNothing(RecordSet)
@@ -26,8 +26,8 @@ Partial Public Class DataSourceADO
                 ' State 1 is ADO adStateOpen; closed sets are skipped without using a number, so
                 ' keys stay Rec_0, Rec_1 with no gaps.
                 If RecordSet.State = ADODB.ObjectStateEnum.adStateOpen Then
-                    Params.Add("Rec_" & CStr(tRC), RecordSet)
-                    tRC = tRC + 1
+                    Params.Add("Rec_" & CStr(numRS), RecordSet)
+                    numRS = numRS + 1
                 End If
                 ' Runs on the thread pool so the caller is not blocked; Nothing ends the loop.
                 RecordSet = Await Task.Run(Function() RecordSet.NextRecordset)

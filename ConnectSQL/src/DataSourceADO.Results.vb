@@ -19,11 +19,8 @@ Partial Public Class DataSourceADO
         On Error Resume Next
 
         Dim DMParam As Object = CommonObject.GetDMProperties
-        Dim objParam As Object
 
-        For Each objEnum As Object In ComObj.Parameters
-
-            objParam = objEnum
+        For Each objParam As Object In ComObj.Parameters
 
             DMParam.Add(objParam.Name, objParam.Value)
         Next

@@ -8,15 +8,15 @@ Partial Public Class DataSourceADO
         ' never raises to the caller.
         On Error GoTo TrapError
 
-        Dim ii As Long, sErr As Long
+        Dim ii As Long, lCount As Long
 
         If ComObj Is Nothing Then Exit Sub
         If ComObj.ActiveConnection Is Nothing Then Exit Sub
 
-        sErr = ComObj.ActiveConnection.Errors.Count
+        lCount = ComObj.ActiveConnection.Errors.Count
 
         ' Обработка коллекции ошибок
-        If sErr > 1 Then
+        If lCount > 1 Then
             ' Cultures whose name starts with "ru" get the Russian header, and all others get
             ' English.
             If Threading.Thread.CurrentThread.CurrentCulture.Name.ToUpper().StartsWith("RU") Then
@@ -25,7 +25,7 @@ Partial Public Class DataSourceADO
                 mdStoreMessageToLog("[DataSourceADO.StoreErrorsByCommandObject] Errors Collection:", -1)
             End If
 
-            For ii = 0 To sErr - 1
+            For ii = 0 To lCount - 1
                 mdStoreErrorToLog(ComObj.ActiveConnection.Errors(ii).Number, _
                                 "Source: " & ComObj.ActiveConnection.Errors(ii).Source & "; SQLState: " & ComObj.ActiveConnection.Errors(ii).SQLState & "; " & ComObj.ActiveConnection.Errors(ii).Description, _
                                 -1)
