@@ -361,12 +361,12 @@ NextTable:
     ' 07-12-2016 Create New Module COM Object
     Public Function Clone() As DataTableCOM
 
-        Dim vDMCLone As New DataTableCOM
+        Dim vClone As New DataTableCOM
         Try
             For Each vdt As DataTable In vDataTableList
                 Dim vTable As DataTable = vdt.Clone
                 vTable.TableName = vdt.TableName
-                vDMCLone.AddTable(vTable)
+                vClone.AddTable(vTable)
             Next
         Catch ex As Exception
             vLastErrNumber = -2
@@ -377,18 +377,18 @@ NextTable:
             End If
             Return Nothing
         End Try
-        Return vDMCLone
+        Return vClone
 
     End Function
 
     Public Function Copy() As DataTableCOM
 
-        Dim vDMCLone As New DataTableCOM
+        Dim vCopy As New DataTableCOM
         Try
             For Each vdt As DataTable In vDataTableList
                 Dim vTable As DataTable = vdt.Copy
                 vTable.TableName = vdt.TableName
-                vDMCLone.AddTable(vTable)
+                vCopy.AddTable(vTable)
             Next
         Catch ex As Exception
             vLastErrNumber = -2
@@ -399,7 +399,7 @@ NextTable:
             End If
             Return Nothing
         End Try
-        Return vDMCLone
+        Return vCopy
 
     End Function
 
@@ -615,12 +615,12 @@ L0:
 
         GC.Collect()
 
-        Dim BF As Runtime.Serialization.Formatters.Binary.BinaryFormatter = New Runtime.Serialization.Formatters.Binary.BinaryFormatter
+        Dim Formatter As Runtime.Serialization.Formatters.Binary.BinaryFormatter = New Runtime.Serialization.Formatters.Binary.BinaryFormatter
 
         Using ms As IO.MemoryStream = New IO.MemoryStream
             Using Compressor As IO.Compression.GZipStream = New IO.Compression.GZipStream(ms, IO.Compression.CompressionMode.Compress, True)
                 Try
-                    BF.Serialize(Compressor, InTable)
+                    Formatter.Serialize(Compressor, InTable)
                 Catch ex As Exception
                     vLastErrNumber = -2
                     If Thread.CurrentThread.CurrentCulture.Name.ToUpper.StartsWith("RU") Then
@@ -632,7 +632,7 @@ L0:
                     Return Nothing
                 End Try
                 Compressor.Close()
-                BF = Nothing
+                Formatter = Nothing
             End Using
             ms.Position = 0
             GC.Collect()
@@ -646,12 +646,12 @@ L0:
 
         GC.Collect()
 
-        Dim BF As Runtime.Serialization.Formatters.Binary.BinaryFormatter = New Runtime.Serialization.Formatters.Binary.BinaryFormatter
+        Dim Formatter As Runtime.Serialization.Formatters.Binary.BinaryFormatter = New Runtime.Serialization.Formatters.Binary.BinaryFormatter
 
         Using ms As IO.MemoryStream = New IO.MemoryStream
             Using Compressor As IO.Compression.GZipStream = New IO.Compression.GZipStream(ms, IO.Compression.CompressionMode.Compress, True)
                 Try
-                    BF.Serialize(Compressor, vDataTableList(InTableIndex))
+                    Formatter.Serialize(Compressor, vDataTableList(InTableIndex))
                 Catch ex As Exception
                     vLastErrNumber = -2
                     If Thread.CurrentThread.CurrentCulture.Name.ToUpper.StartsWith("RU") Then
@@ -663,7 +663,7 @@ L0:
                     Return Nothing
                 End Try
                 Compressor.Close()
-                BF = Nothing
+                Formatter = Nothing
             End Using
             ms.Position = 0
             GC.Collect()
@@ -675,7 +675,7 @@ L0:
     ' 07-04-2022
     <System.Runtime.ExceptionServices.HandleProcessCorruptedStateExceptions()>
     Public Function DeCompressAndDeSerialize(ByVal inArray As Object) As Object
-        Dim BF As Runtime.Serialization.Formatters.Binary.BinaryFormatter = New Runtime.Serialization.Formatters.Binary.BinaryFormatter With {.Binder = New TableBinder}
+        Dim Formatter As Runtime.Serialization.Formatters.Binary.BinaryFormatter = New Runtime.Serialization.Formatters.Binary.BinaryFormatter With {.Binder = New TableBinder}
         Dim Result As DataTable = Nothing
         Dim outfs As IO.MemoryStream = New IO.MemoryStream
         GC.Collect()
@@ -686,7 +686,7 @@ L0:
                 Decompressor.CopyTo(outfs)
                 Decompressor.Close()
                 outfs.Position = 0
-                Result = BF.Deserialize(outfs)
+                Result = Formatter.Deserialize(outfs)
             End Using
         Catch ex As Exception
             vLastErrNumber = -2
@@ -704,7 +704,7 @@ L0:
     ' 11-01-2022
     <System.Runtime.ExceptionServices.HandleProcessCorruptedStateExceptions()>
     Public Function DeCompressAndDeSerialize(ByVal InArray As Object, ByVal TableIndex As Int32) As Boolean
-        Dim BF As Runtime.Serialization.Formatters.Binary.BinaryFormatter = New Runtime.Serialization.Formatters.Binary.BinaryFormatter With {.Binder = New TableBinder}
+        Dim Formatter As Runtime.Serialization.Formatters.Binary.BinaryFormatter = New Runtime.Serialization.Formatters.Binary.BinaryFormatter With {.Binder = New TableBinder}
         Dim vTabName As String = ""
         ' 02-08-2021
         If vDataTableList.Count = 0 Then
@@ -731,7 +731,7 @@ L0:
                 Decompressor.CopyTo(outfs)
                 Decompressor.Close()
                 outfs.Position = 0
-                vDataTableList(TableIndex) = BF.Deserialize(outfs)
+                vDataTableList(TableIndex) = Formatter.Deserialize(outfs)
             End Using
         Catch ex As Exception
             vLastErrNumber = -2
@@ -976,7 +976,6 @@ L0:
 #Region "GetADORecordset"
     ' 30-04-2013 Get Require Data in ADO Object
     Public Async Sub GetADORecAsync(ByVal TableIndex As Integer, ByVal intParent As Object)
-        Dim vAsks As New List(Of Task(Of Object))
         Dim vRes() As Object
 
         ' Получаем кол-во таблиц
