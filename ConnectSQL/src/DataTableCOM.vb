@@ -563,14 +563,14 @@ L0:
             TableName = GetNewTableName()
         End If
         If vDataTableList.Count = 0 Then
-            vTab = Main.mdConvertADORecordset(ADORecordset, 4)
+            vTab = Main.mdConvertADORecordset(ADORecordset, MissingSchemaAction.AddWithKey)
             vTab.TableName = TableName
             vDataTableList.Add(vTab)
             TableIndex = vDataTableList.IndexOf(vDataTableList.Last)
             vRes = TableIndex
         Else
             If TableIndex < 0 OrElse TableIndex > vDataTableList.IndexOf(vDataTableList.Last) Then
-                vTab = Main.mdConvertADORecordset(ADORecordset, 4)
+                vTab = Main.mdConvertADORecordset(ADORecordset, MissingSchemaAction.AddWithKey)
                 vTab.TableName = TableName
                 vDataTableList.Add(vTab)
                 TableIndex = vDataTableList.IndexOf(vDataTableList.Last)
@@ -604,7 +604,7 @@ L0:
 
     End Function
 
-    Public Function ConvertADORecordset(ByRef ADORecordset As Object, Optional ByVal MSAction As Integer = 4) As System.Data.DataTable
+    Public Function ConvertADORecordset(ByRef ADORecordset As Object, Optional ByVal MSAction As Integer = MissingSchemaAction.AddWithKey) As System.Data.DataTable
         Return Main.mdConvertADORecordset(ADORecordset, MSAction)
     End Function
 
@@ -851,23 +851,23 @@ L0:
 
         Select Case System.Type.GetTypeCode(NETType)
             Case TypeCode.Boolean, TypeCode.Int16, TypeCode.UInt16, TypeCode.Int32, TypeCode.UInt32 'bool, Integer
-                Return 3
+                Return adCodes.adInteger
             Case TypeCode.Int64, TypeCode.UInt64 'Long
-                Return 20
+                Return adCodes.adBigInt
             Case TypeCode.Char, TypeCode.Byte
                 Return 16
             Case TypeCode.SByte
                 Return 2
             Case TypeCode.Single
-                Return 4
+                Return adCodes.adSingle
             Case TypeCode.DateTime 'Date
-                Return 135
+                Return adCodes.adDBTimeStamp
             Case TypeCode.Double, TypeCode.Decimal
-                Return 5
+                Return adCodes.adDouble
             Case TypeCode.Object 'Object
                 Return 12
             Case TypeCode.String ' String
-                Return 200
+                Return adCodes.adVarChar
             Case Else
                 Return 12
         End Select
@@ -956,7 +956,7 @@ L0:
 
     ' 07-04-2022
     Public Async Sub ConvertADORecAsync(ByVal ADORecordset As Object, ByVal intParent As Object,
-                                        Optional MSAction As Integer = 4)
+                                        Optional MSAction As Integer = MissingSchemaAction.AddWithKey)
         Dim vTab As DataTable
 
         vTab = Await Main.mdConvertADORecordsetAsync(ADORecordset, MSAction)
