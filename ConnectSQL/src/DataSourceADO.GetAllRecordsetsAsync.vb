@@ -1,7 +1,6 @@
 Imports System.Runtime.CompilerServices
 Imports System.Runtime.ExceptionServices
 Imports System.Runtime.InteropServices
-Imports <xmlns:ns="http://microsoft.com/wdsi/queryparametermap">
 
 Partial Public Class DataSourceADO
     Inherits DataSourceBase
