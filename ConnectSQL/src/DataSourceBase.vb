@@ -70,13 +70,13 @@ Public MustInherit Class DataSourceBase
         ElseIf Not IsNothing(TryCast(ex, SqlException)) Then
             ' Each SqlError is logged and stored as its own entry. After the loop, a summary entry
             ' with -2 and the exception message is added at the end.
-            For Each szErr As SqlError In DirectCast(ex, SqlException).Errors
+            For Each sqlErr As SqlError In DirectCast(ex, SqlException).Errors
 
-                vLastError.Find("Err.Number").Value = szErr.Number
+                vLastError.Find("Err.Number").Value = sqlErr.Number
                 If Thread.CurrentThread.CurrentCulture.Name.ToUpper.StartsWith("RU") Then
-                    vLastError.Find("Err.Description").Value = RuPrefix & vbCrLf & "Имя процедуры [" & szErr.Procedure & "]; строка " & szErr.LineNumber & "; описание " & szErr.Message
+                    vLastError.Find("Err.Description").Value = RuPrefix & vbCrLf & "Имя процедуры [" & sqlErr.Procedure & "]; строка " & sqlErr.LineNumber & "; описание " & sqlErr.Message
                 Else
-                    vLastError.Find("Err.Description").Value = EnPrefix & vbCrLf & "Procedure name [" & szErr.Procedure & "]; line number " & szErr.LineNumber & "; message" & szErr.Message
+                    vLastError.Find("Err.Description").Value = EnPrefix & vbCrLf & "Procedure name [" & sqlErr.Procedure & "]; line number " & sqlErr.LineNumber & "; message" & sqlErr.Message
                 End If
                 If IsNothing(SetParams) = False Then
                     ' Keys count up from the current size. With two stored errors, the next key is
