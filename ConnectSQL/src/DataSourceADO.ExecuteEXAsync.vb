@@ -164,7 +164,7 @@ Partial Public Class DataSourceADO
         If SetParams.Find("Parameters").Value.Count = 0 Then
             SetParams.Find("Parameters").Value.Add("Set_1", Main.CommonObject.GetDMProperties())
         End If
-        ' === INSERT ADO execute =================
+        '======================================
         For Each Pr As Object In SetParams.Find("Parameters").Value.PropCollection
 
             ' Steps are numbered from 1. The number selects the per-step keys "Name\N" and the
