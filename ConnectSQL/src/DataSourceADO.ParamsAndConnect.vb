@@ -171,11 +171,11 @@ ErrH:
     Public Function GetExecCollection() As Object
         On Error Resume Next
 
-        Dim table1 As Object = Main.GetExecCollection
+        Dim Execs As Object = Main.GetExecCollection
         ' Commands default to stored procedures unless the caller changes CommandType.
-        table1.Add("CommandType", ADODB.CommandTypeEnum.adCmdStoredProc)
+        Execs.Add("CommandType", ADODB.CommandTypeEnum.adCmdStoredProc)
 
-        GetExecCollection = table1
+        GetExecCollection = Execs
     End Function
 
     Private Function OpenConnect() As Boolean

@@ -4,17 +4,17 @@ Partial Public Class DataSourceNET
     Inherits DataSourceBase
 
     Friend NotInheritable Class DeriveParametersTask
-        Public cdm As SqlCommand
+        Public cmd As SqlCommand
         Public State As ExecuteState
 
         Friend Sub DeriveParameters()
             Try
-                ' Queries the server and fills cdm.Parameters; needs an open connection and a
+                ' Queries the server and fills cmd.Parameters; needs an open connection and a
                 ' stored procedure command.
-                SqlCommandBuilder.DeriveParameters(cdm)
+                SqlCommandBuilder.DeriveParameters(cmd)
             Catch ex As Exception
                 ' The exception is not rethrown, so callers must check ErrorFlag before executing
-                ' cdm.
+                ' cmd.
                 State.ErrorFlag = True
                 State.Owner.ParceError(State.emessage, ex, "Ошибка получения описания параметров процедуры. Имя процедуры [" & State.NameObject & "].",
                      "Error Obtain Parameters Collection From Server. Procedure Name [" & State.NameObject & "].",

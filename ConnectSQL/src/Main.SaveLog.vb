@@ -65,8 +65,8 @@ Partial Module Main
 
             ' The temp table exists only for this connection's session. The bulk copy and
             ' BWClientLog must run on this same open connection to see it.
-            Dim Table1Command As String = "CREATE TABLE #LogTable (LogDate DATETIME NOT NULL,AppID INT NOT NULL,ErrNumber INT NULL,MessageText VARCHAR(MAX) NULL)"
-            Using command As New SqlCommand(Table1Command, sqlConnectionInsert) With {.CommandType = CommandType.Text, .CommandTimeout = 5}
+            Dim CreateLogTableCommand As String = "CREATE TABLE #LogTable (LogDate DATETIME NOT NULL,AppID INT NOT NULL,ErrNumber INT NULL,MessageText VARCHAR(MAX) NULL)"
+            Using command As New SqlCommand(CreateLogTableCommand, sqlConnectionInsert) With {.CommandType = CommandType.Text, .CommandTimeout = 5}
                 Try
                     Await command.ExecuteNonQueryAsync
                 Catch ex As SqlException
